@@ -1,0 +1,85 @@
+using System;
+using System.Collections;
+using System.IO;
+
+namespace EFTConnectV3;
+
+/// <summary>
+/// Orders FileInfo objects by LastWriteTime for ArrayList or Array sorting. Any other object type
+/// throws an InvalidCastException.
+/// </summary>
+public class CompareFileInfo : IComparer
+{
+    public enum eSortOrder
+    {
+        eOldestFirst,
+        eLatestFirst
+    }
+
+    private eSortOrder m_eSortOrder;
+
+    public eSortOrder SortOrder
+    {
+        get
+        {
+            return m_eSortOrder;
+        }
+        set
+        {
+            m_eSortOrder = value;
+        }
+    }
+
+    public int Compare(object x, object y)
+    {
+        int result = 0;
+        FileInfo fileInfo = (FileInfo)x;
+        FileInfo fileInfo2 = (FileInfo)y;
+        // Builds a fixed-width key such as 20240105093007042 so that text order matches time
+        // order. This holds while years have four digits, and it ignores ticks below a
+        // millisecond.
+        string str = fileInfo.LastWriteTime.Year + fileInfo.LastWriteTime.Month.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Day.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Hour.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Minute.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Second.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Millisecond.ToString().PadLeft(3, '0');
+        string str2 = fileInfo2.LastWriteTime.Year + fileInfo2.LastWriteTime.Month.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Day.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Hour.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Minute.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Second.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Millisecond.ToString().PadLeft(3, '0');
+        switch (m_eSortOrder)
+        {
+            case eSortOrder.eOldestFirst:
+                try
+                {
+                    // string.Compare is culture-sensitive, but it gives the same order for these
+                    // digit-only strings.
+                    result = string.Compare(str, str2);
+                }
+                catch (Exception projectError)
+                {
+                    result = 0;
+                }
+
+                break;
+            case eSortOrder.eLatestFirst:
+                try
+                {
+                    result = string.Compare(str2, str);
+                }
+                catch (Exception projectError2)
+                {
+                    result = 0;
+                }
+
+                break;
+            // Values outside the enum sort latest first, the same as eLatestFirst.
+            default:
+                try
+                {
+                    result = string.Compare(str2, str);
+                }
+                catch (Exception projectError3)
+                {
+                    result = 0;
+                }
+
+                break;
+        }
+
+        return result;
+    }
+}
