@@ -264,6 +264,7 @@ namespace EFTConnectV3
 		{
 			HideForm();
 			Utilities.CreateFolder(m_szAppPath + "LogFiles");
+			LogType.ClearOldLogFiles(m_szAppPath);
 			AddListBoxItem(lstServerLog, new ListItemObject("Welcome To EFTConnect " + Utilities.FileVersionString(Assembly.GetExecutingAssembly())));
 			if (m_objServer.StartServer(29000, m_szAppPath, 4, 2, TcpServerEx.eEncodingMethod.eUTF8))
 			{

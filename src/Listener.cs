@@ -1,7 +1,6 @@
 using System;
 using VerifoneSdk;
 using System.Threading;
-using EFTConnectV3.Properties;
 using System.Windows.Markup;
 using static EFTConnectV3.Listener.ProcessEventArgs;
 

@@ -1875,7 +1875,8 @@ namespace EFTConnectV3
         {
             NotSet = 0,
             PayAtCounter = 1,
-            PayAtTable = 2
+            PayAtTable = 2,
+            Idle = NotSet
         }
 
         public enum GratuityOptions : int

@@ -386,7 +386,7 @@ namespace EFTConnectV3
 
                 // Connect To It
 
-                TCPClientEx.cGetPacketResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
+                TCPClientEx.ConnectResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
 
                 if (!objGetPacketResult.m_bError)
                 {
@@ -413,7 +413,7 @@ namespace EFTConnectV3
 
                 // Connect To It
 
-                TCPClientEx.cGetPacketResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
+                TCPClientEx.ConnectResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
 
                 if (!objGetPacketResult.m_bError)
                 {
@@ -480,6 +480,8 @@ namespace EFTConnectV3
             int iEftNo = objParse.get_GetInteger("eftno");
             string szProcessType = objParse.get_GetString("messagetype");
             string szIpAddress = objParse.get_GetString("TerminalIP");
+
+            Connect(ref e, objParse.get_GetInteger("ListenPortNo"));
 
             // The ?? "" only covers a null from ToLower, which never returns null. A null
             // messagetype would already throw at ToLower.

@@ -2,6 +2,7 @@ using Microsoft.VisualBasic;
 using System;
 using System.Collections.Generic;
 using System.Collections;
+using Microsoft.VisualBasic.CompilerServices;
 using static EFTConnectV3.cTransactionBase;
 using static EFTConnectV3.TCPClientEx;
 using static EFTConnectV3.TcpServerEx;
@@ -540,9 +541,9 @@ namespace EFTConnectV3
 
                     if ((objInstance != null))
                     {
-                        PsdkInstance.InitResult objInitResult = objInstance.InitInstance(m_eDeviceMode, szClientID, szPassword, szMerchantId, false, iCashMediaNo);
+                        PsdkInstance.InitResult objInitResult2 = objInstance.InitInstance(m_eDeviceMode, szClientID, szPassword, szMerchantId, false, iCashMediaNo);
 
-                        if (!objInitResult.m_bIsError)
+                        if (!objInitResult2.m_bIsError)
                         {
                             objInstance.EndOfDay();
                         }
@@ -802,7 +803,7 @@ namespace EFTConnectV3
                         {
                             //we must login first
 
-                            VerifoneSdk.LoginResult objLoginResult = objInstance.Login(szClientID, szPassword, szMerchantId);
+                            var objLoginResult = objInstance.Login(szClientID, szPassword, szMerchantId);
 
                             if (objLoginResult != null)
                             {
