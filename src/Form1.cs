@@ -262,7 +262,8 @@ namespace EFTConnectV3
 
 		private void Form1_Load(object sender, EventArgs e)
 		{
-			HideForm();
+			// Showing the form goes on after Load, so the hide is queued to run after it.
+			BeginInvoke(new MethodInvoker(HideForm));
 			Utilities.CreateFolder(m_szAppPath + "LogFiles");
 			LogType.ClearOldLogFiles(m_szAppPath);
 			AddListBoxItem(lstServerLog, new ListItemObject("Welcome To EFTConnect " + Utilities.FileVersionString(Assembly.GetExecutingAssembly())));

@@ -27,12 +27,13 @@ namespace EFTConnectV3.Tests
             Assert.True(Till.WaitForServer(30000));
             Func<Func<object>, object> OnUi = fn => objForm.Invoke(fn);
 
-            Assert.True((bool)OnUi(() => objForm.NotifyIcon1.Visible));
+            Assert.True((bool)OnUi(() => objForm.NotifyIcon1.Visible), "icon");
             Assert.Equal("Show|Clear Messages|Exit", (string)OnUi(() => string.Join("|", new[] { objForm.ShowToolStripMenuItem.Text, objForm.ClearMessagesToolStripMenuItem.Text, objForm.ExitToolStripMenuItem.Text })));
-            Assert.True((int)OnUi(() => objForm.lstServerLog.Items.Count) >= 2);
+            Assert.True((int)OnUi(() => objForm.lstServerLog.Items.Count) >= 2, "rows " + OnUi(() => objForm.lstServerLog.Items.Count));
 
+            Assert.False((bool)OnUi(() => objForm.Visible), "hidden at start");
             OnUi(() => { objForm.ShowToolStripMenuItem.PerformClick(); return null; });
-            Assert.True((bool)OnUi(() => objForm.Visible));
+            Assert.True((bool)OnUi(() => objForm.Visible), "visible");
             Assert.Equal("Hide", (string)OnUi(() => objForm.ShowToolStripMenuItem.Text));
 
             OnUi(() => { objForm.ClearMessagesToolStripMenuItem.PerformClick(); return null; });
