@@ -711,7 +711,7 @@ namespace EFTConnectV3
             szResult += Utilities.AddJSONField("ResponseMessage3", objResult.m_szMessage3);
             szResult += Utilities.AddJSONField("ResponseMessage4", objResult.m_szMessage4);
             szResult += Utilities.AddJSONField("ExpDate", objResult.m_szExpDate);
-            szResult += Utilities.AddJSONField("returnValue", Conversions.ToString(objResult.m_bReturn), false);
+            szResult += Utilities.AddJSONField("returnValue", Conversions.ToString(objResult.m_bReturn), false, false);
             szResult += "}";
 
             SendMessage(szResult);

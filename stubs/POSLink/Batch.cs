@@ -127,7 +127,7 @@ internal sealed class Batch
         return response;
     }
 
-    /// <summary>Counts and approved amounts (minor units, tips and cashback included) by type.</summary>
+    /// <summary>Counts and approved amounts (minor units, tips included) by type.</summary>
     private static string Totals(List<TxnRecord> records)
     {
         List<TxnRecord> sales = records.FindAll(t => t.Type == TransTypes.SALE);

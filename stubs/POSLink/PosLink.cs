@@ -20,7 +20,7 @@ public class PosLink : IDisposable
     private static readonly Random s_random = new Random();
 
     private const int StepMs = 700;
-    private const int NoStatus = -1, CardInput = 0, PinEntry = 1, OnlineProcessing = 3, EnteringCashback = 9020002;
+    private const int NoStatus = -1, CardInput = 0, PinEntry = 1, OnlineProcessing = 3;
 
     private readonly object m_gate = new object();
     private PaymentRequest m_paymentRequest;
@@ -47,7 +47,7 @@ public class PosLink : IDisposable
     public PaymentResponse PaymentResponse { get; private set; } = new PaymentResponse();
     public ReportResponse ReportResponse { get; private set; } = new ReportResponse();
 
-    /// <summary>During a payment that asks for status reports: 0 card input, 1 PIN, 9020002 cashback, 3 online; else -1.</summary>
+    /// <summary>During a payment that asks for status reports: 0 card input, 1 PIN, 3 online; else -1.</summary>
     public int GetReportedStatus() => m_status;
 
     /// <summary>From any thread: the running ProcessTrans (or else the next one on this object) ends cancelled.</summary>
@@ -136,9 +136,8 @@ public class PosLink : IDisposable
 
     /// <summary>
     /// One payment as the terminal runs it. Request ExtData read: CPMode (2 = card not present,
-    /// so no PIN), TipRequest 1 (on a sale the customer adds a 10% tip), CashBackRequest 1 (on
-    /// a card-present sale the customer asks for 20.00 cashback), ReportStatus 1 (as
-    /// StatusReportFlag). The approved amount includes tip and cashback.
+    /// so no PIN), TipRequest 1 (on a sale the customer adds a 10% tip), ReportStatus 1 (as
+    /// StatusReportFlag). The approved amount includes the tip.
     /// </summary>
     private PaymentResponse Pay(Batch batch, PaymentRequest request)
     {
@@ -163,11 +162,9 @@ public class PosLink : IDisposable
         bool present = Tags.Read(ext, "CPMode") != "2";
         bool reportStatus = request.TransactionBehavior?.StatusReportFlag == "1" || Tags.Read(ext, "ReportStatus") == "1";
         int tip = sale && Tags.Read(ext, "TipRequest") == "1" ? (amount + 5) / 10 : 0;
-        int cashback = sale && present && Tags.Read(ext, "CashBackRequest") == "1" ? 2000 : 0;
 
         List<int> steps = new List<int> { CardInput };
         if (sale && present) steps.Add(PinEntry);
-        if (cashback > 0) steps.Add(EnteringCashback);
         steps.Add(OnlineProcessing);
 
         try
@@ -186,7 +183,6 @@ public class PosLink : IDisposable
         string[] card = s_cards[(record.RefNum - 1) % s_cards.Length];
         string pan = card[1];
         string extOut = (tip > 0 ? Tags.Make("TipAmount", tip.ToString()) : "") +
-                        (cashback > 0 ? Tags.Make("CashBackAmout", cashback.ToString()) : "") +
                         Tags.Make("PLNameOnCard", card[2]) + Tags.Make("ExpDate", card[3]);
 
         lock (s_random)
@@ -194,7 +190,7 @@ public class PosLink : IDisposable
             record.AuthCode = s_random.Next(0, 1000000).ToString("D6");
             record.HostCode = s_random.Next(100000000, 1000000000).ToString();
         }
-        record.Amount = (amount + tip + cashback).ToString();
+        record.Amount = (amount + tip).ToString();
         record.CardType = card[0];
         record.MaskedPan = pan.Substring(0, 6) + new string('*', pan.Length - 10) + pan.Substring(pan.Length - 4);
         record.ExtData = extOut;
