@@ -32,7 +32,7 @@ public sealed class ReportManager
 
     /// <summary>
     /// Closes the terminal's open period; answered by the ReconciliationEvent "ReconciliationEvent",
-    /// whose message gives the period's totals. Needs a login.
+    /// whose message gives the period's totals, which the printer prints. Needs a login.
     /// </summary>
     public Status ClosePeriodAndReconcile(string reference) => terminal.ClosePeriod(reference);
 }

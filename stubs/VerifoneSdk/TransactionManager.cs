@@ -217,7 +217,13 @@ public sealed partial class TransactionManager
             }
 
             Device closing = device;
-            Enqueue(() => Raise(new ReconciliationEvent { Type = "ReconciliationEvent", Status = Success, Message = closing.ClosePeriod(reference) }));
+            Enqueue(() =>
+            {
+                // The terminal prints the closed period's report, as at any end of day.
+                string report = closing.ClosePeriod(reference);
+                Printer.Print(report, ReceiptBuilder.MerchantCopy, "Reconciliation");
+                Raise(new ReconciliationEvent { Type = "ReconciliationEvent", Status = Success, Message = report });
+            });
             return Accepted();
         }
     }
