@@ -129,14 +129,14 @@ namespace EFTConnectV3
         private VerifoneSdk.PaymentSdk payment_sdk_;
 
         /// <summary>
-        /// True only while the thread's state is exactly Running. A thread inside Thread.Sleep or a
-        /// blocking wait reports WaitSleepJoin, and that reads false here.
+        /// True while the pay-at-table loop thread is alive, whether it is running, sleeping or
+        /// waiting.
         /// </summary>
         public bool PATRunning
         {
             get
             {
-                if (CheckConnectionThread != null && CheckConnectionThread.ThreadState == System.Threading.ThreadState.Running)
+                if (CheckConnectionThread != null && CheckConnectionThread.IsAlive)
                 {
                     return true;
                 }
@@ -2584,6 +2584,7 @@ namespace EFTConnectV3
 
                                             case GratuityOptions.None:
                                                 {
+                                                    m_objCurrentTrack.GratuityValue = 0m;
                                                     this.PatStage = PayAtTableStages.SelectPaymentType;
                                                     break;
                                                 }
@@ -2610,6 +2611,35 @@ namespace EFTConnectV3
                         else
                         {
 
+                            this.PatStage = PayAtTableStages.RequestClerkId;
+                        }
+
+                        break;
+                    }
+                case PayAtTableStages.EnterGratuityValue:
+                    {
+                        if (m_objCurrentTrack != null)
+                        {
+                            var Result = this.RequestUserInput(VerifoneSdk.InputType.Number, "Enter Gratuity", "", 100);
+                            if (Result != null)
+                            {
+                                if (Result.Status == 0)
+                                {
+                                    m_objCurrentTrack.GratuityValue = (decimal)this.GetDecimalValue(Result.Values.NumericValue);
+                                    this.PatStage = PayAtTableStages.SelectPaymentType;
+                                }
+                                else
+                                {
+                                    this.PatStage = PayAtTableStages.PromptForGratuity;
+                                }
+                            }
+                            else
+                            {
+                                this.PatStage = PayAtTableStages.PromptForGratuity;
+                            }
+                        }
+                        else
+                        {
                             this.PatStage = PayAtTableStages.RequestClerkId;
                         }
 
@@ -2693,7 +2723,7 @@ namespace EFTConnectV3
 
                                         CurrentPaymentSession.PaySessionArgs = e;
                                         CurrentPaymentSession.PayMentResult = new VerifoneSdk.Payment();
-                                        CurrentPaymentSession.PayMentResult.AuthResult = VerifoneSdk.AuthorizationResult.Approved;
+                                        CurrentPaymentSession.PayMentResult.AuthResult = VerifoneSdk.AuthorizationResult.AUTHORIZED;
                                         // Total and gratuity are reported separately at scale 2.
                                         // For example, 30.00 becomes 3000.
                                         CurrentPaymentSession.PayMentResult.Amounts.Total = new VerifoneSdk.Decimal(2, (long)Math.Round(m_objCurrentTrack.PaymentAmount * new decimal(100)));

@@ -44,7 +44,10 @@ public sealed class PaymentSdk : IDisposable
     /// <summary>Disconnects; the listener then receives the Status "STATUS_TEARDOWN".</summary>
     public void TearDown() => TransactionManager.Stop(false);
 
-    /// <summary>Disconnects without reporting anything more, and refuses later requests.</summary>
+    /// <summary>
+    /// Disconnects, reporting only a keypad prompt on screen as cancelled, and refuses later
+    /// requests.
+    /// </summary>
     public void Dispose() => TransactionManager.Stop(true);
 }
 

@@ -224,10 +224,12 @@ public sealed partial class TransactionManager
 
     /// <summary>
     /// Drops the connection and the jobs not yet begun; the job under way stops waiting. TearDown
-    /// then reports STATUS_TEARDOWN, and Dispose reports nothing more.
+    /// then reports STATUS_TEARDOWN. Dispose reports a keypad prompt on screen as cancelled, then
+    /// nothing more.
     /// </summary>
     internal void Stop(bool dispose)
     {
+        CommerceListener2 prompted = null;
         lock (sync)
         {
             epoch++;
@@ -235,6 +237,7 @@ public sealed partial class TransactionManager
             Disconnect();
             if (dispose)
             {
+                prompted = promptShown ? listener : null;
                 listener = null;
                 disposed = true;
             }
@@ -243,6 +246,11 @@ public sealed partial class TransactionManager
             {
                 Enqueue(() => Raise(new Status("STATUS_TEARDOWN", Success, "Terminal disconnected")));
             }
+        }
+
+        if (prompted != null && !prompted.IsDisposed)
+        {
+            prompted.HandleUserInputEvent(Received(Cancelled, "Cancelled: the terminal was closed"));
         }
     }
 

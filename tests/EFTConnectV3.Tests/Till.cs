@@ -20,10 +20,18 @@ namespace EFTConnectV3.Tests
     {
         public static readonly string AppPath = AppDomain.CurrentDomain.BaseDirectory;
 
+        /// <summary>
+        /// The terminal's keypad answers (PSDK_KEYPAD_FILE), emptied at the start; tests append to
+        /// it. What the terminal prints goes to printed.txt beside it.
+        /// </summary>
+        public static readonly string KeypadFile = Path.Combine(AppPath, "keypad.txt");
+
         public readonly Process Program;
 
         public ProgramFixture()
         {
+            File.WriteAllText(KeypadFile, "");
+            File.Delete(Path.Combine(AppPath, "printed.txt"));
             Program = Start();
             if (!Till.WaitForServer(30000))
             {
@@ -37,6 +45,7 @@ namespace EFTConnectV3.Tests
             objInfo.UseShellExecute = false;
             objInfo.WorkingDirectory = AppPath;
             objInfo.EnvironmentVariables["MONO_IOMAP"] = "all";
+            objInfo.EnvironmentVariables["PSDK_KEYPAD_FILE"] = KeypadFile;
             return Process.Start(objInfo);
         }
 
