@@ -20,7 +20,7 @@ namespace EFTConnectV3.Tests
 
         private static string Request(string szMessageType)
         {
-            return "{\"EftType\":23,\"EftMode\":2,\"messagetype\":\"" + szMessageType + "\",\"TerminalIP\":\"127.0.0.1\",\"eftno\":5,\"ListenPortNo\":29001," +
+            return "{\"EftType\":23,\"EftMode\":2,\"messagetype\":\"" + szMessageType + "\",\"TerminalIP\":\"127.0.0.1\",\"eftno\":1,\"ListenPortNo\":29001," +
                 "\"ClientID\":\"clerk\",\"MerchantId\":\"M100\",\"Password\":\"pw\",\"PromptForGratuityOnPED\":true,\"CashMediaNo\":3}";
         }
 
