@@ -675,7 +675,7 @@ namespace EFTConnectV3
 
             try
             {
-                objGuardianConfig.LoadConfig();
+                objGuardianConfig = objGuardianConfig.LoadConfig() ? objGuardianConfig : null;
             }
             catch (Exception e)
             {
