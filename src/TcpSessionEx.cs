@@ -33,7 +33,6 @@ namespace EFTConnectV3
         {
             m_objClient = objClient;
             m_eEncodingMethod = eEncodingMethod;
-            m_objPacket = new ClientPacket(iEndMarker, iStartMarker);
         }
 
         public string SessionKey => m_szSessionKey;
