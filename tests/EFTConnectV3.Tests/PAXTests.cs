@@ -1,9 +1,7 @@
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Diagnostics;
 using System.Linq;
-using System.Reflection;
 using System.Text.RegularExpressions;
 using System.Threading;
 using POSLink;
@@ -39,17 +37,7 @@ namespace EFTConnectV3.Tests
         /// </summary>
         public static string WaitFrom(Till objTill, int iFrom, params string[] arrTexts)
         {
-            Stopwatch objWatch = Stopwatch.StartNew();
-            do
-            {
-                string szFound = objTill.Messages.Skip(iFrom).FirstOrDefault(szMessage => arrTexts.All(szMessage.Contains));
-                if (szFound != null)
-                {
-                    return szFound;
-                }
-                Thread.Sleep(50);
-            } while (objWatch.ElapsedMilliseconds < 10000);
-            throw new TimeoutException("No message with: " + string.Join(" ", arrTexts) + "\n" + string.Join("\n", objTill.Messages.Skip(iFrom)));
+            return objTill.WaitFor(10000, iFrom, arrTexts) ?? throw new TimeoutException("No message with: " + string.Join(" ", arrTexts) + "\n" + string.Join("\n", objTill.Messages.Skip(iFrom)));
         }
 
         /// <summary>
@@ -214,16 +202,13 @@ namespace EFTConnectV3.Tests
     /// </summary>
     public class PAXRuleTests
     {
-        private static readonly BindingFlags s_eFlags = BindingFlags.Instance | BindingFlags.NonPublic;
-
         [Fact]
         public void MakeXMLValues_ReadsFlatTagsByLowercaseName()
         {
             cPAXTransaction objPax = new cPAXTransaction(null);
-            MethodInfo objMethod = typeof(cPAXTransaction).GetMethod("MakeXMLValues", s_eFlags);
             Func<string, string> Parse = szXML =>
             {
-                Hashtable hTable = (Hashtable)objMethod.Invoke(objPax, new object[] { szXML });
+                Hashtable hTable = (Hashtable)NonPublic.Call(objPax, "MakeXMLValues", szXML);
                 return string.Join(";", hTable.Keys.Cast<string>().OrderBy(szKey => szKey).Select(szKey => szKey + "=" + hTable[szKey]));
             };
 
@@ -243,10 +228,9 @@ namespace EFTConnectV3.Tests
                 TcpServerEx.TCPServerEventArgs e = new TcpServerEx.TCPServerEventArgs(0, "127.0.0.1", "", false, null, true, 0);
                 objPax.Connect(ref e, objTill.ListenPort);
                 PosLink objPosLink = new PosLink();
-                FieldInfo objStatus = typeof(PosLink).GetField("m_status", s_eFlags);
-                typeof(cPAXTransaction).GetField("m_posl", s_eFlags).SetValue(objPax, objPosLink);
-                typeof(cPAXTransaction).GetField("m_bProcessing", s_eFlags).SetValue(objPax, true);
-                Thread objPoll = new Thread(() => typeof(cPAXTransaction).GetMethod("GetStatus", s_eFlags).Invoke(objPax, null));
+                NonPublic.Set(objPax, "m_posl", objPosLink);
+                NonPublic.Set(objPax, "m_bProcessing", true);
+                Thread objPoll = new Thread(() => NonPublic.Call(objPax, "GetStatus"));
                 objPoll.Start();
 
                 // 7 is no status the program knows and -1 is none: neither sends anything, but the
@@ -254,7 +238,7 @@ namespace EFTConnectV3.Tests
                 foreach (int iStatus in new[] { 0, 1, 2, 3, 4, 5, 6, 9020002, 7, -1, 1 })
                 {
                     int iFrom = objTill.Messages.Count;
-                    objStatus.SetValue(objPosLink, iStatus);
+                    NonPublic.Set(objPosLink, "m_status", iStatus);
                     if (iStatus == 7 || iStatus == -1)
                     {
                         Thread.Sleep(200);
@@ -264,7 +248,7 @@ namespace EFTConnectV3.Tests
                         PAXTests.WaitFrom(objTill, iFrom, "\"itemdata\":\"" + iStatus + "\"");
                     }
                 }
-                typeof(cPAXTransaction).GetField("m_bProcessing", s_eFlags).SetValue(objPax, false);
+                NonPublic.Set(objPax, "m_bProcessing", false);
                 Assert.True(objPoll.Join(5000));
 
                 Assert.Equal(new[] { "9991 Present / Swipe Card", "0 Enter Pin", "0 Signature Required", "0 OnLine Processing", "0 Enter Second Card",

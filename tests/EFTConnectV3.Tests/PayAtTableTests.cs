@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using System.Reflection;
 using System.Text;
 using System.Threading;
 using Xunit;
@@ -181,33 +180,15 @@ namespace EFTConnectV3.Tests
             return objInstance;
         }
 
-        private static void Set(PsdkInstance objInstance, string szName, object objValue)
-        {
-            FieldInfo objField = typeof(PsdkInstance).GetField(szName, BindingFlags.NonPublic | BindingFlags.Instance);
-            if (objField != null)
-            {
-                objField.SetValue(objInstance, objValue);
-            }
-            else
-            {
-                typeof(PsdkInstance).GetProperty(szName, BindingFlags.NonPublic | BindingFlags.Instance).SetValue(objInstance, objValue);
-            }
-        }
-
-        private static T Get<T>(PsdkInstance objInstance, string szName)
-        {
-            return (T)typeof(PsdkInstance).GetField(szName, BindingFlags.NonPublic | BindingFlags.Instance).GetValue(objInstance);
-        }
-
         /// <summary>
         /// Runs one stage with these keypad answers and returns the stage it moves to.
         /// </summary>
         private static Stage Step(PsdkInstance objInstance, Stage eStage, params string[] arrKeys)
         {
             File.AppendAllLines(KeypadFile, arrKeys);
-            Set(objInstance, "PatStage", eStage);
-            typeof(PsdkInstance).GetMethod("DoPatStageProc", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(objInstance, null);
-            return Get<Stage>(objInstance, "PatStage");
+            NonPublic.Set(objInstance, "PatStage", eStage);
+            NonPublic.Call(objInstance, "DoPatStageProc");
+            return NonPublic.Get<Stage>(objInstance, "PatStage");
         }
 
         [Fact]
@@ -217,7 +198,7 @@ namespace EFTConnectV3.Tests
             try
             {
                 PsdkInstance.TrackData objTrack = new PsdkInstance.TrackData { TrackType = 2, TrackOffset = 12, SubTotal = 33.33m, PaymentAmount = 33.33m };
-                Set(objInstance, "m_objCurrentTrack", objTrack);
+                NonPublic.Set(objInstance, "m_objCurrentTrack", objTrack);
                 string[] arrChoices = { "1", "2", "3", "4" };
                 decimal[] arrExpected = { 1.67m, 3.34m, 4.17m, 5.00m };
                 for (int i = 0; i < arrChoices.Length; i++)
@@ -254,14 +235,14 @@ namespace EFTConnectV3.Tests
                         e.ResponseData = "2,1,12,Window,50.25|3,4,5";
                     }
                 };
-                Set(objInstance, "CurrentClerkId", 7L);
+                NonPublic.Set(objInstance, "CurrentClerkId", 7L);
                 Assert.Equal(Stage.ConfirmTable, Step(objInstance, Stage.RequestTableList, "0"));
                 Assert.Equal("7", szQuery);
-                PsdkInstance.TrackData objTrack = Get<PsdkInstance.TrackData>(objInstance, "m_objCurrentTrack");
+                PsdkInstance.TrackData objTrack = NonPublic.Get<PsdkInstance.TrackData>(objInstance, "m_objCurrentTrack");
                 Assert.Equal(new object[] { 2, 1, 12L, "Window", 50.25m, "Table 12" },
                     new object[] { objTrack.TrackType, objTrack.TransPos, objTrack.TrackOffset, objTrack.Desc, objTrack.SubTotal, objTrack.Description });
                 Assert.Equal(Stage.ConfirmTable, Step(objInstance, Stage.RequestTableList, "1"));
-                objTrack = Get<PsdkInstance.TrackData>(objInstance, "m_objCurrentTrack");
+                objTrack = NonPublic.Get<PsdkInstance.TrackData>(objInstance, "m_objCurrentTrack");
                 Assert.Equal(new object[] { 3, 4, 5L, "", 0m, "Tab 5" },
                     new object[] { objTrack.TrackType, objTrack.TransPos, objTrack.TrackOffset, objTrack.Desc, objTrack.SubTotal, objTrack.Description });
             }
@@ -288,8 +269,8 @@ namespace EFTConnectV3.Tests
                     }
                 };
                 PsdkInstance.TrackData objTrack = new PsdkInstance.TrackData { TrackType = 2, TransPos = 1, TrackOffset = 12, SubTotal = 50m, PaymentAmount = 20m };
-                Set(objInstance, "m_objCurrentTrack", objTrack);
-                Get<PsdkInstance.PaymentSession>(objInstance, "CurrentPaymentSession").PaySessionArgs = new PsdkInstance.PaymentSessionArgs(VerifoneSdk.TransactionType.Sale);
+                NonPublic.Set(objInstance, "m_objCurrentTrack", objTrack);
+                NonPublic.Get<PsdkInstance.PaymentSession>(objInstance, "CurrentPaymentSession").PaySessionArgs = new PsdkInstance.PaymentSessionArgs(VerifoneSdk.TransactionType.Sale);
                 Assert.Equal(Stage.TransactionPayPrompt, Step(objInstance, Stage.ContinueTransaction, "yes"));
                 Assert.Equal("2|12|1", szQuery);
                 Assert.Equal(30m, objTrack.OutStanding);

@@ -1,6 +1,5 @@
 using System;
 using System.IO;
-using System.Reflection;
 using System.Text.RegularExpressions;
 using Integral.Library.GuardianClient;
 using Xunit;
@@ -192,18 +191,6 @@ namespace EFTConnectV3.Tests
 
         // The rules, on the handler in this process.
 
-        private static object Call(object objTarget, string szMethod, params object[] arrArgs)
-        {
-            try
-            {
-                return objTarget.GetType().GetMethod(szMethod, BindingFlags.NonPublic | BindingFlags.Instance).Invoke(objTarget, arrArgs);
-            }
-            catch (TargetInvocationException ex)
-            {
-                throw ex.InnerException;
-            }
-        }
-
         [Fact]
         public void HandleTransactionResult_TextForEachResponseCode()
         {
@@ -212,7 +199,7 @@ namespace EFTConnectV3.Tests
             {
                 cSagePayTransaction.ProcessTransactionResult objResult = new cSagePayTransaction.ProcessTransactionResult { m_bReturn = bReturn, m_objtransactionInfo = objInfo, m_szMessage2 = "old" };
                 object[] arrArgs = { objResult };
-                Call(objHandler, "HandleTransactionResult", arrArgs);
+                NonPublic.Call(objHandler, "HandleTransactionResult", arrArgs);
                 objResult = (cSagePayTransaction.ProcessTransactionResult)arrArgs[0];
                 return string.Join("|", objResult.m_szMessage1, objResult.m_szMessage2, objResult.m_szMessage3, objResult.m_szMessage4);
             };
@@ -227,8 +214,8 @@ namespace EFTConnectV3.Tests
             Assert.Equal("Failed To Send Transaction|old||", Text(false, Info(TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_RC_NOTSENT)));
 
             // Not sent: the PIN pad's last status message, all four lines, when there is one.
-            typeof(cSagePayTransaction).GetField("m_szLastMessage1", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(objHandler, "NO CONNECTION");
-            typeof(cSagePayTransaction).GetField("m_szLastMessage2", BindingFlags.NonPublic | BindingFlags.Instance).SetValue(objHandler, "CHECK LINE");
+            NonPublic.Set(objHandler, "m_szLastMessage1", "NO CONNECTION");
+            NonPublic.Set(objHandler, "m_szLastMessage2", "CHECK LINE");
             Assert.Equal("NO CONNECTION|CHECK LINE||", Text(false, Info(TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_RC_NOTSENT)));
         }
 
@@ -239,7 +226,7 @@ namespace EFTConnectV3.Tests
             cSagePayTransaction objHandler = new cSagePayTransaction(null);
             Func<string> Till = () =>
             {
-                TillInformation objTill = (TillInformation)Call(objHandler, "InitTillInfo", new SimpleJSONRead("{" + TILL + "}"));
+                TillInformation objTill = (TillInformation)NonPublic.Call(objHandler, "InitTillInfo", new SimpleJSONRead("{" + TILL + "}"));
                 return string.Join("|", objTill.MerchantName, objTill.Address1, objTill.Address2, objTill.PhoneNumber, objTill.OperatorId, objTill.ReceiptNumber, objTill.SiteNumber, objTill.TillNumber);
             };
 

@@ -4,6 +4,7 @@ using System.Diagnostics;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
+using System.Reflection;
 using System.Text;
 using System.Threading;
 using Xunit;
@@ -91,6 +92,47 @@ namespace EFTConnectV3.Tests
     [CollectionDefinition("Program")]
     public class ProgramCollection : ICollectionFixture<ProgramFixture>
     {
+    }
+
+    /// <summary>
+    /// The program's private members, reached by name for the rule tests.
+    /// </summary>
+    public static class NonPublic
+    {
+        private const BindingFlags Flags = BindingFlags.Instance | BindingFlags.NonPublic;
+
+        public static object Call(object objTarget, string szMethod, params object[] arrArgs)
+        {
+            try
+            {
+                return objTarget.GetType().GetMethod(szMethod, Flags).Invoke(objTarget, arrArgs);
+            }
+            catch (TargetInvocationException ex)
+            {
+                throw ex.InnerException;
+            }
+        }
+
+        /// <summary>
+        /// Sets a field, or a property where there is no field of that name.
+        /// </summary>
+        public static void Set(object objTarget, string szName, object objValue)
+        {
+            FieldInfo objField = objTarget.GetType().GetField(szName, Flags);
+            if (objField != null)
+            {
+                objField.SetValue(objTarget, objValue);
+            }
+            else
+            {
+                objTarget.GetType().GetProperty(szName, Flags).SetValue(objTarget, objValue);
+            }
+        }
+
+        public static T Get<T>(object objTarget, string szName)
+        {
+            return (T)objTarget.GetType().GetField(szName, Flags).GetValue(objTarget);
+        }
     }
 
     /// <summary>
@@ -188,14 +230,23 @@ namespace EFTConnectV3.Tests
         /// </summary>
         public string WaitFor(int iTimeoutMs, params string[] arrTexts)
         {
+            return WaitFor(iTimeoutMs, 0, arrTexts);
+        }
+
+        /// <summary>
+        /// The same, among the messages from position iFrom on.
+        /// </summary>
+        public string WaitFor(int iTimeoutMs, int iFrom, params string[] arrTexts)
+        {
             Stopwatch objWatch = Stopwatch.StartNew();
             do
             {
-                foreach (string szMessage in Messages)
+                List<string> arrMessages = Messages;
+                for (int i = iFrom; i < arrMessages.Count; i++)
                 {
-                    if (Array.TrueForAll(arrTexts, szText => szMessage.Contains(szText)))
+                    if (Array.TrueForAll(arrTexts, szText => arrMessages[i].Contains(szText)))
                     {
-                        return szMessage;
+                        return arrMessages[i];
                     }
                 }
                 Thread.Sleep(50);

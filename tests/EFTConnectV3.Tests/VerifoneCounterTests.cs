@@ -2,7 +2,6 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.IO;
-using System.Reflection;
 using System.Text;
 using System.Text.RegularExpressions;
 using Xunit;
@@ -262,8 +261,7 @@ namespace EFTConnectV3.Tests
 
         private static object Call(string szMethod, params object[] arrArgs)
         {
-            object objTransaction = new cVerifonePsdkTransaction(null, "");
-            return typeof(cVerifonePsdkTransaction).GetMethod(szMethod, BindingFlags.Instance | BindingFlags.NonPublic).Invoke(objTransaction, arrArgs);
+            return NonPublic.Call(new cVerifonePsdkTransaction(null, ""), szMethod, arrArgs);
         }
 
         [Fact]
