@@ -562,16 +562,17 @@ namespace EFTConnectV3
         }
 
         /// <summary>
-        /// Close, dispose and null are done together, so that Connect's null check and the sends'
-        /// null checks see the client as gone. m_bClientConnected is reset alongside it.
+        /// The client is taken out of the field in one step, so that when two threads call this at
+        /// once only one of them closes and disposes it, and Connect's null check and the sends'
+        /// null checks see it as gone. m_bClientConnected is reset alongside it.
         /// </summary>
         public void CloseClient()
         {
-            if (m_objTCPClient != null)
+            TCPClientEx objClient = System.Threading.Interlocked.Exchange(ref m_objTCPClient, null);
+            if (objClient != null)
             {
-                m_objTCPClient.Close();
-                m_objTCPClient.Dispose();
-                m_objTCPClient = null;
+                objClient.Close();
+                objClient.Dispose();
                 m_bClientConnected = false;
             }
         }

@@ -444,7 +444,7 @@ namespace EFTConnectV3
             // decoded here.
             cGetPacketResult objResult = SendMessage(szJsonData);
 
-            if (!objResult.m_bError)
+            if (objResult != null && !objResult.m_bError)
             {
                 SimpleJSONRead objJsonRead = new SimpleJSONRead(objResult.Data);
                 eventMsg.PaySessionArgs.TransactionComplete = objJsonRead.GetBool("TransactionComplete");

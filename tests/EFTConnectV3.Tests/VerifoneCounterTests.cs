@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Text;
 using System.Text.RegularExpressions;
+using System.Threading;
 using Xunit;
 
 namespace EFTConnectV3.Tests
@@ -190,6 +191,22 @@ namespace EFTConnectV3.Tests
                 Assert.NotNull(objTill.WaitFor(0, "{\"Message\":2,", "\"itemdata\":\"0\",\"ResponseMessage\":\"Enter the card's security code\"", "\"ValueType\":1,"));
                 Assert.Contains("\"lineText\":\"KEYED, CARD NOT PRESENT\"}", string.Join("\n", PrintLines(objTill)));
             }
+        }
+
+        [Fact]
+        public void TillHangingUpDuringASale_LeavesTheProgramRunning()
+        {
+            int iLogLength = File.Exists(ProgramFixture.LogFile) ? File.ReadAllText(ProgramFixture.LogFile).Length : 0;
+            using (Till objTill = NewTill())
+            {
+                using (Till.Connection objConnection = objTill.Connect())
+                {
+                    Assert.Equal("{\"status\":\"ProcessStarted\"}", objConnection.Request(Head + Sale + "\"MainMode\":0,\"TransactionAmount\":7.10}"));
+                }
+                Thread.Sleep(6000);
+                Assert.Equal("{\"connected\":\"True\"}", objTill.Request(Head + "\"messagetype\":\"status\"}"));
+            }
+            Assert.DoesNotContain("Unhandled Exception", File.ReadAllText(ProgramFixture.LogFile).Substring(iLogLength));
         }
 
         [Fact]
