@@ -9,6 +9,8 @@ namespace EFTConnectV3
 
 		public byte[] m_arrBytes;
 
+		private byte[] m_arrNextBytes;
+
 		private bool m_bPacketComplete;
 
 		public bool m_bConnected = true;
@@ -64,6 +66,9 @@ namespace EFTConnectV3
 			}
 			if (endIndex != -1)
 			{
+				// The bytes after the end marker start the next packet; Reset keeps them.
+				m_arrNextBytes = new byte[lastIndex - endIndex];
+				Array.Copy(m_arrBytes, endIndex + 1, m_arrNextBytes, 0, m_arrNextBytes.Length);
 				int count = endIndex - startIndex;
 				switch (eEncodingMethod)
 				{
@@ -85,7 +90,8 @@ namespace EFTConnectV3
 		public void Reset()
 		{
 			m_bPacketComplete = false;
-			m_arrBytes = null;
+			m_arrBytes = m_arrNextBytes;
+			m_arrNextBytes = null;
 			m_szData = string.Empty;
 		}
 

@@ -79,9 +79,8 @@ public class JSONDecoderEx
             // The count is per path text, so the second "items" occurrence gives count 2.
             cCount2.m_iCount++;
             // Duplicate path: the first stored match gets ".1" (count 2 minus 1) and the new one
-            // gets ".2". For example "items" and "items" become "items.1" and "items.2". From the
-            // third occurrence on, the new path no longer matches the renamed entries, so "items"
-            // is appended unsuffixed.
+            // gets ".2". For example "items" and "items" become "items.1" and "items.2", and a
+            // third "items" becomes "items.3".
             if (m_iObjects > 0)
             {
                 int num = m_arrObjectFields.Length - 1;
@@ -90,10 +89,14 @@ public class JSONDecoderEx
                     if ((m_arrObjectFields[i].ToLower() ?? "") == (szVal.ToLower() ?? ""))
                     {
                         m_arrObjectFields[i] = m_arrObjectFields[i] + "." + (cCount2.m_iCount - 1);
-                        szVal = szVal + "." + cCount2.m_iCount;
                         break;
                     }
                 }
+            }
+
+            if (cCount2.m_iCount > 1)
+            {
+                szVal = szVal + "." + cCount2.m_iCount;
             }
 
             if (m_iObjects == 0)
@@ -377,27 +380,31 @@ public class JSONDecoderEx
             return result;
         }
 
-        // Text shorter than the marker makes Substring throw.
-        if (text.Substring(0, "\\/Date(".Length) == "\\/Date(")
+        if (text.StartsWith("\\/Date(", StringComparison.Ordinal))
         {
             string text2 = text;
             text2 = text2.Replace("\\/Date(", string.Empty);
             text2 = text2.Replace(")\\/", string.Empty);
-            int num = text2.IndexOf("+");
+            // The offset is the last '+' or '-'; a '-' at the start belongs to the milliseconds.
+            int num = text2.LastIndexOfAny(new char[] { '+', '-' });
             long num2;
             int num3 = 0;
             int num4 = 0;
-            // For example "\/Date(86400000+0130)\/" gives 1970-01-02 01:30. The offset is added to
-            // the time, not subtracted.
+            // For example "\/Date(86400000+0130)\/" gives 1970-01-02 01:30 and "-0130" gives
+            // 1970-01-01 22:30: the offset is added to the time with its sign.
             result = new DateTime(1970, 1, 1);
-            if (num > -1)
+            if (num > 0)
             {
                 num2 = Conversions.ToLong(Strings.Mid(text2, 1, num));
-                // The offset is left-padded to four digits, so "+130" becomes "0130". A '-' offset
-                // is not split off and reaches ToLong with the rest of the text.
+                // The offset is left-padded to four digits, so "+130" becomes "0130".
                 string expression = Strings.Mid(text2, num + "+".Length + 1).PadLeft("0000".Length, '0');
                 num3 = Conversions.ToInteger(Strings.Mid(expression, 1, "00".Length));
                 num4 = Conversions.ToInteger(Strings.Mid(expression, "00".Length + 1, "00".Length));
+                if (text2[num] == '-')
+                {
+                    num3 = -num3;
+                    num4 = -num4;
+                }
             }
             else
             {
@@ -710,10 +717,15 @@ public class JSONDecoderEx
                     if (m_arrRecords != null)
                     {
                         i++;
+                        while (i < m_szJSONString.Length && Strings.Mid(m_szJSONString, i, 1) == " ")
+                        {
+                            i++;
+                        }
+
                         int num3 = i;
                         int num4 = -1;
                         int num5 = 0;
-                        // Skips leading delimiters such as an opening quote, then reads until the
+                        // Skips leading spaces and delimiters such as an opening quote, then reads until the
                         // next comma, quote or '}'. A string value therefore ends at its first
                         // comma, and nested objects or arrays are not understood.
                         while (i < m_szJSONString.Length)
@@ -956,9 +968,14 @@ public class JSONDecoderEx
 
                 num5 = num + 1;
                 num10++;
-                // This assumes no space after the colon. c3 is the first character of the value.
-                char c3 = m_szJSONString[num + text2.Length];
+                // Spaces after the colon are skipped. c3 is the first character of the value.
                 num2 = num + text2.Length;
+                while (m_szJSONString[num2] == ' ')
+                {
+                    num2++;
+                }
+
+                char c3 = m_szJSONString[num2];
                 switch (m_szJSONString[num2])
                 {
                     case '"':
@@ -990,11 +1007,11 @@ public class JSONDecoderEx
                 }
 
                 // Quoted values end at the first comma or '}' after the closing quote, and arrays
-                // end at the first ']'. A value that runs to the end of the text indexes past the
+                // end at the first ']', whatever quoted elements they hold. A value that runs to the end of the text indexes past the
                 // end and throws.
                 for (int l = num2; l <= m_szJSONString.Length; l++)
                 {
-                    if (m_szJSONString[l] == '"')
+                    if (m_szJSONString[l] == '"' && c3 != '[')
                     {
                         flag3 = true;
                     }

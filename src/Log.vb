@@ -290,10 +290,13 @@ Public Class Log
 
     Public Shared Sub InitLogFiles()
 
-        ' The table is filled only while it is empty, so repeated calls are cheap.
-        If m_arrLogFiles.Count = 0 Then
-            AddLogFile("EFTConnectV3", eLogType.eEFTConnectV3)
-        End If
+        ' The table is filled only while it is empty, so repeated calls are cheap. The lock keeps
+        ' two first calls at once from both adding.
+        SyncLock m_objLock
+            If m_arrLogFiles.Count = 0 Then
+                AddLogFile("EFTConnectV3", eLogType.eEFTConnectV3)
+            End If
+        End SyncLock
 
     End Sub
 

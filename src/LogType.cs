@@ -178,14 +178,18 @@ namespace EFTConnectV3
 
         /// <summary>
         /// This fills the table only when it is empty, so repeated calls from the constructor,
-        /// ClearOldLogFiles and GetLogFileName are harmless. The table is not guarded by m_objLock.
+        /// ClearOldLogFiles and GetLogFileName are harmless. It fills the table under m_objLock, so
+        /// two first calls at once can't both add.
         /// </summary>
         public static void InitLogFiles()
         {
-            if (m_arrLogFiles.Count == 0)
+            lock (m_objLock)
             {
-                AddLogFile("EFTConnectV3", eLogType.eEFTConnectV3);
-                AddLogFile("Psdk", eLogType.ePsdk);
+                if (m_arrLogFiles.Count == 0)
+                {
+                    AddLogFile("EFTConnectV3", eLogType.eEFTConnectV3);
+                    AddLogFile("Psdk", eLogType.ePsdk);
+                }
             }
         }
 

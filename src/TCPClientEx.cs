@@ -52,6 +52,7 @@ namespace EFTConnectV3
             {
                 m_iStartMarker = iStartMarker;
                 m_iEndMarker = iEndMarker;
+                Encoding = encodingMethod;
             }
             public string get_ReplyString(int iField)
             {
@@ -143,7 +144,8 @@ namespace EFTConnectV3
                         {
                             if (m_iEndMarkerPos == -1)
                             {
-                                for (int n = 0, loopTo1 = m_arrBytes.Length - 1; n <= loopTo1; n++)
+                                // The end marker counts only after the start marker.
+                                for (int n = m_iStartMarkerPos + 1, loopTo1 = m_arrBytes.Length - 1; n <= loopTo1; n++)
                                 {
                                     if (m_arrBytes[n] == m_iEndMarker)
                                     {
@@ -155,8 +157,8 @@ namespace EFTConnectV3
                         }
                         else
                         {
-                            // An end marker of 0 leaves the position at 0, which the completeness
-                            // check below never accepts.
+                            // An end marker of 0 leaves the position at 0; the packet is then
+                            // complete as soon as there is data.
                             m_iEndMarkerPos = 0;
                         }
                         // # see if we have the complete packet - DPTs have no start or end marker
@@ -181,11 +183,10 @@ namespace EFTConnectV3
                         {
                             // # no end marker - so as soon as we have some data.. we return it...
                             m_szData = Utilities.ConvertByteArrayToString(m_arrBytes);
+                            return true;
                         }
                     }
-                    // Reached when no end marker has been seen yet, and always when the end marker
-                    // is 0. In that case Data holds every byte so far but the packet never counts
-                    // as complete, so GetPacket keeps reading until timeout or disconnect.
+                    // Reached when no end marker has been seen yet, or no data is held.
                     return false;
                 }
             }
@@ -287,7 +288,7 @@ namespace EFTConnectV3
                         {
                             // Waits m_iConnectTimeoutSeconds * 1000 ms, which is 5000 ms by
                             // default. The callback signals whether or not the connect succeeded,
-                            // so m_bError false only means the attempt finished in time.
+                            // so a connect that finished in time is checked below.
                             objConnectResult.m_bError = (m_objWaitHandle.WaitOne(m_iConnectTimeoutSeconds * 1000, false) == false);
                         }
                         catch (Exception ex)
@@ -298,6 +299,11 @@ namespace EFTConnectV3
                         if ((objConnectResult.m_bError == false))
                         {
                             System.Threading.Thread.Sleep(20);
+                            if (m_objTCPClient.Client.Connected == false)
+                            {
+                                objConnectResult.m_bError = true;
+                                objConnectResult.m_szError = "Connection Failed";
+                            }
                         }
                         else
                         {
@@ -308,6 +314,12 @@ namespace EFTConnectV3
                         }
                     }
                 }
+            }
+            else
+            {
+                // A closed client has no socket, so nothing is attempted.
+                objConnectResult.m_bError = true;
+                objConnectResult.m_szError = "Client Closed";
             }
             if ((m_objWaitHandle != null))
             {
@@ -394,8 +406,7 @@ namespace EFTConnectV3
                 {
                     try
                     {
-                        var arrTemp = m_objTCPClient.Client.RemoteEndPoint.ToString().Split(':');
-                        szRet = arrTemp[0];
+                        szRet = ((IPEndPoint)m_objTCPClient.Client.RemoteEndPoint).Address.ToString();
                     }
                     catch (Exception ex)
                     {
@@ -416,8 +427,7 @@ namespace EFTConnectV3
                 {
                     try
                     {
-                        var arrTemp = m_objTCPClient.Client.RemoteEndPoint.ToString().Split(':');
-                        iRet = Utilities.StringToInt(arrTemp[1]);
+                        iRet = ((IPEndPoint)m_objTCPClient.Client.RemoteEndPoint).Port;
                     }
                     catch (Exception ex)
                     {
@@ -590,8 +600,7 @@ namespace EFTConnectV3
         public byte[] ConvertStringToByteArray(string stringToConvert)
         {
             System.Text.Encoding objEncoding;
-            // Every branch picks Encoding.Default, which is UTF-8 on .NET 8, so the Encoding
-            // setting does not change the bytes sent.
+            // eUTF8 sends UTF-8; the others send the platform's default code page.
             switch (Encoding)
             {
                 case TcpServerEx.eEncodingMethod.eASCii:
@@ -601,7 +610,7 @@ namespace EFTConnectV3
                     }
                 case TcpServerEx.eEncodingMethod.eUTF8:
                     {
-                        objEncoding = System.Text.Encoding.Default;
+                        objEncoding = System.Text.Encoding.UTF8;
                         break;
                     }
                 default:

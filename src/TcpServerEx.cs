@@ -46,12 +46,12 @@ namespace EFTConnectV3
 
             m_eEncodingMethod = encodingMethod;
 
-            if (m_Listener == null)
+            StopServer();
+
+            if (m_Listener == null || ((IPEndPoint)m_Listener.LocalEndpoint).Port != m_iPort)
             {
                 m_Listener = new TcpListener(IPAddress.Any, m_iPort);
             }
-
-            StopServer();
 
             int thread = System.Threading.Thread.CurrentThread.ManagedThreadId;
 
@@ -107,7 +107,7 @@ namespace EFTConnectV3
                     break;
 
                 case eEncodingMethod.eUTF8:
-                    enc = Encoding.Default;
+                    enc = Encoding.UTF8;
 
                     break;
 

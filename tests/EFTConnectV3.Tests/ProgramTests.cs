@@ -27,6 +27,8 @@ namespace EFTConnectV3.Tests
             using (Till objTill = new Till())
             {
                 Assert.Equal("{\"connected\":\"False\"}", objTill.Request("{\"EftType\":0,\"messagetype\":\"status\",\"ListenPortNo\":29001}"));
+                // A till that writes a space after each colon is read the same.
+                Assert.Equal("{\"connected\":\"False\"}", objTill.Request("{\"EftType\": 0, \"messagetype\": \"status\", \"ListenPortNo\": 29001}"));
             }
         }
 
