@@ -230,7 +230,7 @@ namespace EFTConnectV3
                     }
                     else
                     {
-                        transactionInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TRANSMODE_MAILORDER;
+                        transactionInfo.lTransactionMode = PRClientTransInfo.PRTRANSINFO_TRANSMODE.PRTRANSINFO_TRANSMODE_CUSTOMERPRESENT;
                     }
 
                     transactionInfo.strSaleAmount = iTransactionAmount.ToString();

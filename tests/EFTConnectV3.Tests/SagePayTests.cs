@@ -157,6 +157,16 @@ namespace EFTConnectV3.Tests
         }
 
         [Fact]
+        public void Direct_OnlyACustomerNotPresentSaleIsMailOrder()
+        {
+            using (Till objTill = new Till())
+            {
+                Assert.Contains("\nEMV\n", Start(objTill, Sale(16, "\"Password\":\"pw\",\"TransactionAmount\":1,"), "\"Message\":9999"));
+                Assert.Contains("\nEMV  MAIL ORDER\n", Start(objTill, Sale(16, "\"CustomerNotPresent\":true,\"Password\":\"pw\",\"TransactionAmount\":2,"), "\"Message\":9999", "\"SaleAmount\":200,"));
+            }
+        }
+
+        [Fact]
         public void Direct_WrongCredentialsFailWithTheReason()
         {
             using (Till objTill = new Till())
