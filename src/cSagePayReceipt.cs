@@ -15,19 +15,15 @@ namespace EFTConnectV3
         #region Public Methods
 
         /// <summary>
-        /// The worker thread is created only on the first call. A later call swaps the provider and
-        /// sets the running flag again, but a thread that has already exited after Close is never
-        /// restarted.
+        /// Each call starts a new worker thread, which reports the provider's receipts from the
+        /// first; the worker of an earlier call stops after its current sleep.
         /// </summary>
         public void Start(ReceiptProvider objReceiptProvider)
         {
             m_objReceiptProvider = objReceiptProvider;
             m_bRunning = true;
-            if (m_objThread == null)
-            {
-                m_objThread = new Thread(new ThreadStart(this.DoWork));
-                m_objThread.Start();
-            }
+            m_objThread = new Thread(new ThreadStart(this.DoWork));
+            m_objThread.Start();
         }
         #endregion Public Methods
 
@@ -49,7 +45,7 @@ namespace EFTConnectV3
             int nCount = 0;
             int nNewCount = 1;
 
-            while (m_bRunning)
+            while (m_bRunning && m_objThread == Thread.CurrentThread)
             {
                 // The count is re-read when the loop is entered. Receipts added between the two
                 // calls are included now rather than on the next poll.
