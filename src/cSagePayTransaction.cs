@@ -545,15 +545,18 @@ namespace EFTConnectV3
                             }
                         case NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.NONGUITRANSATION_AUTHORISECANCEL:
                             {
-                                objRet.m_bReturn = nonGuiTransaction.ConfirmTransaction(NonGuiTransactionHook.NONGUITRANSACTION_CONFIRMTYPE.NONGUITRANSATION_CANCEL, nonGuiTransaction.TransactionReference, objRet.m_objtransactionInfo.AuthorisationCode, ref objRet.m_objtransactionInfo);
+                                nonGuiTransaction.ConfirmTransaction(NonGuiTransactionHook.NONGUITRANSACTION_CONFIRMTYPE.NONGUITRANSATION_CANCEL, nonGuiTransaction.TransactionReference, objRet.m_objtransactionInfo.AuthorisationCode, ref objRet.m_objtransactionInfo);
+                                objRet.m_bReturn = false;
                                 break;
                             }
                         case NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.NONGUITRANSATION_AUTHORISEREFERRED:
                             {
+                                objRet.m_bReturn = false;
                                 break;
                             }
                         case NonGuiTransactionHook.NONGUITRANSACTION_RETURNCODE.NONGUITRANSATION_TIMEDOUT:
                             {
+                                objRet.m_bReturn = false;
                                 break;
                             }
                         default:
@@ -582,7 +585,7 @@ namespace EFTConnectV3
                         statusPoller = null;
                     }
 
-                    objRet.m_bReturn = nonGuiTransaction.ConfirmTransaction(NonGuiTransactionHook.NONGUITRANSACTION_CONFIRMTYPE.NONGUITRANSATION_CANCEL, nonGuiTransaction.TransactionReference, objRet.m_objtransactionInfo.AuthorisationCode, ref objRet.m_objtransactionInfo);
+                    nonGuiTransaction.ConfirmTransaction(NonGuiTransactionHook.NONGUITRANSACTION_CONFIRMTYPE.NONGUITRANSATION_CANCEL, nonGuiTransaction.TransactionReference, objRet.m_objtransactionInfo.AuthorisationCode, ref objRet.m_objtransactionInfo);
                     nonGuiTransaction.EndTransaction();
                 } // If we've got the answer for the transaction
             } // If we managed to start the transaction ok
