@@ -15,15 +15,19 @@ namespace EFTConnectV3
         #region Public Methods
 
         /// <summary>
-        /// Each call starts a new worker thread, which reports the provider's receipts from the
-        /// first; the worker of an earlier call stops after its current sleep.
+        /// The worker thread is created only on the first call. A later call swaps the provider,
+        /// whose receipts the worker then reports from the first, and sets the running flag again,
+        /// but a thread that has already exited after Close is never restarted.
         /// </summary>
         public void Start(ReceiptProvider objReceiptProvider)
         {
             m_objReceiptProvider = objReceiptProvider;
             m_bRunning = true;
-            m_objThread = new Thread(new ThreadStart(this.DoWork));
-            m_objThread.Start();
+            if (m_objThread == null)
+            {
+                m_objThread = new Thread(new ThreadStart(this.DoWork));
+                m_objThread.Start();
+            }
         }
         #endregion Public Methods
 
@@ -44,9 +48,18 @@ namespace EFTConnectV3
         {
             int nCount = 0;
             int nNewCount = 1;
+            ReceiptProvider objReceiptProvider = m_objReceiptProvider;
 
-            while (m_bRunning && m_objThread == Thread.CurrentThread)
+            while (m_bRunning)
             {
+                // A new provider's receipts are counted from the first.
+                if (objReceiptProvider != m_objReceiptProvider)
+                {
+                    objReceiptProvider = m_objReceiptProvider;
+                    nCount = 0;
+                    nNewCount = 1;
+                }
+
                 // The count is re-read when the loop is entered. Receipts added between the two
                 // calls are included now rather than on the next poll.
                 if (nCount < m_objReceiptProvider.GetReceiptCount())

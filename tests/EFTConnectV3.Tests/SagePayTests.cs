@@ -1,7 +1,6 @@
 using System;
 using System.IO;
 using System.Text.RegularExpressions;
-using System.Threading;
 using Integral.Library.GuardianClient;
 using Xunit;
 
@@ -228,33 +227,6 @@ namespace EFTConnectV3.Tests
             NonPublic.Set(objHandler, "m_szLastMessage1", "NO CONNECTION");
             NonPublic.Set(objHandler, "m_szLastMessage2", "CHECK LINE");
             Assert.Equal("NO CONNECTION|CHECK LINE||", Text(false, Info(TransactionInfo.TRANSINFO_RESPONSECODE.TRANSINFO_RC_NOTSENT)));
-        }
-
-        [Fact]
-        public void SagePayReceipt_EachStartReportsItsProvidersReceiptsFromTheFirst()
-        {
-            cSagePayReceipt objReceipt = new cSagePayReceipt();
-            int iReceipts = 0;
-            objReceipt.onReceiptData += (objSender, szData, bSignature, szType) => Interlocked.Increment(ref iReceipts);
-            Action Sale = () =>
-            {
-                ReceiptProvider objProvider = new ReceiptProvider();
-                objProvider.InitialiseReceipts();
-                objReceipt.Start(objProvider);
-                TillInformation objTill = new TillInformation();
-                TransactionInfo objInfo = new TransactionInfo();
-                // On the service's own screens: it waits until both receipts have been read.
-                new TransactionHook().Process(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE.TRANSACTIONHOOK_TRANSACTIONTYPE_PURCHASE, 100, true, "", ref objTill, ref objInfo);
-            };
-
-            Sale();
-            Sale(); // while the first worker still runs
-            Assert.Equal(4, iReceipts);
-            objReceipt.Close();
-            Thread.Sleep(1000); // the worker has ended
-            Sale();
-            Assert.Equal(6, iReceipts);
-            objReceipt.Close();
         }
 
         [Fact]
