@@ -894,10 +894,17 @@ namespace EFTConnectV3
             NeedLogon = true;
             Connected = false;
             m_eDevice_Mode = DeviceModes.NotSet;
-            if (CheckConnectionThread != null)
+            Thread objLoopThread = CheckConnectionThread;
+            if (objLoopThread != null)
             {
-                // Only the reference is dropped. The thread itself ends when it next sees Running
-                // false.
+                // The thread ends when it next sees Running false. It is waited for (unless this is
+                // that thread, ending its own session), so that a later InitInstance cannot set
+                // Running again under it and run a second loop beside it.
+                if (objLoopThread != Thread.CurrentThread)
+                {
+                    objLoopThread.Join();
+                }
+
                 CheckConnectionThread = null;
             }
         }
@@ -1523,8 +1530,8 @@ namespace EFTConnectV3
         }
 
         /// <summary>
-        /// Holds the SDK objects and outcome of the current payment. Reset disposes each held
-        /// object before a new session starts.
+        /// Holds the SDK objects and outcome of the current payment. Reset clears the last error
+        /// and disposes each held object before a new session starts.
         /// </summary>
         public class PaymentSession
         {
@@ -1542,6 +1549,8 @@ namespace EFTConnectV3
             public PaymentSessionArgs PaySessionArgs { get; set; }
             public void Reset()
             {
+                IsError = false;
+                ErrorMessage = "";
                 if (transaction != null)
                 {
                     transaction.Dispose();
@@ -1969,19 +1978,26 @@ namespace EFTConnectV3
 
             public void AddEvent(Listener.ProcessEventArgs e)
             {
-                m_arrEvents.Add(e);
+                lock (m_arrEvents)
+                {
+                    m_arrEvents.Add(e);
+                }
             }
 
             /// <summary>
-            /// Removes and returns the oldest event, or null when the list is empty.
+            /// Removes and returns the oldest event, or null when the list is empty. It runs on the
+            /// queue thread and AddEvent on the SDK listener's thread, so both lock the list.
             /// </summary>
             public Listener.ProcessEventArgs GetNewEvent()
             {
                 var result1 = default(Listener.ProcessEventArgs);
-                if (m_arrEvents.Count > 0)
+                lock (m_arrEvents)
                 {
-                    result1 = m_arrEvents[0];
-                    m_arrEvents.RemoveAt(0);
+                    if (m_arrEvents.Count > 0)
+                    {
+                        result1 = m_arrEvents[0];
+                        m_arrEvents.RemoveAt(0);
+                    }
                 }
 
                 return result1;
@@ -2087,8 +2103,10 @@ namespace EFTConnectV3
         private void CheckConnectionProc()
         {
             // Clears any table left over from an earlier run so that the first stage does not
-            // release a stale track.
+            // release a stale track, and starts again from the clerk PIN, whatever stage the
+            // earlier run was closed in.
             m_objCurrentTrack = null;
+            PatStage = PayAtTableStages.RequestClerkId;
             while (Running)
             {
                 // Initialize blocks for up to 20 seconds waiting for STATUS_INITIALIZED, so a

@@ -157,6 +157,70 @@ namespace EFTConnectV3.Tests
                 }
             }
         }
+        [Fact]
+        public void EndPayAtTable_WhileATableIsToBeConfirmed_TheNextStartAsksForTheClerkAgain()
+        {
+            using (Till objTill = new Till())
+            {
+                objTill.Answer = szMessage => IsEnquiry(szMessage, Stage.RequestClerkId, "2222") ? Reply("9") : TableTill(szMessage);
+                try
+                {
+                    Keys("1111", "0");
+                    Assert.Equal(RUNNING, objTill.Request(Request("startpayattable")));
+                    // The terminal asks to confirm table 12 when the till ends the loop.
+                    Assert.NotNull(objTill.WaitFor(15000, "\"Message\":9993", "\"itemdata\":\"2\"", "\"ResponseMessage\":\"7\""));
+                    Thread.Sleep(1000);
+                    EndLoop(objTill);
+                    Thread.Sleep(500);
+                    int iFrom = objTill.Messages.Count;
+                    Assert.Equal(RUNNING, objTill.Request(Request("startpayattable")));
+                    Keys("2222");
+                    Assert.NotNull(objTill.WaitFor(15000, iFrom, "\"Message\":9993", "\"itemdata\":\"2\""));
+                    Assert.Null(objTill.WaitFor(0, iFrom, "\"Message\":9993", "\"itemdata\":\"2\"", "\"ResponseMessage\":\"7\""));
+                }
+                finally
+                {
+                    EndLoop(objTill);
+                }
+            }
+        }
+
+        [Fact]
+        public void EndPayAtTable_WhileTheTillIsSlowToAnswer_TheNextStartRunsOneLoop()
+        {
+            using (Till objTill = new Till())
+            {
+                objTill.Answer = szMessage =>
+                {
+                    if (IsEnquiry(szMessage, Stage.RequestClerkId, "1111"))
+                    {
+                        Thread.Sleep(3000);
+                    }
+                    return IsEnquiry(szMessage, Stage.RequestClerkId, "2222") ? Reply("9") : TableTill(szMessage);
+                };
+                try
+                {
+                    Keys("1111");
+                    Assert.Equal(RUNNING, objTill.Request(Request("startpayattable")));
+                    Assert.NotNull(objTill.WaitFor(15000, "\"Message\":9993", "\"ResponseMessage\":\"1111\""));
+                    using (Till.Connection objConnection = objTill.Connect())
+                    {
+                        Assert.Equal("{\"connected\":\"True\"}", objConnection.Request(Request("endpayattable")));
+                        Assert.True(objConnection.WaitClosed());
+                    }
+                    int iFrom = objTill.Messages.Count;
+                    Assert.Equal(RUNNING, objTill.Request(Request("startpayattable")));
+                    Keys("2222");
+                    // Only the new loop, with clerk 9, goes on: the ended one never asks for clerk 7's tables.
+                    Assert.NotNull(objTill.WaitFor(15000, iFrom, "\"Message\":9993", "\"itemdata\":\"2\"", "\"ResponseMessage\":\"9\""));
+                    Assert.Null(objTill.WaitFor(4000, iFrom, "\"Message\":9993", "\"itemdata\":\"2\"", "\"ResponseMessage\":\"7\""));
+                }
+                finally
+                {
+                    EndLoop(objTill);
+                }
+            }
+        }
     }
 
     /// <summary>
