@@ -402,7 +402,7 @@ namespace EFTConnectV3
             szJsonData += Utilities.AddJSONField("ResponseMessage1", szAuthResult, true, true);
             szJsonData += Utilities.AddJSONField("returnValue", Conversions.ToString(bAuth), false, true);
 
-            if (eventMsg.PaySessionArgs != null)
+            if (eventMsg != null && eventMsg.PaySessionArgs != null)
             {
                 szJsonData += Utilities.AddJSONField("TrackType", ((int)eventMsg.PaySessionArgs.TrackType).ToString(), true, true);
                 szJsonData += Utilities.AddJSONField("TrackOffset", eventMsg.PaySessionArgs.TrackOFfset.ToString(), true, true);
@@ -418,7 +418,7 @@ namespace EFTConnectV3
                 szJsonData += Utilities.AddJSONField("IsCash", Conversions.ToString(eventMsg.PaySessionArgs.IsCash), false, true);
             }
 
-            if ((eventMsg.PayMentResult != null))
+            if (eventMsg != null && eventMsg.PayMentResult != null)
             {
                 szJsonData += Utilities.AddJSONField("MerchantId", eventMsg.PayMentResult.MerchantId, true, true);
                 szJsonData += Utilities.AddJSONField("TerminalId", eventMsg.PayMentResult.TerminalId, true, true);
@@ -444,7 +444,7 @@ namespace EFTConnectV3
             // decoded here.
             cGetPacketResult objResult = SendMessage(szJsonData);
 
-            if (objResult != null && !objResult.m_bError)
+            if (objResult != null && !objResult.m_bError && eventMsg != null && eventMsg.PaySessionArgs != null)
             {
                 SimpleJSONRead objJsonRead = new SimpleJSONRead(objResult.Data);
                 eventMsg.PaySessionArgs.TransactionComplete = objJsonRead.GetBool("TransactionComplete");
