@@ -315,7 +315,7 @@ Public Class cVerifonePdskTransaction
         szOutGoing &= Utilities.AddJSONField("Message", CStr(9999), False, True)
         szOutGoing &= Utilities.AddJSONField("ResponseMessage1", szResponseMessage, True, True)
         szOutGoing &= Utilities.AddJSONField("returnValue", CStr(blnSuccess), False, True)
-        If eventMsg.PaySessionArgs IsNot Nothing Then
+        If eventMsg IsNot Nothing AndAlso eventMsg.PaySessionArgs IsNot Nothing Then
             szOutGoing &= Utilities.AddJSONField("TrackType", CStr(eventMsg.PaySessionArgs.TrackType), True, True)
             szOutGoing &= Utilities.AddJSONField("TrackOffset", CStr(eventMsg.PaySessionArgs.TrackOFfset), True, True)
             szOutGoing &= Utilities.AddJSONField("TransPos", CStr(eventMsg.PaySessionArgs.TransPos), True, True)
@@ -324,7 +324,7 @@ Public Class cVerifonePdskTransaction
             szOutGoing &= Utilities.AddJSONField("TransPos", CStr(eventMsg.PaySessionArgs.TransPos), False, True)
             szOutGoing &= Utilities.AddJSONField("IsCash", CStr(eventMsg.PaySessionArgs.IsCash), False, True)
         End If
-        If eventMsg.PayMentResult IsNot Nothing Then
+        If eventMsg IsNot Nothing AndAlso eventMsg.PayMentResult IsNot Nothing Then
             szOutGoing &= Utilities.AddJSONField("MerchantId", eventMsg.PayMentResult.MerchantId, True, True)
             szOutGoing &= Utilities.AddJSONField("TerminalId", eventMsg.PayMentResult.TerminalId, True, True)
         End If
@@ -346,8 +346,9 @@ Public Class cVerifonePdskTransaction
         'Send Response to POS
         Dim objResponse As TCPClientEx.cGetPacketResult = SendMessage(szOutGoing)
         ' The POS reply is fed back into the session: TransactionComplete is set, and ReceiptText
-        ' is decoded from base64. If the send fails, both are left unchanged.
-        If objResponse.m_bError = False Then
+        ' is decoded from base64. If the send fails, or there is no client or no session
+        ' arguments to keep them, both are left unchanged.
+        If objResponse IsNot Nothing AndAlso objResponse.m_bError = False AndAlso eventMsg IsNot Nothing AndAlso eventMsg.PaySessionArgs IsNot Nothing Then
             Dim objResponseData As New SimpleJSONRead(objResponse.Data)
             eventMsg.PaySessionArgs.TransactionComplete = objResponseData.GetBool("TransactionComplete")
             eventMsg.PaySessionArgs.ReceiptText = Utilities.FromBase64String(objResponseData.Item("ReceiptText"))
@@ -589,14 +590,14 @@ Public Class cVerifonePdskTransaction
             ' The instance is closed before the client. The reply reports the connection state
             ' after both are closed, and the handlers are detached last.
             Case "endpayattable"
-                objVerifoneDevice.CloseInstance()
+                If objVerifoneDevice IsNot Nothing Then objVerifoneDevice.CloseInstance()
                 CloseClient()
                 szOutGoing &= "{"
                 szOutGoing &= Utilities.AddJSONField("connected", CStr(ClientConnected), True, False)
                 szOutGoing &= "}"
                 SendClientResponse(e, szOutGoing)
                 e.Disconnect = True
-                RemoveHandlers(objVerifoneDevice)
+                If objVerifoneDevice IsNot Nothing Then RemoveHandlers(objVerifoneDevice)
         End Select
     End Sub
 

@@ -139,8 +139,10 @@ Public Class PsdkInstance
     ''' </summary>
     Private Sub CheckConnectionProc()
         ' The table currently held. It carries amounts and choices across stages and is cleared
-        ' only when the table is released.
+        ' only when the table is released. Each run starts again from the clerk PIN, whatever
+        ' stage an earlier run was closed in.
         Dim objTrack As TrackData = Nothing
+        PatStage = PayAtTableStages.RequestClerkId
         While Running
             If Connected = False Then
                 Initialize()
@@ -419,6 +421,7 @@ Public Class PsdkInstance
                                                 Case GratuityOptions.ManualEntry
                                                     PatStage = PayAtTableStages.EnterGratuityValue
                                                 Case GratuityOptions.None
+                                                    objTrack.GratuityValue = 0
                                                     PatStage = PayAtTableStages.SelectPaymentType
                                             End Select
                                         Else
@@ -432,6 +435,20 @@ Public Class PsdkInstance
                                     End If
                                 Else
                                     PatStage = PayAtTableStages.SelectPaymentType
+                                End If
+                            Else
+                                PatStage = PayAtTableStages.RequestClerkId
+                            End If
+
+                        Case PayAtTableStages.EnterGratuityValue
+                            If objTrack IsNot Nothing Then
+                                ' A cancelled or timed-out entry goes back to the tip list.
+                                Dim userInput As UserInputEvent = RequestUserInput(InputType.AMOUNT, "Enter Gratuity", "", 100)
+                                If userInput IsNot Nothing AndAlso userInput.Status = 0 Then
+                                    objTrack.GratuityValue = GetDecimalValue(userInput.Values.NumericValue)
+                                    PatStage = PayAtTableStages.SelectPaymentType
+                                Else
+                                    PatStage = PayAtTableStages.PromptForGratuity
                                 End If
                             Else
                                 PatStage = PayAtTableStages.RequestClerkId
@@ -910,10 +927,12 @@ Public Class PsdkInstance
         Public Property PaySessionId As String = ""
         Public Property PaySessionArgs As PaymentSessionArgs
         ''' <summary>
-        ''' Disposes every SDK object held by the session so the next Create starts empty.
-        ''' StartPaymentSession calls it before each session.
+        ''' Clears the last error and disposes every SDK object held by the session so the next
+        ''' Create starts empty. StartPaymentSession calls it before each session.
         ''' </summary>
         Sub Reset()
+            Me.IsError = False
+            Me.ErrorMessage = ""
             If (Me.transaction IsNot Nothing) Then
                 Me.transaction.Dispose()
                 Me.transaction = Nothing
@@ -1053,15 +1072,21 @@ Public Class PsdkInstance
                 End If
             End While
         End Sub
+        ' AddEvent runs on the listener thread and GetNewEvent on the worker thread, so both lock
+        ' the list.
         Public Sub AddEvent(ByVal e As Listener.ProcessEventArgs)
-            m_arrEvents.Add(e)
+            SyncLock m_arrEvents
+                m_arrEvents.Add(e)
+            End SyncLock
         End Sub
         Public Function GetNewEvent() As Listener.ProcessEventArgs
             Dim results As Listener.ProcessEventArgs = Nothing
-            If m_arrEvents.Count > 0 Then
-                results = m_arrEvents(0)
-                m_arrEvents.RemoveAt(0)
-            End If
+            SyncLock m_arrEvents
+                If m_arrEvents.Count > 0 Then
+                    results = m_arrEvents(0)
+                    m_arrEvents.RemoveAt(0)
+                End If
+            End SyncLock
             Return results
         End Function
 
@@ -1340,13 +1365,13 @@ Public Class PsdkInstance
     Private CurrentPaymentSession As New PaymentSession
     Private m_objUserInputEventResponse As UserInputEventResponse
     ''' <summary>
-    ''' Only ThreadState.Running counts. While the loop sleeps or waits on the terminal, the thread
-    ''' reports WaitSleepJoin and this returns False.
+    ''' True while the pay-at-table loop thread is alive, whether it is running, sleeping or
+    ''' waiting on the terminal.
     ''' </summary>
     Public ReadOnly Property PATRunning As Boolean
         Get
             If (CheckConnectionThread IsNot Nothing) Then
-                If CheckConnectionThread.ThreadState = System.Threading.ThreadState.Running Then
+                If CheckConnectionThread.IsAlive Then
                     Return True
                 Else
                     Return False
