@@ -725,9 +725,9 @@ public class JSONDecoderEx
                         int num3 = i;
                         int num4 = -1;
                         int num5 = 0;
-                        // Skips leading spaces and delimiters such as an opening quote, then reads until the
-                        // next comma, quote or '}'. A string value therefore ends at its first
-                        // comma, and nested objects or arrays are not understood.
+                        // Skips leading spaces and delimiters such as an opening quote, then
+                        // reads until the next comma, quote or '}'. A string value therefore ends
+                        // at its first comma, and nested objects or arrays are not understood.
                         while (i < m_szJSONString.Length)
                         {
                             c = Conversions.ToChar(Strings.Mid(m_szJSONString, i, 1));
@@ -1007,8 +1007,8 @@ public class JSONDecoderEx
                 }
 
                 // Quoted values end at the first comma or '}' after the closing quote, and arrays
-                // end at the first ']', whatever quoted elements they hold. A value that runs to the end of the text indexes past the
-                // end and throws.
+                // end at the first ']', whatever quoted elements they hold. A value that runs to
+                // the end of the text indexes past the end and throws.
                 for (int l = num2; l <= m_szJSONString.Length; l++)
                 {
                     if (m_szJSONString[l] == '"' && c3 != '[')

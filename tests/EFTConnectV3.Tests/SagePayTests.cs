@@ -147,6 +147,8 @@ namespace EFTConnectV3.Tests
                 Assert.Contains("\"SaleAmount\":1250,", szSale);
                 Assert.Contains("\"MerchantNo\":\"M100\"", szSale);
                 Assert.Contains("\nSALE\nAMOUNT GBP 12.50\n", szSale);
+                // A customer-present sale is not mail order.
+                Assert.Contains("\nEMV\n", szSale);
                 Assert.Contains("\"ResponseCode\":\"0\",\"ResponseMessage1\":\"AUTHORISED\"", szSale);
                 Assert.Contains("\"returnValue\":True", szSale);
 
@@ -157,11 +159,10 @@ namespace EFTConnectV3.Tests
         }
 
         [Fact]
-        public void Direct_OnlyACustomerNotPresentSaleIsMailOrder()
+        public void Direct_CustomerNotPresentSaleIsMailOrder()
         {
             using (Till objTill = new Till())
             {
-                Assert.Contains("\nEMV\n", Start(objTill, Sale(16, "\"Password\":\"pw\",\"TransactionAmount\":1,"), "\"Message\":9999"));
                 Assert.Contains("\nEMV  MAIL ORDER\n", Start(objTill, Sale(16, "\"CustomerNotPresent\":true,\"Password\":\"pw\",\"TransactionAmount\":2,"), "\"Message\":9999", "\"SaleAmount\":200,"));
             }
         }
