@@ -23,7 +23,7 @@ public class Regestry
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -35,7 +35,7 @@ public class Regestry
             {
                 array = registryKey.GetSubKeyNames();
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
                 array = null;
             }
@@ -66,7 +66,7 @@ public class Regestry
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -77,7 +77,7 @@ public class Regestry
             {
                 text = Conversions.ToString(registryKey.GetValue(szVal));
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
@@ -102,7 +102,7 @@ public class Regestry
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey, true);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -113,7 +113,7 @@ public class Regestry
             {
                 registryKey.SetValue(szKeyName, iVal, RegistryValueKind.DWord);
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
@@ -128,7 +128,7 @@ public class Regestry
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey, true);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -139,7 +139,7 @@ public class Regestry
             {
                 registryKey.SetValue(szKeyName, szVal, RegistryValueKind.String);
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
@@ -159,7 +159,7 @@ public class Regestry
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -170,7 +170,7 @@ public class Regestry
             {
                 result = Conversions.ToInteger(registryKey.GetValue(szVal));
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
