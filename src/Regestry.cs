@@ -18,7 +18,7 @@ public class Regestry
     public ArrayList GetLocalMachineKeys(string szKey)
     {
         RegistryKey registryKey = null;
-        ArrayList arrayList = new ArrayList();
+        ArrayList arrKeys = new ArrayList();
         try
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
@@ -30,29 +30,29 @@ public class Regestry
 
         if (registryKey != null)
         {
-            string[] array = null;
+            string[] arrSubKeys = null;
             try
             {
-                array = registryKey.GetSubKeyNames();
+                arrSubKeys = registryKey.GetSubKeyNames();
             }
             catch (Exception)
             {
-                array = null;
+                arrSubKeys = null;
             }
 
-            if (array != null)
+            if (arrSubKeys != null)
             {
-                string[] array2 = array;
-                foreach (string value in array2)
+                string[] arrSubKeys2 = arrSubKeys;
+                foreach (string szSubKey in arrSubKeys2)
                 {
-                    arrayList.Add(value);
+                    arrKeys.Add(szSubKey);
                 }
             }
 
             registryKey.Close();
         }
 
-        return arrayList;
+        return arrKeys;
     }
 
     /// <summary>
@@ -61,7 +61,7 @@ public class Regestry
     public string GetLocalMachineStringVal(string szKey, string szVal)
     {
         RegistryKey registryKey = null;
-        string text = string.Empty;
+        string szValue = string.Empty;
         try
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
@@ -75,7 +75,7 @@ public class Regestry
         {
             try
             {
-                text = Conversions.ToString(registryKey.GetValue(szVal));
+                szValue = Conversions.ToString(registryKey.GetValue(szVal));
             }
             catch (Exception)
             {
@@ -84,9 +84,9 @@ public class Regestry
             registryKey.Close();
         }
 
-        if (!(text == null))
+        if (!(szValue == null))
         {
-            return text;
+            return szValue;
         }
 
         return string.Empty;
@@ -154,7 +154,7 @@ public class Regestry
     public int GetLocalMachineIntVal(string szKey, string szVal)
     {
         RegistryKey registryKey = null;
-        int result = -1;
+        int iResult = -1;
         try
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
@@ -168,7 +168,7 @@ public class Regestry
         {
             try
             {
-                result = Conversions.ToInteger(registryKey.GetValue(szVal));
+                iResult = Conversions.ToInteger(registryKey.GetValue(szVal));
             }
             catch (Exception)
             {
@@ -177,6 +177,6 @@ public class Regestry
             registryKey.Close();
         }
 
-        return result;
+        return iResult;
     }
 }
