@@ -42,8 +42,7 @@ public class Regestry
 
             if (arrSubKeys != null)
             {
-                string[] arrSubKeys2 = arrSubKeys;
-                foreach (string szSubKey in arrSubKeys2)
+                foreach (string szSubKey in arrSubKeys)
                 {
                     arrKeys.Add(szSubKey);
                 }
@@ -84,7 +83,7 @@ public class Regestry
             registryKey.Close();
         }
 
-        if (!(szValue == null))
+        if (szValue != null)
         {
             return szValue;
         }
