@@ -185,7 +185,7 @@ namespace EFTConnectV3
 			NotifyIcon1.Icon = EFTConnectV3.My.Resources.Resources.Icon1;
 			NotifyIcon1.Visible = true;
 			MenuStrip menuStrip = new MenuStrip();
-			((Control)(object)menuStrip).ContextMenuStrip = ContextMenuStrip1;
+			menuStrip.ContextMenuStrip = ContextMenuStrip1;
 			base.MainMenuStrip = menuStrip;
 			// The form starts hidden and lives in the tray; Form1_Load hides it again.
 			Hide();
@@ -219,7 +219,7 @@ namespace EFTConnectV3
 			}
 			try
 			{
-				((Component)NotifyIcon1).Dispose();
+				NotifyIcon1.Dispose();
 			}
 			catch (Exception)
 			{
@@ -253,7 +253,7 @@ namespace EFTConnectV3
 				}
 				return;
 			}
-			((ToolStripItem)ShowToolStripMenuItem).Text = "Hide";
+			ShowToolStripMenuItem.Text = "Hide";
 			Show();
 			BringToFront();
 			base.WindowState = FormWindowState.Maximized;
@@ -365,7 +365,7 @@ namespace EFTConnectV3
 					catch (Exception)
 					{
 					}
-					if (((Control)objList).Name == "lstServerLog" && listViewItem.SubItems != null && listViewItem.SubItems.Count >= 1)
+					if (objList.Name == "lstServerLog" && listViewItem.SubItems != null && listViewItem.SubItems.Count >= 1)
 					{
 						// SubItems[0] is the item's own text, so index 2 is the Data column.
 						LogType.Log(m_szAppPath, LogType.eLogType.eEFTConnectV3, listViewItem.SubItems[2].Text);
@@ -478,7 +478,7 @@ namespace EFTConnectV3
 
 		private void HideForm()
 		{
-			((ToolStripItem)ShowToolStripMenuItem).Text = "Show";
+			ShowToolStripMenuItem.Text = "Show";
 			base.TopMost = false;
 			SendToBack();
 			Hide();
