@@ -42,8 +42,6 @@ namespace EFTConnectV3
 					m_objItem.Text = szText;
 					return;
 				}
-				ListViewItem.ListViewSubItem listViewSubItem = new ListViewItem.ListViewSubItem();
-				listViewSubItem.Text = szText;
 				m_objItem.SubItems.Add(szText);
 			}
 		}
