@@ -265,7 +265,7 @@ namespace EFTConnectV3
 			Utilities.CreateFolder(m_szAppPath + "LogFiles");
 			LogType.ClearOldLogFiles(m_szAppPath);
 			AddListBoxItem(lstServerLog, new ListItemObject("Welcome To EFTConnect " + Utilities.FileVersionString(Assembly.GetExecutingAssembly())));
-			if (m_objServer.StartServer(29000, m_szAppPath, 4, 2, TcpServerEx.eEncodingMethod.eUTF8))
+			if (m_objServer.StartServer(29000, m_szAppPath, EOT, STX, TcpServerEx.eEncodingMethod.eUTF8))
 			{
 				AddListBoxItem(lstServerLog, new ListItemObject("Server Started On Port: " + Conversions.ToString(m_objServer.PortNo)));
 			}
