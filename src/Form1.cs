@@ -375,70 +375,70 @@ namespace EFTConnectV3
 		private void m_objServer_OnPacketsRecieved(object sender, TcpServerEx.TCPServerEventArgs e)
 		{
 			AddListBoxItem(lstServerLog, new ListItemObject("Client Data: " + e.Message));
-			cTransactionBase cTransactionBase = null;
+			cTransactionBase objTransaction = null;
 			// Only the first packet of a session picks the handler from "EftType". Later packets
 			// reuse that handler whatever they contain.
 			if (m_arrTransactions.ContainsKey(e.SessionKey))
 			{
-				cTransactionBase = (cTransactionBase)m_arrTransactions[e.SessionKey];
+				objTransaction = (cTransactionBase)m_arrTransactions[e.SessionKey];
 			}
 			else
 			{
-				SimpleJSONRead simpleJSONRead = new SimpleJSONRead(e.Message);
-				cTransactionBase.eEFTSystem num = (cTransactionBase.eEFTSystem)simpleJSONRead.GetInteger("EftType");
+				SimpleJSONRead objParse = new SimpleJSONRead(e.Message);
+				cTransactionBase.eEFTSystem eEftType = (cTransactionBase.eEFTSystem)objParse.GetInteger("EftType");
 				try
 				{
-					switch (num)
+					switch (eEftType)
 					{
 					case cTransactionBase.eEFTSystem.eSagePay:
-						cTransactionBase = new cSagePayTransaction(this);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cSagePayTransaction(this);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					case cTransactionBase.eEFTSystem.eSagePayDirect:
-						cTransactionBase = new cSagePayTransaction(this);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cSagePayTransaction(this);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					case cTransactionBase.eEFTSystem.eVerifonePsdk:
-						cTransactionBase = new cVerifonePsdkTransaction(this, e.SessionKey);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cVerifonePsdkTransaction(this, e.SessionKey);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					case cTransactionBase.eEFTSystem.ePAX:
-						cTransactionBase = new cPAXTransaction(this);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cPAXTransaction(this);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					default:
 						// Unknown EFT types fall back to the base transaction.
-						cTransactionBase = new cTransactionBase();
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cTransactionBase();
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					}
-					if (cTransactionBase != null)
+					if (objTransaction != null)
 					{
-						m_arrTransactions.Add(e.SessionKey, cTransactionBase);
+						m_arrTransactions.Add(e.SessionKey, objTransaction);
 					}
 				}
 				catch (Exception ex)
 				{
 					Exception ex2 = ex;
 					AddListBoxItem(lstServerLog, new ListItemObject("Exception: " + ex2.Message));
-					cTransactionBase = new cTransactionBase();
-					cTransactionBase.m_szAppPath = m_szAppPath;
-					cTransactionBase.SendException(ref e, m_objServer, ex2);
+					objTransaction = new cTransactionBase();
+					objTransaction.m_szAppPath = m_szAppPath;
+					objTransaction.SendException(ref e, m_objServer, ex2);
 				}
 			}
-			if (cTransactionBase != null)
+			if (objTransaction != null)
 			{
 				try
 				{
-					cTransactionBase.ProcessPosRequest(ref e, m_objServer);
+					objTransaction.ProcessPosRequest(ref e, m_objServer);
 				}
 				catch (Exception ex3)
 				{
 					Exception ex4 = ex3;
 					AddListBoxItem(lstServerLog, new ListItemObject("Exception From ProcessPosRequest: " + ex4.Message));
-					cTransactionBase = new cTransactionBase();
-					cTransactionBase.m_szAppPath = m_szAppPath;
-					cTransactionBase.SendException(ref e, m_objServer, ex4);
+					objTransaction = new cTransactionBase();
+					objTransaction.m_szAppPath = m_szAppPath;
+					objTransaction.SendException(ref e, m_objServer, ex4);
 				}
 			}
 		}
