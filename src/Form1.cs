@@ -419,11 +419,10 @@ namespace EFTConnectV3
 				}
 				catch (Exception ex)
 				{
-					Exception ex2 = ex;
-					AddListBoxItem(lstServerLog, new ListItemObject("Exception: " + ex2.Message));
+					AddListBoxItem(lstServerLog, new ListItemObject("Exception: " + ex.Message));
 					objTransaction = new cTransactionBase();
 					objTransaction.m_szAppPath = m_szAppPath;
-					objTransaction.SendException(ref e, m_objServer, ex2);
+					objTransaction.SendException(ref e, m_objServer, ex);
 				}
 			}
 			if (objTransaction != null)
@@ -432,13 +431,12 @@ namespace EFTConnectV3
 				{
 					objTransaction.ProcessPosRequest(ref e, m_objServer);
 				}
-				catch (Exception ex3)
+				catch (Exception ex)
 				{
-					Exception ex4 = ex3;
-					AddListBoxItem(lstServerLog, new ListItemObject("Exception From ProcessPosRequest: " + ex4.Message));
+					AddListBoxItem(lstServerLog, new ListItemObject("Exception From ProcessPosRequest: " + ex.Message));
 					objTransaction = new cTransactionBase();
 					objTransaction.m_szAppPath = m_szAppPath;
-					objTransaction.SendException(ref e, m_objServer, ex4);
+					objTransaction.SendException(ref e, m_objServer, ex);
 				}
 			}
 		}
