@@ -257,12 +257,12 @@ namespace EFTConnectV3
         {
             TCPClientEx.cGetPacketResult objGetPacketResult = null;
             string szJSON;
-            eInstructionType iMsgType = eInstructionType.ReceiptData;
+            eInstructionType eMsgType = eInstructionType.ReceiptData;
 
             szJSON = string.Empty;
 
             szJSON += "{";
-            szJSON += Utilities.AddJSONField("Message", ((int)iMsgType).ToString(), false, true);
+            szJSON += Utilities.AddJSONField("Message", ((int)eMsgType).ToString(), false, true);
             szJSON += Utilities.AddJSONField("PromptForType", Conversions.ToString(bPromptForType), false, true);
             szJSON += Utilities.AddJSONField("type", szType, true, true);
             szJSON += Utilities.AddJSONField("TerminalIp", szTerminalIp, true, true);
@@ -326,7 +326,7 @@ namespace EFTConnectV3
         {
             TCPClientEx.cGetPacketResult objGetPacketResult = null;
             string szJSON;
-            eInstructionType iMsgType = eInstructionType.PrintData;
+            eInstructionType eMsgType = eInstructionType.PrintData;
             string szPrintData = "";
 
             
@@ -347,7 +347,7 @@ namespace EFTConnectV3
             szJSON = string.Empty;
 
             szJSON += "{";
-            szJSON += Utilities.AddJSONField("Message", ((int)iMsgType).ToString(), false, true);
+            szJSON += Utilities.AddJSONField("Message", ((int)eMsgType).ToString(), false, true);
             szJSON += Utilities.AddJSONField("PromptForType", Conversions.ToString(bPromptForType), false, true);
             szJSON += Utilities.AddJSONField("type", szType, true, true);
             szJSON += Utilities.AddJSONField("TerminalIp", szTerminalIp, true, true);
@@ -386,9 +386,9 @@ namespace EFTConnectV3
 
                 // Connect To It
 
-                TCPClientEx.ConnectResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
+                TCPClientEx.ConnectResult objConnectResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
 
-                if (!objGetPacketResult.m_bError)
+                if (!objConnectResult.m_bError)
                 {
                     // Connected is read back even on a non-error result, because a connect with no
                     // error does not by itself guarantee a live socket.
@@ -413,9 +413,9 @@ namespace EFTConnectV3
 
                 // Connect To It
 
-                TCPClientEx.ConnectResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
+                TCPClientEx.ConnectResult objConnectResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
 
-                if (!objGetPacketResult.m_bError)
+                if (!objConnectResult.m_bError)
                 {
                     m_bClientConnected = m_objTCPClient.Connected;
                 }
