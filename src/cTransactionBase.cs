@@ -32,7 +32,7 @@ namespace EFTConnectV3
             ReceiptData = 9997,
             ReportResult = 9998,
             /// <summary>
-            /// Also used, as the literal 9999, for error replies in RespondError.
+            /// Also used for error replies in RespondError.
             /// </summary>
             TransactionResult = 9999      // Not Used But in for Continuity
         }
@@ -538,9 +538,7 @@ namespace EFTConnectV3
 
             json += "{";
 
-            // 9999 is the TransactionResult instruction code. It is written as a bare number here
-            // and not through the enum, so renumbering eInstructionType will not change it.
-            json += Utilities.AddJSONField("Message", 9999.ToString(), false, true);  // Error
+            json += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), false, true);  // Error
             json += Utilities.AddJSONField("ResponseMessage1", ResponseMessage1, true, true);
             json += Utilities.AddJSONField("TerminalIp", szTerminalIp, true, true);
             json += Utilities.AddJSONField("EftNo", iEftNo.ToString(), false, true);
