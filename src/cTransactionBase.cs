@@ -1,7 +1,6 @@
 using System;
 using Microsoft.VisualBasic.CompilerServices;
 using System.Collections.Generic;
-using static EFTConnectV3.cTransactionBase;
 
 namespace EFTConnectV3
 {
