@@ -482,9 +482,7 @@ namespace EFTConnectV3
 
             Connect(ref e, objParse.get_GetInteger("ListenPortNo"));
 
-            // The ?? "" only covers a null from ToLower, which never returns null. A null
-            // messagetype would already throw at ToLower.
-            switch (szProcessType.ToLower() ?? "")
+            switch (szProcessType.ToLower())
             {
 
                 case "status":
