@@ -1,8 +1,6 @@
 using System;
 using VerifoneSdk;
 using System.Threading;
-using System.Windows.Markup;
-using static EFTConnectV3.Listener.ProcessEventArgs;
 
 namespace EFTConnectV3
 {
