@@ -42,8 +42,6 @@ namespace EFTConnectV3
 					m_objItem.Text = szText;
 					return;
 				}
-				ListViewItem.ListViewSubItem listViewSubItem = new ListViewItem.ListViewSubItem();
-				listViewSubItem.Text = szText;
 				m_objItem.SubItems.Add(szText);
 			}
 		}
@@ -185,7 +183,7 @@ namespace EFTConnectV3
 			NotifyIcon1.Icon = EFTConnectV3.My.Resources.Resources.Icon1;
 			NotifyIcon1.Visible = true;
 			MenuStrip menuStrip = new MenuStrip();
-			((Control)(object)menuStrip).ContextMenuStrip = ContextMenuStrip1;
+			menuStrip.ContextMenuStrip = ContextMenuStrip1;
 			base.MainMenuStrip = menuStrip;
 			// The form starts hidden and lives in the tray; Form1_Load hides it again.
 			Hide();
@@ -219,7 +217,7 @@ namespace EFTConnectV3
 			}
 			try
 			{
-				((Component)NotifyIcon1).Dispose();
+				NotifyIcon1.Dispose();
 			}
 			catch (Exception)
 			{
@@ -253,7 +251,7 @@ namespace EFTConnectV3
 				}
 				return;
 			}
-			((ToolStripItem)ShowToolStripMenuItem).Text = "Hide";
+			ShowToolStripMenuItem.Text = "Hide";
 			Show();
 			BringToFront();
 			base.WindowState = FormWindowState.Maximized;
@@ -267,7 +265,7 @@ namespace EFTConnectV3
 			Utilities.CreateFolder(m_szAppPath + "LogFiles");
 			LogType.ClearOldLogFiles(m_szAppPath);
 			AddListBoxItem(lstServerLog, new ListItemObject("Welcome To EFTConnect " + Utilities.FileVersionString(Assembly.GetExecutingAssembly())));
-			if (m_objServer.StartServer(29000, m_szAppPath, 4, 2, TcpServerEx.eEncodingMethod.eUTF8))
+			if (m_objServer.StartServer(29000, m_szAppPath, EOT, STX, TcpServerEx.eEncodingMethod.eUTF8))
 			{
 				AddListBoxItem(lstServerLog, new ListItemObject("Server Started On Port: " + Conversions.ToString(m_objServer.PortNo)));
 			}
@@ -365,7 +363,7 @@ namespace EFTConnectV3
 					catch (Exception)
 					{
 					}
-					if (((Control)objList).Name == "lstServerLog" && listViewItem.SubItems != null && listViewItem.SubItems.Count >= 1)
+					if (objList.Name == "lstServerLog" && listViewItem.SubItems != null && listViewItem.SubItems.Count >= 1)
 					{
 						// SubItems[0] is the item's own text, so index 2 is the Data column.
 						LogType.Log(m_szAppPath, LogType.eLogType.eEFTConnectV3, listViewItem.SubItems[2].Text);
@@ -377,70 +375,68 @@ namespace EFTConnectV3
 		private void m_objServer_OnPacketsRecieved(object sender, TcpServerEx.TCPServerEventArgs e)
 		{
 			AddListBoxItem(lstServerLog, new ListItemObject("Client Data: " + e.Message));
-			cTransactionBase cTransactionBase = null;
+			cTransactionBase objTransaction = null;
 			// Only the first packet of a session picks the handler from "EftType". Later packets
 			// reuse that handler whatever they contain.
 			if (m_arrTransactions.ContainsKey(e.SessionKey))
 			{
-				cTransactionBase = (cTransactionBase)m_arrTransactions[e.SessionKey];
+				objTransaction = (cTransactionBase)m_arrTransactions[e.SessionKey];
 			}
 			else
 			{
-				SimpleJSONRead simpleJSONRead = new SimpleJSONRead(e.Message);
-				cTransactionBase.eEFTSystem num = (cTransactionBase.eEFTSystem)simpleJSONRead.GetInteger("EftType");
+				SimpleJSONRead objParse = new SimpleJSONRead(e.Message);
+				cTransactionBase.eEFTSystem eEftType = (cTransactionBase.eEFTSystem)objParse.GetInteger("EftType");
 				try
 				{
-					switch (num)
+					switch (eEftType)
 					{
 					case cTransactionBase.eEFTSystem.eSagePay:
-						cTransactionBase = new cSagePayTransaction(this);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cSagePayTransaction(this);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					case cTransactionBase.eEFTSystem.eSagePayDirect:
-						cTransactionBase = new cSagePayTransaction(this);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cSagePayTransaction(this);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					case cTransactionBase.eEFTSystem.eVerifonePsdk:
-						cTransactionBase = new cVerifonePsdkTransaction(this, e.SessionKey);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cVerifonePsdkTransaction(this, e.SessionKey);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					case cTransactionBase.eEFTSystem.ePAX:
-						cTransactionBase = new cPAXTransaction(this);
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cPAXTransaction(this);
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					default:
 						// Unknown EFT types fall back to the base transaction.
-						cTransactionBase = new cTransactionBase();
-						cTransactionBase.m_szAppPath = m_szAppPath;
+						objTransaction = new cTransactionBase();
+						objTransaction.m_szAppPath = m_szAppPath;
 						break;
 					}
-					if (cTransactionBase != null)
+					if (objTransaction != null)
 					{
-						m_arrTransactions.Add(e.SessionKey, cTransactionBase);
+						m_arrTransactions.Add(e.SessionKey, objTransaction);
 					}
 				}
 				catch (Exception ex)
 				{
-					Exception ex2 = ex;
-					AddListBoxItem(lstServerLog, new ListItemObject("Exception: " + ex2.Message));
-					cTransactionBase = new cTransactionBase();
-					cTransactionBase.m_szAppPath = m_szAppPath;
-					cTransactionBase.SendException(ref e, m_objServer, ex2);
+					AddListBoxItem(lstServerLog, new ListItemObject("Exception: " + ex.Message));
+					objTransaction = new cTransactionBase();
+					objTransaction.m_szAppPath = m_szAppPath;
+					objTransaction.SendException(ref e, m_objServer, ex);
 				}
 			}
-			if (cTransactionBase != null)
+			if (objTransaction != null)
 			{
 				try
 				{
-					cTransactionBase.ProcessPosRequest(ref e, m_objServer);
+					objTransaction.ProcessPosRequest(ref e, m_objServer);
 				}
-				catch (Exception ex3)
+				catch (Exception ex)
 				{
-					Exception ex4 = ex3;
-					AddListBoxItem(lstServerLog, new ListItemObject("Exception From ProcessPosRequest: " + ex4.Message));
-					cTransactionBase = new cTransactionBase();
-					cTransactionBase.m_szAppPath = m_szAppPath;
-					cTransactionBase.SendException(ref e, m_objServer, ex4);
+					AddListBoxItem(lstServerLog, new ListItemObject("Exception From ProcessPosRequest: " + ex.Message));
+					objTransaction = new cTransactionBase();
+					objTransaction.m_szAppPath = m_szAppPath;
+					objTransaction.SendException(ref e, m_objServer, ex);
 				}
 			}
 		}
@@ -478,7 +474,7 @@ namespace EFTConnectV3
 
 		private void HideForm()
 		{
-			((ToolStripItem)ShowToolStripMenuItem).Text = "Show";
+			ShowToolStripMenuItem.Text = "Show";
 			base.TopMost = false;
 			SendToBack();
 			Hide();

@@ -18,41 +18,40 @@ public class Regestry
     public ArrayList GetLocalMachineKeys(string szKey)
     {
         RegistryKey registryKey = null;
-        ArrayList arrayList = new ArrayList();
+        ArrayList arrKeys = new ArrayList();
         try
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
 
         if (registryKey != null)
         {
-            string[] array = null;
+            string[] arrSubKeys = null;
             try
             {
-                array = registryKey.GetSubKeyNames();
+                arrSubKeys = registryKey.GetSubKeyNames();
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
-                array = null;
+                arrSubKeys = null;
             }
 
-            if (array != null)
+            if (arrSubKeys != null)
             {
-                string[] array2 = array;
-                foreach (string value in array2)
+                foreach (string szSubKey in arrSubKeys)
                 {
-                    arrayList.Add(value);
+                    arrKeys.Add(szSubKey);
                 }
             }
 
             registryKey.Close();
         }
 
-        return arrayList;
+        return arrKeys;
     }
 
     /// <summary>
@@ -61,12 +60,12 @@ public class Regestry
     public string GetLocalMachineStringVal(string szKey, string szVal)
     {
         RegistryKey registryKey = null;
-        string text = string.Empty;
+        string szValue = string.Empty;
         try
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -75,18 +74,18 @@ public class Regestry
         {
             try
             {
-                text = Conversions.ToString(registryKey.GetValue(szVal));
+                szValue = Conversions.ToString(registryKey.GetValue(szVal));
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
             registryKey.Close();
         }
 
-        if (!(text == null))
+        if (szValue != null)
         {
-            return text;
+            return szValue;
         }
 
         return string.Empty;
@@ -102,7 +101,7 @@ public class Regestry
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey, true);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -113,7 +112,7 @@ public class Regestry
             {
                 registryKey.SetValue(szKeyName, iVal, RegistryValueKind.DWord);
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
@@ -128,7 +127,7 @@ public class Regestry
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey, true);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -139,7 +138,7 @@ public class Regestry
             {
                 registryKey.SetValue(szKeyName, szVal, RegistryValueKind.String);
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
@@ -154,12 +153,12 @@ public class Regestry
     public int GetLocalMachineIntVal(string szKey, string szVal)
     {
         RegistryKey registryKey = null;
-        int result = -1;
+        int iResult = -1;
         try
         {
             registryKey = Registry.LocalMachine.OpenSubKey(szKey);
         }
-        catch (Exception projectError)
+        catch (Exception)
         {
             registryKey = null;
         }
@@ -168,15 +167,15 @@ public class Regestry
         {
             try
             {
-                result = Conversions.ToInteger(registryKey.GetValue(szVal));
+                iResult = Conversions.ToInteger(registryKey.GetValue(szVal));
             }
-            catch (Exception projectError2)
+            catch (Exception)
             {
             }
 
             registryKey.Close();
         }
 
-        return result;
+        return iResult;
     }
 }

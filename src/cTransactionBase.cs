@@ -1,7 +1,6 @@
 using System;
 using Microsoft.VisualBasic.CompilerServices;
 using System.Collections.Generic;
-using static EFTConnectV3.cTransactionBase;
 
 namespace EFTConnectV3
 {
@@ -32,7 +31,7 @@ namespace EFTConnectV3
             ReceiptData = 9997,
             ReportResult = 9998,
             /// <summary>
-            /// Also used, as the literal 9999, for error replies in RespondError.
+            /// Also used for error replies in RespondError.
             /// </summary>
             TransactionResult = 9999      // Not Used But in for Continuity
         }
@@ -257,12 +256,12 @@ namespace EFTConnectV3
         {
             TCPClientEx.cGetPacketResult objGetPacketResult = null;
             string szJSON;
-            eInstructionType iMsgType = eInstructionType.ReceiptData;
+            eInstructionType eMsgType = eInstructionType.ReceiptData;
 
             szJSON = string.Empty;
 
             szJSON += "{";
-            szJSON += Utilities.AddJSONField("Message", ((int)iMsgType).ToString(), false, true);
+            szJSON += Utilities.AddJSONField("Message", ((int)eMsgType).ToString(), false, true);
             szJSON += Utilities.AddJSONField("PromptForType", Conversions.ToString(bPromptForType), false, true);
             szJSON += Utilities.AddJSONField("type", szType, true, true);
             szJSON += Utilities.AddJSONField("TerminalIp", szTerminalIp, true, true);
@@ -326,7 +325,7 @@ namespace EFTConnectV3
         {
             TCPClientEx.cGetPacketResult objGetPacketResult = null;
             string szJSON;
-            eInstructionType iMsgType = eInstructionType.PrintData;
+            eInstructionType eMsgType = eInstructionType.PrintData;
             string szPrintData = "";
 
             
@@ -347,7 +346,7 @@ namespace EFTConnectV3
             szJSON = string.Empty;
 
             szJSON += "{";
-            szJSON += Utilities.AddJSONField("Message", ((int)iMsgType).ToString(), false, true);
+            szJSON += Utilities.AddJSONField("Message", ((int)eMsgType).ToString(), false, true);
             szJSON += Utilities.AddJSONField("PromptForType", Conversions.ToString(bPromptForType), false, true);
             szJSON += Utilities.AddJSONField("type", szType, true, true);
             szJSON += Utilities.AddJSONField("TerminalIp", szTerminalIp, true, true);
@@ -386,9 +385,9 @@ namespace EFTConnectV3
 
                 // Connect To It
 
-                TCPClientEx.ConnectResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
+                TCPClientEx.ConnectResult objConnectResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
 
-                if (!objGetPacketResult.m_bError)
+                if (!objConnectResult.m_bError)
                 {
                     // Connected is read back even on a non-error result, because a connect with no
                     // error does not by itself guarantee a live socket.
@@ -413,9 +412,9 @@ namespace EFTConnectV3
 
                 // Connect To It
 
-                TCPClientEx.ConnectResult objGetPacketResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
+                TCPClientEx.ConnectResult objConnectResult = m_objTCPClient.Connect(e.ClientIP, iPortNo);
 
-                if (!objGetPacketResult.m_bError)
+                if (!objConnectResult.m_bError)
                 {
                     m_bClientConnected = m_objTCPClient.Connected;
                 }
@@ -483,9 +482,7 @@ namespace EFTConnectV3
 
             Connect(ref e, objParse.get_GetInteger("ListenPortNo"));
 
-            // The ?? "" only covers a null from ToLower, which never returns null. A null
-            // messagetype would already throw at ToLower.
-            switch (szProcessType.ToLower() ?? "")
+            switch (szProcessType.ToLower())
             {
 
                 case "status":
@@ -538,9 +535,7 @@ namespace EFTConnectV3
 
             json += "{";
 
-            // 9999 is the TransactionResult instruction code. It is written as a bare number here
-            // and not through the enum, so renumbering eInstructionType will not change it.
-            json += Utilities.AddJSONField("Message", 9999.ToString(), false, true);  // Error
+            json += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), false, true);  // Error
             json += Utilities.AddJSONField("ResponseMessage1", ResponseMessage1, true, true);
             json += Utilities.AddJSONField("TerminalIp", szTerminalIp, true, true);
             json += Utilities.AddJSONField("EftNo", iEftNo.ToString(), false, true);
