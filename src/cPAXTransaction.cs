@@ -188,7 +188,7 @@ namespace EFTConnectV3
                                 m_posl.CancelTrans();
                                 bReturn = true;
                             }
-                            catch (Exception ex)
+                            catch (Exception)
                             {
                                 bReturn = false;
                             }
@@ -231,7 +231,7 @@ namespace EFTConnectV3
                     {
                         eNew = (ePAXStatus)m_posl.GetReportedStatus();
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                         eNew = ePAXStatus.Nostatus;
                     }
