@@ -102,7 +102,6 @@ namespace EFTConnectV3
 
 
             string szMessageType = objDecoder.get_GetString("messagetype");
-            int iEftNo = objDecoder.get_GetInteger("EftType");
 
             // Called for every message type, before the switch. An unknown messagetype therefore
             // still connects but gets no ReplyData.
@@ -323,8 +322,6 @@ namespace EFTConnectV3
             double dAmount = objDecoder.get_GetDouble("TransactionAmount");
             bool bCustomerNotPresent = objDecoder.get_GetBool("CustomerNotPresent");
             string szReferenceText = objDecoder.get_GetString("ReferenceText");
-            string szToken = objDecoder.get_GetString("Token");
-            string szExpDate = objDecoder.get_GetString("ExpireDate");
             eTransType eTransactionType = (eTransType)objDecoder.get_GetInteger("transactionType");
 
 
