@@ -682,7 +682,7 @@ namespace EFTConnectV3
             string szResult = string.Empty;
 
             szResult += "{";
-            szResult += Utilities.AddJSONField("Message", (9999).ToString(), false);
+            szResult += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), false);
             szResult += Utilities.AddJSONField("AuthorisationCode", objResult.m_authCode);
             szResult += Utilities.AddJSONField("CardClass", objResult.m_szCardClass);
             szResult += Utilities.AddJSONField("CardHolderName", objResult.m_szCardHolderName);
@@ -914,7 +914,7 @@ namespace EFTConnectV3
 
             szResult += "{";
 
-            szResult += Utilities.AddJSONField("Message", (9998).ToString(), false);
+            szResult += Utilities.AddJSONField("Message", ((int)eInstructionType.ReportResult).ToString(), false);
             szResult += Utilities.AddJSONField("ResponseMessage", objResult.m_szMessage);
             szResult += Utilities.AddJSONField("ReportType", ((int)m_eftReportType).ToString());
             szResult += Utilities.AddJSONField("ReportData", objResult.m_szReport);
