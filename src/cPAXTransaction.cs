@@ -718,8 +718,8 @@ namespace EFTConnectV3
 
         /// <summary>
         /// Flat parse of tags like "&lt;a&gt;1&lt;/a&gt;&lt;b&gt;2&lt;/b&gt;" into a table of
-        /// lowercase tag name to text. Conversions.ToChar takes only the first character of
-        /// "&lt;/", so the split is on '&lt;'. "&lt;tipamount&gt;200&lt;/tipamount&gt;" splits into
+        /// lowercase tag name to text. The split is on '&lt;', so
+        /// "&lt;tipamount&gt;200&lt;/tipamount&gt;" splits into
         /// "", "tipamount&gt;200" and "/tipamount&gt;". Closing pieces and pieces with no '&gt;'
         /// are skipped, which gives tipamount = "200". If a tag repeats, the first value wins. Null
         /// or empty input returns an empty table.
@@ -730,7 +730,7 @@ namespace EFTConnectV3
 
             if ((szXML is not null) && (szXML.Length > 0))
             {
-                string[] szSplit = szXML.Split(Conversions.ToChar("</"));
+                string[] szSplit = szXML.Split('<');
 
                 foreach (string szTemp in szSplit)
                 {
@@ -782,7 +782,7 @@ namespace EFTConnectV3
                     m_posl.ReportRequest = m_reportRequest;
                     // The record number shown to the user is 1-based. Internally, RecordNum is
                     // 0-based.
-                    SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Processing Record " + (m_iRecordNo + 1).ToString(), "", "", "", true, (0).ToString(), m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
+                    SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Processing Record " + (m_iRecordNo + 1).ToString(), "", "", "", true, "0", m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
 
                     ProcessTransResult objTr = m_posl.ProcessTrans();
 
@@ -864,7 +864,7 @@ namespace EFTConnectV3
             }
             else
             {
-                SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Report Request Sent", "", "", "", true, (0).ToString(), m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
+                SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Report Request Sent", "", "", "", true, "0", m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
 
                 ProcessTransResult objTr = m_posl.ProcessTrans();
 
