@@ -745,7 +745,7 @@ namespace EFTConnectV3
                             string szKey = Strings.Mid(szTemp, 1, iIndex);
                             // Strings.Mid is 1-based, so starting at iIndex + 2 takes the text
                             // just after '>'.
-                            string szVal = Strings.Mid(szTemp, iIndex + 1 + 1);
+                            string szVal = Strings.Mid(szTemp, iIndex + 2);
 
                             if (hTable.ContainsKey(szKey.ToLower()) == false)
                             {
