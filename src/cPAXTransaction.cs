@@ -106,7 +106,7 @@ namespace EFTConnectV3
             // Called for every message type, before the switch. An unknown messagetype therefore
             // still connects but gets no ReplyData.
             Connect(ref e,  29001);
-            switch (szMessageType.ToLower() ?? "")
+            switch (szMessageType.ToLower())
             {
                 case "startreport":
                 {
