@@ -417,48 +417,48 @@ namespace EFTConnectV3
                 iReceiptOption += 2;
             }
 
-            string szQueryData = objPaymentRequest.ExtData;
+            szExtraData = objPaymentRequest.ExtData;
 
-            AddXMLSetting(ref szQueryData, "ReceiptPrint", iReceiptOption.ToString());
+            AddXMLSetting(ref szExtraData, "ReceiptPrint", iReceiptOption.ToString());
 
-            objPaymentRequest.ExtData = szQueryData;
+            objPaymentRequest.ExtData = szExtraData;
 
             if (m_bPromptForGratuityOnPED)
             {
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "TipRequest", "1");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "TipRequest", "1");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
             else
             {
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "TipRequest", "0");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "TipRequest", "0");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
 
             if (bCustomerNotPresent)
             {
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "CPMode", "2");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "CPMode", "2");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
             else
             {
 
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "CPMode", "1");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "CPMode", "1");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
 
-            string szMetaData = objPaymentRequest.ExtData;
+            szExtraData = objPaymentRequest.ExtData;
             // Sent on every transaction, whatever the type.
-            AddXMLSetting(ref szMetaData, "Force", "T");
+            AddXMLSetting(ref szExtraData, "Force", "T");
 
-            objPaymentRequest.ExtData = szMetaData;
+            objPaymentRequest.ExtData = szExtraData;
 
             TransactionBehavior objBehavior = new TransactionBehavior();
             objBehavior.StatusReportFlag = "1";
