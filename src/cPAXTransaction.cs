@@ -620,7 +620,7 @@ namespace EFTConnectV3
 
                             // The approved amount includes cashback and tip, so both are taken
                             // away to leave the sale alone. For example: approved 2500, cashback
-                            // 500, tip 200 gives a sale of 1800. The total at line 593 adds them
+                            // 500, tip 200 gives a sale of 1800. The TransactionAmount total adds them
                             // back to 2500.
                             objResult.m_iSaleAmount = objResult.m_iSaleAmount - objResult.m_iCashBackAmount;
                         }
