@@ -102,12 +102,11 @@ namespace EFTConnectV3
 
 
             string szMessageType = objDecoder.get_GetString("messagetype");
-            int iEftNo = objDecoder.get_GetInteger("EftType");
 
             // Called for every message type, before the switch. An unknown messagetype therefore
             // still connects but gets no ReplyData.
             Connect(ref e,  29001);
-            switch (szMessageType.ToLower() ?? "")
+            switch (szMessageType.ToLower())
             {
                 case "startreport":
                 {
@@ -188,7 +187,7 @@ namespace EFTConnectV3
                                 m_posl.CancelTrans();
                                 bReturn = true;
                             }
-                            catch (Exception ex)
+                            catch (Exception)
                             {
                                 bReturn = false;
                             }
@@ -231,7 +230,7 @@ namespace EFTConnectV3
                     {
                         eNew = (ePAXStatus)m_posl.GetReportedStatus();
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                         eNew = ePAXStatus.Nostatus;
                     }
@@ -323,8 +322,6 @@ namespace EFTConnectV3
             double dAmount = objDecoder.get_GetDouble("TransactionAmount");
             bool bCustomerNotPresent = objDecoder.get_GetBool("CustomerNotPresent");
             string szReferenceText = objDecoder.get_GetString("ReferenceText");
-            string szToken = objDecoder.get_GetString("Token");
-            string szExpDate = objDecoder.get_GetString("ExpireDate");
             eTransType eTransactionType = (eTransType)objDecoder.get_GetInteger("transactionType");
 
 
@@ -420,48 +417,48 @@ namespace EFTConnectV3
                 iReceiptOption += 2;
             }
 
-            string szQueryData = objPaymentRequest.ExtData;
+            szExtraData = objPaymentRequest.ExtData;
 
-            AddXMLSetting(ref szQueryData, "ReceiptPrint", iReceiptOption.ToString());
+            AddXMLSetting(ref szExtraData, "ReceiptPrint", iReceiptOption.ToString());
 
-            objPaymentRequest.ExtData = szQueryData;
+            objPaymentRequest.ExtData = szExtraData;
 
             if (m_bPromptForGratuityOnPED)
             {
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "TipRequest", "1");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "TipRequest", "1");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
             else
             {
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "TipRequest", "0");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "TipRequest", "0");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
 
             if (bCustomerNotPresent)
             {
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "CPMode", "2");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "CPMode", "2");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
             else
             {
 
-                string szData = objPaymentRequest.ExtData;
-                AddXMLSetting(ref szData, "CPMode", "1");
+                szExtraData = objPaymentRequest.ExtData;
+                AddXMLSetting(ref szExtraData, "CPMode", "1");
 
-                objPaymentRequest.ExtData = szData;
+                objPaymentRequest.ExtData = szExtraData;
             }
 
-            string szMetaData = objPaymentRequest.ExtData;
+            szExtraData = objPaymentRequest.ExtData;
             // Sent on every transaction, whatever the type.
-            AddXMLSetting(ref szMetaData, "Force", "T");
+            AddXMLSetting(ref szExtraData, "Force", "T");
 
-            objPaymentRequest.ExtData = szMetaData;
+            objPaymentRequest.ExtData = szExtraData;
 
             TransactionBehavior objBehavior = new TransactionBehavior();
             objBehavior.StatusReportFlag = "1";
@@ -623,7 +620,7 @@ namespace EFTConnectV3
 
                             // The approved amount includes cashback and tip, so both are taken
                             // away to leave the sale alone. For example: approved 2500, cashback
-                            // 500, tip 200 gives a sale of 1800. The total at line 593 adds them
+                            // 500, tip 200 gives a sale of 1800. The TransactionAmount total adds them
                             // back to 2500.
                             objResult.m_iSaleAmount = objResult.m_iSaleAmount - objResult.m_iCashBackAmount;
                         }
@@ -685,7 +682,7 @@ namespace EFTConnectV3
             string szResult = string.Empty;
 
             szResult += "{";
-            szResult += Utilities.AddJSONField("Message", (9999).ToString(), false);
+            szResult += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), false);
             szResult += Utilities.AddJSONField("AuthorisationCode", objResult.m_authCode);
             szResult += Utilities.AddJSONField("CardClass", objResult.m_szCardClass);
             szResult += Utilities.AddJSONField("CardHolderName", objResult.m_szCardHolderName);
@@ -721,8 +718,8 @@ namespace EFTConnectV3
 
         /// <summary>
         /// Flat parse of tags like "&lt;a&gt;1&lt;/a&gt;&lt;b&gt;2&lt;/b&gt;" into a table of
-        /// lowercase tag name to text. Conversions.ToChar takes only the first character of
-        /// "&lt;/", so the split is on '&lt;'. "&lt;tipamount&gt;200&lt;/tipamount&gt;" splits into
+        /// lowercase tag name to text. The split is on '&lt;', so
+        /// "&lt;tipamount&gt;200&lt;/tipamount&gt;" splits into
         /// "", "tipamount&gt;200" and "/tipamount&gt;". Closing pieces and pieces with no '&gt;'
         /// are skipped, which gives tipamount = "200". If a tag repeats, the first value wins. Null
         /// or empty input returns an empty table.
@@ -733,7 +730,7 @@ namespace EFTConnectV3
 
             if ((szXML is not null) && (szXML.Length > 0))
             {
-                string[] szSplit = szXML.Split(Conversions.ToChar("</"));
+                string[] szSplit = szXML.Split('<');
 
                 foreach (string szTemp in szSplit)
                 {
@@ -748,7 +745,7 @@ namespace EFTConnectV3
                             string szKey = Strings.Mid(szTemp, 1, iIndex);
                             // Strings.Mid is 1-based, so starting at iIndex + 2 takes the text
                             // just after '>'.
-                            string szVal = Strings.Mid(szTemp, iIndex + 1 + 1);
+                            string szVal = Strings.Mid(szTemp, iIndex + 2);
 
                             if (hTable.ContainsKey(szKey.ToLower()) == false)
                             {
@@ -785,7 +782,7 @@ namespace EFTConnectV3
                     m_posl.ReportRequest = m_reportRequest;
                     // The record number shown to the user is 1-based. Internally, RecordNum is
                     // 0-based.
-                    SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Processing Record " + (m_iRecordNo + 1).ToString(), "", "", "", true, (0).ToString(), m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
+                    SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Processing Record " + (m_iRecordNo + 1).ToString(), "", "", "", true, "0", m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
 
                     ProcessTransResult objTr = m_posl.ProcessTrans();
 
@@ -867,7 +864,7 @@ namespace EFTConnectV3
             }
             else
             {
-                SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Report Request Sent", "", "", "", true, (0).ToString(), m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
+                SendMessage(eInstructionType.DisplayMessage, "PAX Report", false, "Report Request Sent", "", "", "", true, "0", m_szTerminalIP, m_iEftNo, 300, eSagePayGetValueType.Numeric);
 
                 ProcessTransResult objTr = m_posl.ProcessTrans();
 
@@ -917,7 +914,7 @@ namespace EFTConnectV3
 
             szResult += "{";
 
-            szResult += Utilities.AddJSONField("Message", (9998).ToString(), false);
+            szResult += Utilities.AddJSONField("Message", ((int)eInstructionType.ReportResult).ToString(), false);
             szResult += Utilities.AddJSONField("ResponseMessage", objResult.m_szMessage);
             szResult += Utilities.AddJSONField("ReportType", ((int)m_eftReportType).ToString());
             szResult += Utilities.AddJSONField("ReportData", objResult.m_szReport);
