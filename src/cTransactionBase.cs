@@ -33,7 +33,7 @@ namespace EFTConnectV3
             /// <summary>
             /// Also used for error replies in RespondError.
             /// </summary>
-            TransactionResult = 9999      // Not Used But in for Continuity
+            TransactionResult = 9999
         }
 
         public enum eSagePayGetValueType
