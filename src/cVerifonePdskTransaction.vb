@@ -15,7 +15,7 @@ Public Class cVerifonePdskTransaction
     ''' Until a request sets the mode, receipts are built and printed here.
     ''' </summary>
     Private m_eftPrinting As eEFTPrinting = eEFTPrinting.ePDQ
-    Private m_eDeviceMode As PdskInstance.DeviceModes = PdskInstance.DeviceModes.PayAtCounter
+    Private m_eDeviceMode As PsdkInstance.DeviceModes = PsdkInstance.DeviceModes.PayAtCounter
     Private m_iListenPort As Integer = 0
     Private m_objTCPServerEventArgs As TcpServerEx.TCPServerEventArgs
 
@@ -29,7 +29,7 @@ Public Class cVerifonePdskTransaction
     ''' is reconnected with the stored request arguments and port first. The result is written into
     ''' e for the caller to read. The pay-at-table stage is sent as its integer in the item data.
     ''' </summary>
-    Private Sub Instance_OnPayAtTableEvent(sender As Object, e As PdskInstance.PatEventArgs)
+    Private Sub Instance_OnPayAtTableEvent(sender As Object, e As PsdkInstance.PatEventArgs)
         Connect(m_objTCPServerEventArgs, m_iListenPort)
         Dim objResponse As TCPClientEx.cGetPacketResult = SendMessage(eInstructionType.PATEnquiry, e.m_szQueryData, True, "", "", "", "", False, CStr(CInt(e.m_ePatStage)), e.m_szTerminalIP, e.m_iEftNo, e.m_iResponseTimeout)
         If objResponse.m_bError = False Then
@@ -47,7 +47,7 @@ Public Class cVerifonePdskTransaction
     ''' response goes to the device named by TerminalIP and eftno in the reply, not in the event.
     ''' ItemData carries the input type as a number.
     ''' </summary>
-    Private Sub Instance_OnStatusMessage(sender As Object, e As PdskInstance.StatusEventArgs)
+    Private Sub Instance_OnStatusMessage(sender As Object, e As PsdkInstance.StatusEventArgs)
         'Send Status to POS
         Dim objResponse As TCPClientEx.cGetPacketResult = SendMessage(e.m_eMsgType, e.m_szResponseMessage, e.m_bReturnValue, e.m_szMessage1, e.m_szMessage2, e.m_szMessage3, e.m_szMessage4, e.m_bclearbuttons, e.m_szItemData, e.m_szTerminalIp, e.m_iEftNo, e.m_iResponseTimeout)
         If objResponse.m_bError = False Then
@@ -61,13 +61,13 @@ Public Class cVerifonePdskTransaction
             Dim szTerminalIP As String = objResponseData.Item("TerminalIP")
             If CInt(eMsgType) <> 0 AndAlso eMsgType = eInstructionType.ShowButtonPrompt Then
                 Dim eType As VerifoneSdk.InputType = CType(Utilities.StringToInt(ValueType), VerifoneSdk.InputType)
-                Dim objVerifoneDevice As PdskInstance = m_objForm.GetPdskInstance(szTerminalIP, PdskInstance.CommsMode.Tcpip, iEftNo)
+                Dim objVerifoneDevice As PsdkInstance = m_objForm.GetPsdkInstance(szTerminalIP, PsdkInstance.CommsMode.Tcpip, iEftNo)
                 If objVerifoneDevice IsNot Nothing Then objVerifoneDevice.HandleShowButtonPrompt(eType, iRes)
             End If
         End If
     End Sub
 
-    Private Sub Instance_OnTransactionStart(sender As Object, e As PdskInstance.StatusEventArgs)
+    Private Sub Instance_OnTransactionStart(sender As Object, e As PsdkInstance.StatusEventArgs)
         SendMessage(eInstructionType.CardPresented, e.m_szResponseMessage, e.m_bReturnValue, e.m_szMessage1, e.m_szMessage2, e.m_szMessage3, e.m_szMessage4, e.m_bclearbuttons, e.m_szItemData, e.m_szTerminalIp, e.m_iEftNo, e.m_iResponseTimeout)
     End Sub
 
@@ -76,7 +76,7 @@ Public Class cVerifonePdskTransaction
     ''' handlers are detached last.
     ''' </summary>
     Private Sub Instance_OnPatSessionEnd(sender As Object)
-        Dim objInstance As PdskInstance = CType(sender, PdskInstance)
+        Dim objInstance As PsdkInstance = CType(sender, PsdkInstance)
         'closes the emulator
         objInstance.CloseInstance()
         CloseClient()
@@ -87,7 +87,7 @@ Public Class cVerifonePdskTransaction
     ''' Every teardown path calls this after closing the instance, so a later AddHandlers starts
     ''' from one subscription per event.
     ''' </summary>
-    Private Sub RemoveHandlers(objInstance As PdskInstance)
+    Private Sub RemoveHandlers(objInstance As PsdkInstance)
         RemoveHandler objInstance.OnTransactionResult, AddressOf Instance_OnTransactionResult
         RemoveHandler objInstance.OnStatusMessage, AddressOf Instance_OnStatusMessage
         RemoveHandler objInstance.OnTransactionSent, AddressOf Instance_OnTransactionSent
@@ -102,11 +102,11 @@ Public Class cVerifonePdskTransaction
     ''' kept so the table session can go on. OnPatSessionEnd or an "endpayattable" request tears
     ''' them down later.
     ''' </summary>
-    Private Sub Instance_OnSessionEnded(sender As Object, e As PdskInstance.SessionEventArgs)
-        Dim objInstance As PdskInstance = CType(sender, PdskInstance)
+    Private Sub Instance_OnSessionEnded(sender As Object, e As PsdkInstance.SessionEventArgs)
+        Dim objInstance As PsdkInstance = CType(sender, PsdkInstance)
         'Logout
         objInstance.EndSession()
-        If e.m_eDeviceMode = PdskInstance.DeviceModes.PayAtTable Then Exit Sub
+        If e.m_eDeviceMode = PsdkInstance.DeviceModes.PayAtTable Then Exit Sub
         'closes the emulator
         CloseClient()
         objInstance.CloseInstance()
@@ -114,7 +114,7 @@ Public Class cVerifonePdskTransaction
     End Sub
 
     Private Sub Instance_OnTransactionSent(sender As Object)
-        Dim objInstance As PdskInstance = CType(sender, PdskInstance)
+        Dim objInstance As PsdkInstance = CType(sender, PsdkInstance)
         SendMessage(eInstructionType.TransactionSent, "", True, "", "", "", "", True, "", objInstance.TerminalIp, objInstance.EftNo, 300)
     End Sub
 
@@ -174,8 +174,8 @@ Public Class cVerifonePdskTransaction
         Return False
     End Function
 
-    Private Sub Instance_OnTransactionResult(sender As Object, eventMsg As PdskInstance.PaymentSession)
-        Dim objInstance As PdskInstance = CType(sender, PdskInstance)
+    Private Sub Instance_OnTransactionResult(sender As Object, eventMsg As PsdkInstance.PaymentSession)
+        Dim objInstance As PsdkInstance = CType(sender, PsdkInstance)
         'Failure Response
         Dim blnSuccess As Boolean = False
         Dim lAmount As Long = 0
@@ -399,8 +399,8 @@ Public Class cVerifonePdskTransaction
         Dim iCashMediaNo As Integer = objParams.GetInteger("CashMediaNo")
         m_iListenPort = objParams.GetInteger("ListenPortNo")
         m_eftPrinting = CType(objParams.GetInteger("EFTPrinting"), eEFTPrinting)
-        m_eDeviceMode = CType(objParams.GetInteger("EftMode"), PdskInstance.DeviceModes)
-        Dim objVerifoneDevice As PdskInstance = m_objForm.GetPdskInstance(szTerminalIP, PdskInstance.CommsMode.Tcpip, iEftNo)
+        m_eDeviceMode = CType(objParams.GetInteger("EftMode"), PsdkInstance.DeviceModes)
+        Dim objVerifoneDevice As PsdkInstance = m_objForm.GetPsdkInstance(szTerminalIP, PsdkInstance.CommsMode.Tcpip, iEftNo)
         m_objTCPServerEventArgs = e
         ' Opens the outbound client before dispatching, because every branch may relay messages to
         ' the POS.
@@ -467,7 +467,7 @@ Public Class cVerifonePdskTransaction
                     ' A session that is already running is reported as running without
                     ' initialising it again or adding handlers again.
                     If objVerifoneDevice.PATRunning = False Then
-                        Dim objInitres As PdskInstance.InitResult = objVerifoneDevice.InitInstance(m_eDeviceMode, szClientID, szPassword, szMerchantId, blnPromptForGratuityOnPED, iCashMediaNo)
+                        Dim objInitres As PsdkInstance.InitResult = objVerifoneDevice.InitInstance(m_eDeviceMode, szClientID, szPassword, szMerchantId, blnPromptForGratuityOnPED, iCashMediaNo)
                         If objInitres.m_bIsError = False Then
                             AddHandlers(objVerifoneDevice)
                             blnResult = True
@@ -489,7 +489,7 @@ Public Class cVerifonePdskTransaction
                 SendClientResponse(e, szOutGoing)
             Case "starttransaction"
                 Dim eTransType As eSagePayTransType
-                Dim objPaySessionArgs As New PdskInstance.PaymentSessionArgs(VerifoneSdk.TransactionType.PAYMENT)
+                Dim objPaySessionArgs As New PsdkInstance.PaymentSessionArgs(VerifoneSdk.TransactionType.PAYMENT)
                 objPaySessionArgs.PreAuthVal = CDec(objParams.GetDouble("PreAuthVal"))
                 objPaySessionArgs.TotalValue = CDec(objParams.GetDouble("TransactionAmount"))
                 objPaySessionArgs.Gratuity = CDec(objParams.GetDouble("Gratuity"))
@@ -533,7 +533,7 @@ Public Class cVerifonePdskTransaction
                 ' Handlers are attached before InitInstance. Any failure below goes through
                 ' RespondError, which detaches them again.
                 AddHandlers(objVerifoneDevice)
-                Dim objInitres As PdskInstance.InitResult = objVerifoneDevice.InitInstance(m_eDeviceMode, szClientID, szPassword, szMerchantId, objPaySessionArgs.PromptForGratuityOnPED, objPaySessionArgs.CashMediaNo)
+                Dim objInitres As PsdkInstance.InitResult = objVerifoneDevice.InitInstance(m_eDeviceMode, szClientID, szPassword, szMerchantId, objPaySessionArgs.PromptForGratuityOnPED, objPaySessionArgs.CashMediaNo)
                 If objInitres.m_bIsError = False Then
                     SendMessage(eInstructionType.DisplayMessage, "Status", False, "Connected", "", "", "", True, "", objVerifoneDevice.TerminalIp, objVerifoneDevice.EftNo, 300)
                     If ChipPinMode = enumChipPinMode.eGetTokenWithValue Then
@@ -562,10 +562,10 @@ Public Class cVerifonePdskTransaction
                     End If
                     ' Only pay-at-counter logs in and starts the payment here. In pay-at-table
                     ' mode, the terminal drives the flow through its events after init.
-                    If m_eDeviceMode = PdskInstance.DeviceModes.PayAtCounter Then
+                    If m_eDeviceMode = PsdkInstance.DeviceModes.PayAtCounter Then
                         Dim objopt As Object = objVerifoneDevice.Login(szClientID, szPassword, szMerchantId)
                         If objopt IsNot Nothing Then
-                            Dim objPayMentRes As PdskInstance.Result = objVerifoneDevice.MakePayment(objPaySessionArgs)
+                            Dim objPayMentRes As PsdkInstance.Result = objVerifoneDevice.MakePayment(objPaySessionArgs)
                             If objPayMentRes.m_bError = True Then
                                 RespondError(objPayMentRes.m_szError, e, objVerifoneDevice)
                                 Exit Sub
@@ -605,7 +605,7 @@ Public Class cVerifonePdskTransaction
     ''' Starting a transaction and initialising pay-at-table both call this. The teardown paths call
     ''' RemoveHandlers to balance it.
     ''' </summary>
-    Private Sub AddHandlers(objInstance As PdskInstance)
+    Private Sub AddHandlers(objInstance As PsdkInstance)
         AddHandler objInstance.OnTransactionResult, AddressOf Instance_OnTransactionResult
         AddHandler objInstance.OnStatusMessage, AddressOf Instance_OnStatusMessage
         AddHandler objInstance.OnTransactionSent, AddressOf Instance_OnTransactionSent
@@ -621,7 +621,7 @@ Public Class cVerifonePdskTransaction
     ''' and its handlers detached. objInstance may be Nothing, in which case the terminal fields are
     ''' left out.
     ''' </summary>
-    Private Sub RespondError(ResponseMessage1 As String, ByRef e As TcpServerEx.TCPServerEventArgs, ByRef objInstance As PdskInstance)
+    Private Sub RespondError(ResponseMessage1 As String, ByRef e As TcpServerEx.TCPServerEventArgs, ByRef objInstance As PsdkInstance)
         Dim szOutGoing As String = String.Empty
         szOutGoing &= "{"
         szOutGoing &= Utilities.AddJSONField("Message", CStr(9999), False, True)
