@@ -52,15 +52,15 @@ Public Class cVerifonePdskTransaction
         Dim objResponse As TCPClientEx.cGetPacketResult = SendMessage(e.m_eMsgType, e.m_szResponseMessage, e.m_bReturnValue, e.m_szMessage1, e.m_szMessage2, e.m_szMessage3, e.m_szMessage4, e.m_bclearbuttons, e.m_szItemData, e.m_szTerminalIp, e.m_iEftNo, e.m_iResponseTimeout)
         If objResponse.m_bError = False Then
             Dim objResponseData As New SimpleJSONRead(objResponse.Data)
-            Dim ellRet As String = objResponseData.Item("Status")
+            Dim szStatus As String = objResponseData.Item("Status")
             Dim eMsgType As eInstructionType = CType(objResponseData.GetInteger("Message"), eInstructionType)
-            Dim ValueType As String = objResponseData.Item("ItemData")
-            Dim ValueType2 As Integer = objResponseData.GetInteger("ValueType")
+            Dim szItemData As String = objResponseData.Item("ItemData")
+            Dim iValueType As Integer = objResponseData.GetInteger("ValueType")
             Dim iRes As Integer = objResponseData.GetInteger("ButtonResponse")
             Dim iEftNo As Integer = objResponseData.GetInteger("eftno")
             Dim szTerminalIP As String = objResponseData.Item("TerminalIP")
             If CInt(eMsgType) <> 0 AndAlso eMsgType = eInstructionType.ShowButtonPrompt Then
-                Dim eType As VerifoneSdk.InputType = CType(Utilities.StringToInt(ValueType), VerifoneSdk.InputType)
+                Dim eType As VerifoneSdk.InputType = CType(Utilities.StringToInt(szItemData), VerifoneSdk.InputType)
                 Dim objVerifoneDevice As PsdkInstance = m_objForm.GetPsdkInstance(szTerminalIP, PsdkInstance.CommsMode.Tcpip, iEftNo)
                 If objVerifoneDevice IsNot Nothing Then objVerifoneDevice.HandleShowButtonPrompt(eType, iRes)
             End If
@@ -183,9 +183,9 @@ Public Class cVerifonePdskTransaction
         Dim lGratuity As Long = 0
         Dim szResponseMessage As String = ""
         Dim szTransactionRefNo As String = ""
-        Dim szthebin As String = ""
+        Dim szPanFirst6Digits As String = ""
         Dim iPanLength As Integer = 0
-        Dim szendingLastfour As String = ""
+        Dim szPanLast4Digits As String = ""
         Dim szAuthorisationCode As String = ""
         Dim szToken As String = ""
         Dim szTransType As String = ""
@@ -202,7 +202,7 @@ Public Class cVerifonePdskTransaction
                             Dim objReceipt As VerifoneSdk.Receipt = eventMsg.PayMentResult.Receipts(key)
                             If objReceipt Is Nothing = False Then
 
-                                Dim arrMerchantHeader As New ArrayList
+                                Dim arrReceiptBody As New ArrayList
 
                                 Dim arrMerchantInfo As New ArrayList
 
@@ -228,7 +228,7 @@ Public Class cVerifonePdskTransaction
                                 ' line, including blank ones, goes into the body.
                                 For Each szLine As String In arrAllLines
                                     If StartsWithHeader(arrMerchantInfo, szLine) = False Then
-                                        arrMerchantHeader.Add(szLine)
+                                        arrReceiptBody.Add(szLine)
                                     End If
                                 Next
 
@@ -245,12 +245,12 @@ Public Class cVerifonePdskTransaction
                                     arrLines.Add(objLine)
                                 Next
 
-                                For Each szHeader As String In arrMerchantHeader
+                                For Each szLine As String In arrReceiptBody
                                     Dim objLine As New ReceiptDataRec
                                     objLine.m_bBold = False
                                     objLine.m_eJustification = ReceiptDataRec.eJustify.eLeft
                                     objLine.m_eLineType = ReceiptDataRec.eLineType.eText
-                                    objLine.m_szText = szHeader
+                                    objLine.m_szText = szLine
                                     arrLines.Add(objLine)
                                 Next
 
@@ -295,8 +295,8 @@ Public Class cVerifonePdskTransaction
                     End If
 
                     If eventMsg.PayMentResult.CardInformation Is Nothing = False Then
-                        szthebin = eventMsg.PayMentResult.CardInformation.CardPan
-                        szendingLastfour = eventMsg.PayMentResult.CardInformation.PanLast4
+                        szPanFirst6Digits = eventMsg.PayMentResult.CardInformation.CardPan
+                        szPanLast4Digits = eventMsg.PayMentResult.CardInformation.PanLast4
                         szCardType = eventMsg.PayMentResult.CardInformation.PaymentSchemeName
                     End If
                 End If
@@ -328,9 +328,9 @@ Public Class cVerifonePdskTransaction
             szOutGoing &= Utilities.AddJSONField("MerchantId", eventMsg.PayMentResult.MerchantId, True, True)
             szOutGoing &= Utilities.AddJSONField("TerminalId", eventMsg.PayMentResult.TerminalId, True, True)
         End If
-        szOutGoing &= Utilities.AddJSONField("PanFirst6Digits", szthebin, True, True)
+        szOutGoing &= Utilities.AddJSONField("PanFirst6Digits", szPanFirst6Digits, True, True)
         szOutGoing &= Utilities.AddJSONField("PanLength", CStr(iPanLength), False, True)
-        szOutGoing &= Utilities.AddJSONField("PanLast4Digits", szendingLastfour, True, True)
+        szOutGoing &= Utilities.AddJSONField("PanLast4Digits", szPanLast4Digits, True, True)
         szOutGoing &= Utilities.AddJSONField("AuthorisationCode", szAuthorisationCode, True, True)
         szOutGoing &= Utilities.AddJSONField("Token", szToken, True, True)
         szOutGoing &= Utilities.AddJSONField("TransactionRefNo", szTransactionRefNo, True, True)
@@ -389,7 +389,7 @@ Public Class cVerifonePdskTransaction
         Dim objParams As New SimpleJSONRead(e.Message)
         Dim szOutGoing As String = String.Empty
         Dim iEftNo As Integer = objParams.GetInteger("eftno")
-        Dim ellRet As String = objParams.Item("messagetype")
+        Dim szMessageType As String = objParams.Item("messagetype")
         Dim szTerminalIP As String = objParams.Item("TerminalIP")
         Dim szClientID As String = objParams.Item("ClientID")
         Dim szMerchantId As String = objParams.Item("MerchantId")
@@ -406,7 +406,7 @@ Public Class cVerifonePdskTransaction
         ' the POS.
         Connect(e, m_iListenPort)
 
-        Select Case ellRet.ToLower
+        Select Case szMessageType.ToLower
             Case "endofday"
                 If objVerifoneDevice IsNot Nothing Then
                     ' Always replies "done", even when no instance is found, init fails or
@@ -563,8 +563,8 @@ Public Class cVerifonePdskTransaction
                     ' Only pay-at-counter logs in and starts the payment here. In pay-at-table
                     ' mode, the terminal drives the flow through its events after init.
                     If m_eDeviceMode = PsdkInstance.DeviceModes.PayAtCounter Then
-                        Dim objopt As Object = objVerifoneDevice.Login(szClientID, szPassword, szMerchantId)
-                        If objopt IsNot Nothing Then
+                        Dim objLoginEvent As Object = objVerifoneDevice.Login(szClientID, szPassword, szMerchantId)
+                        If objLoginEvent IsNot Nothing Then
                             Dim objPayMentRes As PsdkInstance.Result = objVerifoneDevice.MakePayment(objPaySessionArgs)
                             If objPayMentRes.m_bError = True Then
                                 RespondError(objPayMentRes.m_szError, e, objVerifoneDevice)
