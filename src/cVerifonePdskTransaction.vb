@@ -59,7 +59,7 @@ Public Class cVerifonePdskTransaction
             Dim iRes As Integer = objResponseData.GetInteger("ButtonResponse")
             Dim iEftNo As Integer = objResponseData.GetInteger("eftno")
             Dim szTerminalIP As String = objResponseData.Item("TerminalIP")
-            If CInt(eMsgType) <> 0 AndAlso eMsgType = eInstructionType.ShowButtonPrompt Then
+            If eMsgType = eInstructionType.ShowButtonPrompt Then
                 Dim eType As VerifoneSdk.InputType = CType(Utilities.StringToInt(szItemData), VerifoneSdk.InputType)
                 Dim objVerifoneDevice As PsdkInstance = m_objForm.GetPsdkInstance(szTerminalIP, PsdkInstance.CommsMode.Tcpip, iEftNo)
                 If objVerifoneDevice IsNot Nothing Then objVerifoneDevice.HandleShowButtonPrompt(eType, iRes)
@@ -312,7 +312,7 @@ Public Class cVerifonePdskTransaction
         ' every object built in this file.
         Dim szOutGoing As String = String.Empty
         szOutGoing &= "{"
-        szOutGoing &= Utilities.AddJSONField("Message", CStr(9999), False, True)
+        szOutGoing &= Utilities.AddJSONField("Message", CStr(CInt(eInstructionType.TransactionResult)), False, True)
         szOutGoing &= Utilities.AddJSONField("ResponseMessage1", szResponseMessage, True, True)
         szOutGoing &= Utilities.AddJSONField("returnValue", CStr(blnSuccess), False, True)
         If eventMsg IsNot Nothing AndAlso eventMsg.PaySessionArgs IsNot Nothing Then
@@ -458,7 +458,7 @@ Public Class cVerifonePdskTransaction
                 If objVerifoneDevice IsNot Nothing Then
                     ' An instance already set to a different, non-zero mode is torn down and the
                     ' client reconnected before pay-at-table init.
-                    If CInt(objVerifoneDevice.DeviceMode) <> 0 AndAlso objVerifoneDevice.DeviceMode <> m_eDeviceMode Then
+                    If objVerifoneDevice.DeviceMode <> PsdkInstance.DeviceModes.NotSet AndAlso objVerifoneDevice.DeviceMode <> m_eDeviceMode Then
                         objVerifoneDevice.CloseInstance()
                         CloseClient()
                         RemoveHandlers(objVerifoneDevice)
@@ -515,7 +515,7 @@ Public Class cVerifonePdskTransaction
                 If objVerifoneDevice IsNot Nothing Then
                     ' A device already running in another non-zero mode, such as pay-at-table,
                     ' refuses a counter transaction.
-                    If CInt(objVerifoneDevice.DeviceMode) <> 0 AndAlso objVerifoneDevice.DeviceMode <> m_eDeviceMode Then
+                    If objVerifoneDevice.DeviceMode <> PsdkInstance.DeviceModes.NotSet AndAlso objVerifoneDevice.DeviceMode <> m_eDeviceMode Then
                         RespondError("This Is Running PAT Mode", e, objVerifoneDevice)
                         Exit Sub
                     End If
@@ -624,7 +624,7 @@ Public Class cVerifonePdskTransaction
     Private Sub RespondError(ResponseMessage1 As String, ByRef e As TcpServerEx.TCPServerEventArgs, ByRef objInstance As PsdkInstance)
         Dim szOutGoing As String = String.Empty
         szOutGoing &= "{"
-        szOutGoing &= Utilities.AddJSONField("Message", CStr(9999), False, True)
+        szOutGoing &= Utilities.AddJSONField("Message", CStr(CInt(eInstructionType.TransactionResult)), False, True)
         szOutGoing &= Utilities.AddJSONField("ResponseMessage1", ResponseMessage1, True, True)
         If objInstance IsNot Nothing Then
             szOutGoing &= Utilities.AddJSONField("TerminalIp", objInstance.TerminalIp, True, True)
