@@ -1053,10 +1053,10 @@ Public Class PsdkInstance
         Implements IDisposable
         Private m_arrEvents As New List(Of Listener.ProcessEventArgs)
         Public Event OnNewEvent(ByVal sender As Object, ByVal e As Listener.ProcessEventArgs)
-        Private m_objTimer As New Thread(AddressOf DoWork)
+        Private m_objWorker As New Thread(AddressOf DoWork)
         Private m_bRunning As Boolean = True
         Sub New()
-            m_objTimer.Start()
+            m_objWorker.Start()
         End Sub
         Private Sub DoWork()
             While m_bRunning
@@ -1111,9 +1111,9 @@ Public Class PsdkInstance
     Public Class ReconsileEventResult
         Dim AutoReset As New AutoResetEvent(False)
         Dim m_objResult As VerifoneSdk.ReconciliationEvent
-        Dim m_szszWaitNotification As String = ""
+        Dim m_szWaitNotification As String = ""
         Public Sub Reset(ByVal szWaitNotification As String)
-            m_szszWaitNotification = szWaitNotification
+            m_szWaitNotification = szWaitNotification
             AutoReset.Reset()
         End Sub
         ''' <summary>
@@ -1129,7 +1129,7 @@ Public Class PsdkInstance
         Public Sub GotEvent(ByVal objEvent As VerifoneSdk.ReconciliationEvent)
             ' Only the awaited Type is stored and signalled; any other event leaves the waiter
             ' blocked.
-            If objEvent.Type = m_szszWaitNotification Then
+            If objEvent.Type = m_szWaitNotification Then
                 m_objResult = objEvent
                 AutoReset.Set()
             End If
@@ -1142,9 +1142,9 @@ Public Class PsdkInstance
     Public Class TransactionEventResult
         Dim AutoReset As New AutoResetEvent(False)
         Dim m_objResult As VerifoneSdk.TransactionEvent
-        Dim m_szszWaitNotification As String = ""
+        Dim m_szWaitNotification As String = ""
         Public Sub Reset(ByVal szWaitNotification As String)
-            m_szszWaitNotification = szWaitNotification
+            m_szWaitNotification = szWaitNotification
             AutoReset.Reset()
         End Sub
         Public Function WaitForResult(ByVal iTimeOutSec As Integer) As VerifoneSdk.TransactionEvent
@@ -1155,7 +1155,7 @@ Public Class PsdkInstance
             End If
         End Function
         Public Sub GotEvent(ByVal objEvent As VerifoneSdk.TransactionEvent)
-            If objEvent.Type = m_szszWaitNotification Then
+            If objEvent.Type = m_szWaitNotification Then
                 m_objResult = objEvent
                 AutoReset.Set()
             End If
@@ -1167,9 +1167,9 @@ Public Class PsdkInstance
     Public Class BasketEventResult
         Dim AutoReset As New AutoResetEvent(False)
         Dim m_objResult As VerifoneSdk.BasketEvent
-        Dim m_szszWaitNotification As String = ""
+        Dim m_szWaitNotification As String = ""
         Public Sub Reset(ByVal szWaitNotification As String)
-            m_szszWaitNotification = szWaitNotification
+            m_szWaitNotification = szWaitNotification
             AutoReset.Reset()
         End Sub
         Public Function WaitForResult(ByVal iTimeOutSec As Integer) As VerifoneSdk.BasketEvent
@@ -1180,7 +1180,7 @@ Public Class PsdkInstance
             End If
         End Function
         Public Sub GotEvent(ByVal objEvent As VerifoneSdk.BasketEvent)
-            If objEvent.Type = m_szszWaitNotification Then
+            If objEvent.Type = m_szWaitNotification Then
                 m_objResult = objEvent
                 AutoReset.Set()
             End If
@@ -1192,9 +1192,9 @@ Public Class PsdkInstance
     Private Class CommerceEventResult
         Dim AutoReset As New AutoResetEvent(False)
         Dim m_objResult As VerifoneSdk.CommerceEvent
-        Dim m_szszWaitNotification As String = ""
+        Dim m_szWaitNotification As String = ""
         Public Sub Reset(ByVal szWaitNotification As String)
-            m_szszWaitNotification = szWaitNotification
+            m_szWaitNotification = szWaitNotification
             AutoReset.Reset()
         End Sub
         Public Function WaitForResult(ByVal iTimeOutSec As Integer) As VerifoneSdk.CommerceEvent
@@ -1205,7 +1205,7 @@ Public Class PsdkInstance
             End If
         End Function
         Public Sub GotEvent(ByVal objEvent As VerifoneSdk.CommerceEvent)
-            If objEvent.Type = m_szszWaitNotification Then
+            If objEvent.Type = m_szWaitNotification Then
                 m_objResult = objEvent
                 AutoReset.Set()
             End If
@@ -1217,9 +1217,9 @@ Public Class PsdkInstance
     Private Class UserInputEventResult
         Dim AutoReset As New AutoResetEvent(False)
         Dim m_objResult As VerifoneSdk.UserInputEvent
-        Dim m_szszWaitNotification As String = ""
+        Dim m_szWaitNotification As String = ""
         Public Sub Reset(ByVal szWaitNotification As String)
-            m_szszWaitNotification = szWaitNotification
+            m_szWaitNotification = szWaitNotification
             AutoReset.Reset()
         End Sub
         Public Function WaitForResult(ByVal iTimeOutSec As Integer) As VerifoneSdk.UserInputEvent
@@ -1230,7 +1230,7 @@ Public Class PsdkInstance
             End If
         End Function
         Public Sub GotEvent(ByVal objEvent As VerifoneSdk.UserInputEvent)
-            If objEvent.Type = m_szszWaitNotification Then
+            If objEvent.Type = m_szWaitNotification Then
                 m_objResult = objEvent
                 AutoReset.Set()
             End If
