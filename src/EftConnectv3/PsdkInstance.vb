@@ -107,17 +107,17 @@ Public Class PsdkInstance
     ''' </summary>
     Private Function ShowOptionsList(szTitle As String, arrData As List(Of OptionsRec), iTimeOut As Integer) As OptionsRec
         Dim results As OptionsRec = Nothing
-        Dim arrdata1() As String = Nothing
+        Dim arrDescriptions() As String = Nothing
         For Each optRec As OptionsRec In arrData
-            If arrdata1 Is Nothing Then
-                ReDim arrdata1(0)
-                arrdata1(0) = optRec.ItemDesc
+            If arrDescriptions Is Nothing Then
+                ReDim arrDescriptions(0)
+                arrDescriptions(0) = optRec.ItemDesc
             Else
-                ReDim Preserve arrdata1(UBound(arrdata1) + 1)
-                arrdata1(UBound(arrdata1)) = optRec.ItemDesc
+                ReDim Preserve arrDescriptions(UBound(arrDescriptions) + 1)
+                arrDescriptions(UBound(arrDescriptions)) = optRec.ItemDesc
             End If
         Next
-        Dim userInput As UserInputEvent = PresentUserOptions(szTitle, arrdata1, iTimeOut)
+        Dim userInput As UserInputEvent = PresentUserOptions(szTitle, arrDescriptions, iTimeOut)
         If userInput IsNot Nothing Then
             If userInput.Status = 0 Then
                 If userInput.Values.SelectedIndices IsNot Nothing Then
@@ -160,22 +160,22 @@ Public Class PsdkInstance
                             ' host to release it, using the "type|offset|pos" key built from the
                             ' TrackData.
                             If objTrack IsNot Nothing Then
-                                Dim objPatEvent1 As New PatEventArgs(PayAtTableStages.ReleaseTable, objTrack.TrackType & "|" & objTrack.TrackOffset & "|" & objTrack.TransPos)
+                                Dim objReleaseEvent As New PatEventArgs(PayAtTableStages.ReleaseTable, objTrack.TrackType & "|" & objTrack.TrackOffset & "|" & objTrack.TransPos)
 
-                                RaiseEvent OnPayAtTableEvent(Me, objPatEvent1)
+                                RaiseEvent OnPayAtTableEvent(Me, objReleaseEvent)
                                 objTrack = Nothing
                             End If
 
                             ' On timeout, cancel or an empty entry the stage is unchanged, so the
                             ' PIN is asked for again on the next pass.
-                            Dim userInput1 As UserInputEvent = RequestUserInput(InputType.PED_KEY_PAD_PIN, "Enter Clerk Pin", "", 100)
-                            If userInput1 IsNot Nothing Then
-                                If userInput1.Status = 0 Then
-                                    If Not String.IsNullOrEmpty(userInput1.Values.Value) Then
+                            Dim userInput As UserInputEvent = RequestUserInput(InputType.PED_KEY_PAD_PIN, "Enter Clerk Pin", "", 100)
+                            If userInput IsNot Nothing Then
+                                If userInput.Status = 0 Then
+                                    If Not String.IsNullOrEmpty(userInput.Values.Value) Then
                                         ' A PIN that converts to zero or less skips the host check
                                         ' and continues with clerk 0.
-                                        If Utilities.StringToLong(userInput1.Values.Value) > 0 Then
-                                            Dim objPatEvent As New PatEventArgs(PatStage, userInput1.Values.Value)
+                                        If Utilities.StringToLong(userInput.Values.Value) > 0 Then
+                                            Dim objPatEvent As New PatEventArgs(PatStage, userInput.Values.Value)
                                             RaiseEvent OnPayAtTableEvent(Me, objPatEvent)
                                             ' The host's handler fills m_bIsError and
                                             ' m_szResponseData during RaiseEvent, so they are read
@@ -197,9 +197,9 @@ Public Class PsdkInstance
 
                         Case PayAtTableStages.RequestTableList
                             If objTrack IsNot Nothing Then
-                                Dim objPatEvent1 As New PatEventArgs(PayAtTableStages.ReleaseTable, objTrack.TrackType & "|" & objTrack.TrackOffset & "|" & objTrack.TransPos)
+                                Dim objReleaseEvent As New PatEventArgs(PayAtTableStages.ReleaseTable, objTrack.TrackType & "|" & objTrack.TrackOffset & "|" & objTrack.TransPos)
 
-                                RaiseEvent OnPayAtTableEvent(Me, objPatEvent1)
+                                RaiseEvent OnPayAtTableEvent(Me, objReleaseEvent)
                                 objTrack = Nothing
                             End If
                             ' The clerk id is sent as query data. The reply is a "|"-separated
@@ -207,8 +207,8 @@ Public Class PsdkInstance
                             Dim objPatEvent As New PatEventArgs(PatStage, CurrentClerkId)
                             RaiseEvent OnPayAtTableEvent(Me, objPatEvent)
                             If objPatEvent.m_bIsError = False Then
-                                Dim arrData1() As String = objPatEvent.m_szResponseData.Split("|")
-                                Dim arrdata() As String = Nothing
+                                Dim arrTables() As String = objPatEvent.m_szResponseData.Split("|")
+                                Dim arrDescriptions() As String = Nothing
                                 Dim arrTableList As New List(Of TrackData)
 
                                 ' Field order is type, position, offset, description, subtotal,
@@ -216,42 +216,42 @@ Public Class PsdkInstance
                                 ' "2,1,14,,56.50" gives "Table 14" with a subtotal of 56.50. An
                                 ' empty reply still yields one record of type 0 with an empty
                                 ' description.
-                                For Each Item1 In arrData1
-                                    Dim item() As String = Item1.Split(",")
-                                    Dim objTrack1 As New TrackData()
-                                    For iIndex As Integer = 0 To item.Length - 1
+                                For Each szTable In arrTables
+                                    Dim arrFields() As String = szTable.Split(",")
+                                    Dim objTable As New TrackData()
+                                    For iIndex As Integer = 0 To arrFields.Length - 1
                                         Select Case iIndex
                                             Case 0
-                                                objTrack1.TrackType = Utilities.StringToInt(item(iIndex))
+                                                objTable.TrackType = Utilities.StringToInt(arrFields(iIndex))
                                             Case 1
-                                                objTrack1.TransPos = Utilities.StringToInt(item(iIndex))
+                                                objTable.TransPos = Utilities.StringToInt(arrFields(iIndex))
                                             Case 2
-                                                objTrack1.TrackOffset = Utilities.StringToLong(item(iIndex))
+                                                objTable.TrackOffset = Utilities.StringToLong(arrFields(iIndex))
                                             Case 3
-                                                objTrack1.Desc = item(iIndex)
+                                                objTable.Desc = arrFields(iIndex)
                                             Case 4
-                                                objTrack1.SubTotal = Utilities.StringToDouble(item(iIndex))
+                                                objTable.SubTotal = Utilities.StringToDouble(arrFields(iIndex))
                                         End Select
                                     Next
-                                    arrTableList.Add(objTrack1)
-                                    If arrdata Is Nothing Then
-                                        ReDim arrdata(0)
-                                        arrdata(0) = objTrack1.Description
+                                    arrTableList.Add(objTable)
+                                    If arrDescriptions Is Nothing Then
+                                        ReDim arrDescriptions(0)
+                                        arrDescriptions(0) = objTable.Description
                                     Else
-                                        ReDim Preserve arrdata(UBound(arrdata) + 1)
-                                        arrdata(UBound(arrdata)) = objTrack1.Description
+                                        ReDim Preserve arrDescriptions(UBound(arrDescriptions) + 1)
+                                        arrDescriptions(UBound(arrDescriptions)) = objTable.Description
                                     End If
                                 Next
-                                Dim userInput2 As UserInputEvent = PresentUserOptions("Select Table", arrdata, 100)
-                                If userInput2 IsNot Nothing Then
-                                    If userInput2.Status = 0 Then
-                                        If userInput2.Values.SelectedIndices IsNot Nothing Then
-                                            If userInput2.Values.SelectedIndices.Count = 1 Then
+                                Dim userInput As UserInputEvent = PresentUserOptions("Select Table", arrDescriptions, 100)
+                                If userInput IsNot Nothing Then
+                                    If userInput.Status = 0 Then
+                                        If userInput.Values.SelectedIndices IsNot Nothing Then
+                                            If userInput.Values.SelectedIndices.Count = 1 Then
                                                 ' CurrentTableNo holds the list index, not the table
-                                                ' number. arrTableList and arrdata are built in the
-                                                ' same order, so the index selects the matching
-                                                ' record.
-                                                CurrentTableNo = userInput2.Values.SelectedIndices(0)
+                                                ' number. arrTableList and arrDescriptions are built
+                                                ' in the same order, so the index selects the
+                                                ' matching record.
+                                                CurrentTableNo = userInput.Values.SelectedIndices(0)
                                                 objTrack = arrTableList(CurrentTableNo)
                                                 PatStage = PayAtTableStages.ConfirmTable
                                             End If
@@ -387,35 +387,35 @@ Public Class PsdkInstance
                                         arrOpt.Add(New OptionsRec("Enter Amount", GratuityOptions.ManualEntry))
                                         Dim userOption As OptionsRec = ShowOptionsList("Select Gratuity", arrOpt, 100)
                                         If userOption IsNot Nothing Then
-                                            Dim Temp1 As Decimal = 0
+                                            Dim OnePercent As Decimal = 0
                                             ' ItemNo holds the GratuityOptions value given when
                                             ' the list was built, so the cast back relies on each
                                             ' OptionsRec carrying its enum value.
                                             objTrack.GratuityOption = userOption.ItemNo
                                             Dim GratuityAmount As Decimal = 0
-                                            ' Temp1 is one percent of the outstanding balance, not
+                                            ' OnePercent is one percent of the outstanding balance, not
                                             ' of PaymentAmount, so on a part payment the tip is
                                             ' still worked from the whole balance. Example: 45.00
                                             ' outstanding at 12.5 % gives 0.45 * 12.5 = 5.625,
                                             ' which Utilities.RoundUp takes to two places.
                                             If objTrack.OutStanding <> 0 Then
-                                                Temp1 = objTrack.OutStanding / 100
+                                                OnePercent = objTrack.OutStanding / 100
                                             End If
                                             Select Case objTrack.GratuityOption
                                                 Case GratuityOptions.Five_Perc
-                                                    GratuityAmount = Temp1 * 5
+                                                    GratuityAmount = OnePercent * 5
                                                     objTrack.GratuityValue = Utilities.RoundUp(GratuityAmount, 2)
                                                     PatStage = PayAtTableStages.SelectPaymentType
                                                 Case GratuityOptions.Ten_Perc
-                                                    GratuityAmount = Temp1 * 10
+                                                    GratuityAmount = OnePercent * 10
                                                     objTrack.GratuityValue = Utilities.RoundUp(GratuityAmount, 2)
                                                     PatStage = PayAtTableStages.SelectPaymentType
                                                 Case GratuityOptions.Twelve_HalfPerc
-                                                    GratuityAmount = Temp1 * 12.5
+                                                    GratuityAmount = OnePercent * 12.5
                                                     objTrack.GratuityValue = Utilities.RoundUp(GratuityAmount, 2)
                                                     PatStage = PayAtTableStages.SelectPaymentType
                                                 Case GratuityOptions.FiveTeen_Perc
-                                                    GratuityAmount = Temp1 * 15
+                                                    GratuityAmount = OnePercent * 15
                                                     objTrack.GratuityValue = Utilities.RoundUp(GratuityAmount, 2)
                                                     PatStage = PayAtTableStages.SelectPaymentType
                                                 Case GratuityOptions.ManualEntry
@@ -489,34 +489,34 @@ Public Class PsdkInstance
                             End If
                         Case PayAtTableStages.ProcessTransaction
                             If objTrack IsNot Nothing Then
-                                Dim obeSession As New PaymentSessionArgs(TransactionType.Payment)
-                                obeSession.TotalValue = objTrack.PaymentAmount
-                                obeSession.Gratuity = objTrack.GratuityValue
-                                obeSession.CurrencyCode = objTrack.Currency
+                                Dim objSessionArgs As New PaymentSessionArgs(TransactionType.Payment)
+                                objSessionArgs.TotalValue = objTrack.PaymentAmount
+                                objSessionArgs.Gratuity = objTrack.GratuityValue
+                                objSessionArgs.CurrencyCode = objTrack.Currency
 
-                                obeSession.IsRefund = objTrack.IsRefund
-                                obeSession.TrackOFfset = objTrack.TrackOffset
-                                obeSession.TrackType = objTrack.TrackType
-                                obeSession.TransPos = objTrack.TransPos
-                                obeSession.DeviceMode = m_eDevice_Mode
+                                objSessionArgs.IsRefund = objTrack.IsRefund
+                                objSessionArgs.TrackOFfset = objTrack.TrackOffset
+                                objSessionArgs.TrackType = objTrack.TrackType
+                                objSessionArgs.TransPos = objTrack.TransPos
+                                objSessionArgs.DeviceMode = m_eDevice_Mode
                                 ' Cash never goes to the terminal. Once confirmed, an Authorized
                                 ' Payment is built locally and reported through
                                 ' OnTransactionResult as if the terminal had returned it.
                                 If objTrack.PayMentTypeOption = PaymentTypeOptions.Cash Then
-                                    obeSession.PayType = PaymentType.Cash
-                                    obeSession.IsCash = True
+                                    objSessionArgs.PayType = PaymentType.Cash
+                                    objSessionArgs.IsCash = True
                                     Dim PayIn As String = ""
                                     PayIn += "Recived Cash" & vbLf
                                     PayIn += "From Customer" & vbLf
                                     ' EftSendValue is TotalValue plus Gratuity, so the
                                     ' confirmation shows the amount including the tip.
-                                    PayIn += "Amount : " & Utilities.FormatNumber(obeSession.EftSendValue, 2) & objTrack.Currency & vbLf
+                                    PayIn += "Amount : " & Utilities.FormatNumber(objSessionArgs.EftSendValue, 2) & objTrack.Currency & vbLf
                                     ' A timeout (Nothing) leaves the stage at ProcessTransaction,
                                     ' so the cash confirmation is asked for again.
-                                    Dim userinput67 As UserInputEvent = RequestUserInput(InputType.CONFIRM, PayIn, "", 100)
-                                    If userinput67 IsNot Nothing Then
-                                        If userinput67.Values.IsConfirmed = True Then
-                                            CurrentPaymentSession.PaySessionArgs = obeSession
+                                    Dim userInput As UserInputEvent = RequestUserInput(InputType.CONFIRM, PayIn, "", 100)
+                                    If userInput IsNot Nothing Then
+                                        If userInput.Values.IsConfirmed = True Then
+                                            CurrentPaymentSession.PaySessionArgs = objSessionArgs
                                             CurrentPaymentSession.PayMentResult = New VerifoneSdk.Payment()
                                             CurrentPaymentSession.PayMentResult.AuthResult = AuthorizationResult.Authorized
                                             ' SDK amounts are integers with a scale: 12.34 becomes
@@ -531,11 +531,11 @@ Public Class PsdkInstance
 
                                     End If
                                 Else
-                                    obeSession.IsCash = False
+                                    objSessionArgs.IsCash = False
                                     ' Card payments only start here. The result arrives later
                                     ' through the listener, and the loop waits in
                                     ' WaitingForPayment until the session-end event moves it on.
-                                    Dim objres As Result = MakePayment(obeSession)
+                                    Dim objres As Result = MakePayment(objSessionArgs)
                                     If objres.m_bError Then
                                         PresentCustomerContent(objres.m_szError, 5, PayAtTableStages.RequestTableList, DisplayType.Default)
                                         PatStage = PayAtTableStages.RequestTableList
@@ -596,8 +596,8 @@ Public Class PsdkInstance
                                                 strReceipt += "<body>"
                                                 strReceipt += "<div style=" & Chr(34) & "font-family: Courier;" & Chr(34) & ">"
 
-                                                For Each Item1 As String In ArrReceipt
-                                                    strReceipt += Item1 & "<br>"
+                                                For Each szLine As String In ArrReceipt
+                                                    strReceipt += szLine & "<br>"
                                                 Next
                                                 strReceipt += "</div>"
                                                 strReceipt += "</body>"
@@ -664,9 +664,9 @@ Public Class PsdkInstance
                                             Dim PayIn As String = ""
                                             PayIn += "Continue With Transaction" & vbLf
                                             PayIn += "Amount : " & Utilities.FormatNumber(objTrack.SubTotal, 2) & objTrack.Currency & vbLf
-                                            Dim userinput67 As UserInputEvent = RequestUserInput(InputType.CONFIRM, PayIn, "", 100)
-                                            If userinput67 IsNot Nothing Then
-                                                If userinput67.Values.IsConfirmed = True Then
+                                            Dim userInput As UserInputEvent = RequestUserInput(InputType.CONFIRM, PayIn, "", 100)
+                                            If userInput IsNot Nothing Then
+                                                If userInput.Values.IsConfirmed = True Then
                                                     PatStage = PayAtTableStages.TransactionPayPrompt
                                                 Else
                                                     PatStage = PayAtTableStages.RequestClerkId
@@ -688,8 +688,8 @@ Public Class PsdkInstance
                             End If
                         Case PayAtTableStages.ReleaseTable
                             If objTrack IsNot Nothing Then
-                                Dim objPatEvent1 As New PatEventArgs(PatStage, objTrack.TrackType & "|" & objTrack.TrackOffset & "|" & objTrack.TransPos)
-                                RaiseEvent OnPayAtTableEvent(Me, objPatEvent1)
+                                Dim objReleaseEvent As New PatEventArgs(PatStage, objTrack.TrackType & "|" & objTrack.TrackOffset & "|" & objTrack.TransPos)
+                                RaiseEvent OnPayAtTableEvent(Me, objReleaseEvent)
                             End If
 
                     End Select
@@ -1958,9 +1958,9 @@ Public Class PsdkInstance
             ' worker therefore raises OnTransactionResult for the payment before OnSessionEnded,
             ' and before the pay-at-table loop leaves WaitingForPayment.
             If e.EventType = Listener.EventTypes.PaymentCompleted Then
-                Dim TheEvent As New Listener.ProcessEventArgs
-                TheEvent.EventType = Listener.EventTypes.EndTheSession
-                m_objEventQueue.AddEvent(TheEvent)
+                Dim objEndEvent As New Listener.ProcessEventArgs
+                objEndEvent.EventType = Listener.EventTypes.EndTheSession
+                m_objEventQueue.AddEvent(objEndEvent)
             End If
             ' Waiters are signalled here on the listener thread, while the handlers for the same
             ' event run later on the queue thread. A blocked call such as Login can therefore
