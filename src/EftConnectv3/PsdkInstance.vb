@@ -718,9 +718,9 @@ Public Class PsdkInstance
             iDiviser = Utilities.StringToInt(szDiviser)
         End If
         If iDiviser > 0 Then
-            results = CDbl(CDbl(value) / CDbl(iDiviser))
+            results = value / iDiviser
         Else
-            results = CDbl(value)
+            results = value
         End If
         Return results
     End Function
