@@ -226,7 +226,6 @@ Public Class Listener
             .StatusCode = sdk_event.Status
         End With
         OnNotificationEvent(args)
-        Dim t_value = sdk_event.Type
         sdk_event.Status.ToString()
         If sdk_event.Message IsNot Nothing Then
             sdk_event.Message.ToString()
