@@ -52,10 +52,8 @@ Public Class cVerifonePdskTransaction
         Dim objResponse As TCPClientEx.cGetPacketResult = SendMessage(e.m_eMsgType, e.m_szResponseMessage, e.m_bReturnValue, e.m_szMessage1, e.m_szMessage2, e.m_szMessage3, e.m_szMessage4, e.m_bclearbuttons, e.m_szItemData, e.m_szTerminalIp, e.m_iEftNo, e.m_iResponseTimeout)
         If objResponse.m_bError = False Then
             Dim objResponseData As New SimpleJSONRead(objResponse.Data)
-            Dim szStatus As String = objResponseData.Item("Status")
             Dim eMsgType As eInstructionType = CType(objResponseData.GetInteger("Message"), eInstructionType)
             Dim szItemData As String = objResponseData.Item("ItemData")
-            Dim iValueType As Integer = objResponseData.GetInteger("ValueType")
             Dim iRes As Integer = objResponseData.GetInteger("ButtonResponse")
             Dim iEftNo As Integer = objResponseData.GetInteger("eftno")
             Dim szTerminalIP As String = objResponseData.Item("TerminalIP")
@@ -188,7 +186,6 @@ Public Class cVerifonePdskTransaction
         Dim szPanLast4Digits As String = ""
         Dim szAuthorisationCode As String = ""
         Dim szToken As String = ""
-        Dim szTransType As String = ""
         Dim szCardType As String = ""
         Dim szCurrencyCode As String = ""
 
