@@ -87,7 +87,7 @@ namespace EFTConnectV3
                 {
                     return Conversions.ToInteger(s);
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                     return 0;
                 }
@@ -348,7 +348,7 @@ namespace EFTConnectV3
                         szExpireDate
                     });
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                 }
                 return objRet;
@@ -614,7 +614,7 @@ namespace EFTConnectV3
                         objTillInformation
                     });
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                 }
                 return objRet;
@@ -680,7 +680,7 @@ namespace EFTConnectV3
             {
                 objGuardianConfig = objGuardianConfig.LoadConfig() ? objGuardianConfig : null;
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 objGuardianConfig = null;
             }
@@ -935,7 +935,7 @@ namespace EFTConnectV3
                         TaskCommand
                     });
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                 }
                 return objRet;
