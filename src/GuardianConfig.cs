@@ -36,8 +36,8 @@ namespace EFTConnectV3
 		public bool LoadConfig()
 		{
 			bool result = false;
-			string text = "C:\\SagePay\\Guardian\\config\\guardianconfig.xml";
-			if (Utilities.FileExists(text))
+			string szConfigFile = "C:\\SagePay\\Guardian\\config\\guardianconfig.xml";
+			if (Utilities.FileExists(szConfigFile))
 			{
 				XmlDocument xmlDocument = new XmlDocument();
 				// With no resolver, DTDs and external references in the file are not fetched while
@@ -45,7 +45,7 @@ namespace EFTConnectV3
 				xmlDocument.XmlResolver = null;
 				try
 				{
-					xmlDocument.Load(text);
+					xmlDocument.Load(szConfigFile);
 					result = true;
 				}
 				catch (Exception)
