@@ -421,12 +421,12 @@ namespace EFTConnectV3
 
                 m_bGUIShown = true;
 
-                ReceiptProvider rp = new ReceiptProvider();
+                ReceiptProvider objReceiptProvider = new ReceiptProvider();
 
                 // This ensures that the receipts are initialised 
-                rp.InitialiseReceipts();
+                objReceiptProvider.InitialiseReceipts();
 
-                m_objReceipt.Start(rp); // GUI shows here
+                m_objReceipt.Start(objReceiptProvider); // GUI shows here
 
                 // Transaction should yield until the GUI closes 
                 try
@@ -453,15 +453,15 @@ namespace EFTConnectV3
 
             if (nonGuiTransaction != null)
             {
-                string? testMessage = nonGuiTransaction.StatusMessage;
-                if (testMessage != null)
+                string? statusMessage = nonGuiTransaction.StatusMessage;
+                if (statusMessage != null)
                 {
-                    if (lastStatusMessage != testMessage)
+                    if (lastStatusMessage != statusMessage)
                     {
-                        lastStatusMessage = testMessage;
+                        lastStatusMessage = statusMessage;
                         ClientInstruction clientInstruction = new ClientInstruction();
                         clientInstruction.Instruction = ClientInstruction.InstructionType.INSTRUCTIONTYPE_STATUSMESSAGE;
-                        clientInstruction.Message1 = testMessage;
+                        clientInstruction.Message1 = statusMessage;
                         HandleClientInstruction(ref clientInstruction);
                     }
                 }
@@ -620,20 +620,20 @@ namespace EFTConnectV3
                 return objRet;
             }
 
-            ReportHook objTransaction = new ReportHook();
+            ReportHook objReportHook = new ReportHook();
 
-            ReceiptProvider rp = new ReceiptProvider();
+            ReceiptProvider objReceiptProvider = new ReceiptProvider();
 
             // This ensures that the receipts are initialised 
-            rp.InitialiseReceipts();
+            objReceiptProvider.InitialiseReceipts();
 
             m_objReceipt = new cSagePayReceipt();
 
-            m_objReceipt.Start(rp);
+            m_objReceipt.Start(objReceiptProvider);
 
             try
             {
-                objRet.m_bReturn = objTransaction.Process(ref objTillInformation, objReportType);
+                objRet.m_bReturn = objReportHook.Process(ref objTillInformation, objReportType);
             }
             catch (Exception e)
             {
@@ -646,7 +646,7 @@ namespace EFTConnectV3
             if (objRet.m_bReturn)
             {
                 objRet.m_szMessage = "OK";
-                objRet.m_szReport = objTransaction.Report;
+                objRet.m_szReport = objReportHook.Report;
             }
             else
             {
