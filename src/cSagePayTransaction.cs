@@ -468,7 +468,7 @@ namespace EFTConnectV3
             }
         }
 
-        public ProcessTransactionResult ProcessTransaction2(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE transactionType, int iTransactionAmount, bool bCustomerNotPresent, string szReferenceText, TillInformation objTillInformation, string szToken, string szExpireDate)
+        public ProcessTransactionResult ProcessNonGuiTransaction(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE transactionType, int iTransactionAmount, bool bCustomerNotPresent, string szReferenceText, TillInformation objTillInformation, string szToken, string szExpireDate)
         {
             ProcessTransactionResult objRet = new ProcessTransactionResult();
 
