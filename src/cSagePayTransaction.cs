@@ -750,7 +750,7 @@ namespace EFTConnectV3
                         ProcessReportResult objResult = ProcessTaskCommand(taskType);
                         response = string.Empty;
                         response += "{";
-                        response += Utilities.AddJSONField("Message", 9998.ToString(), bQuote: false, bAddComma: true);
+                        response += Utilities.AddJSONField("Message", ((int)eInstructionType.ReportResult).ToString(), bQuote: false, bAddComma: true);
                         response += Utilities.AddJSONField("ResponseMessage", objResult.m_szMessage, bQuote: true, bAddComma: true);
                         response += Utilities.AddJSONField("ReportData", objResult.m_szReport, bQuote: true, bAddComma: true);
                         response += Utilities.AddJSONField("returnValue", Conversions.ToString(objResult.m_bReturn), bQuote: false, bAddComma: false);
@@ -773,7 +773,7 @@ namespace EFTConnectV3
                         ProcessReportResult objResult = ProcessReport(reportType, objTillInformation);
                         response = string.Empty;
                         response += "{";
-                        response += Utilities.AddJSONField("Message", 9998.ToString(), bQuote: false, bAddComma: true);
+                        response += Utilities.AddJSONField("Message", ((int)eInstructionType.ReportResult).ToString(), bQuote: false, bAddComma: true);
                         response += Utilities.AddJSONField("ResponseMessage", objResult.m_szMessage, bQuote: true, bAddComma: true);
                         response += Utilities.AddJSONField("returnValue", Conversions.ToString(objResult.m_bReturn), bQuote: false, bAddComma: false);
                         response += "}";
@@ -810,7 +810,7 @@ namespace EFTConnectV3
 
                                     response = string.Empty;
                                     response += "{";
-                                    response += Utilities.AddJSONField("Message", 9999.ToString(), bQuote: false, bAddComma: true);
+                                    response += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), bQuote: false, bAddComma: true);
                                     response += Utilities.AddJSONField("AuthorisationCode", objResult.m_objtransactionInfo.AuthorisationCode, bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardClass", ((int)objResult.m_objtransactionInfo.CardClass).ToString(), bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardHolderName", objResult.m_objtransactionInfo.CardHolderName, bQuote: true, bAddComma: true);
@@ -862,7 +862,7 @@ namespace EFTConnectV3
 
                                     response = string.Empty;
                                     response += "{";
-                                    response += Utilities.AddJSONField("Message", 9999.ToString(), bQuote: false, bAddComma: true);
+                                    response += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), bQuote: false, bAddComma: true);
                                     response += Utilities.AddJSONField("AuthorisationCode", directTransactionResult.m_authCode, bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardClass", directTransactionResult.m_szCardClass, bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardHolderName", directTransactionResult.m_szCardHolderName, bQuote: true, bAddComma: true);
@@ -1029,7 +1029,7 @@ namespace EFTConnectV3
             string response = string.Empty;
 
             response += "{";
-            response += Utilities.AddJSONField("message", 9997.ToString(), bQuote: false, bAddComma: true);
+            response += Utilities.AddJSONField("message", ((int)eInstructionType.ReceiptData).ToString(), bQuote: false, bAddComma: true);
             response += Utilities.AddJSONField("reportdata", szData, bQuote: true, bAddComma: true);
             response += Utilities.AddJSONField("type", szType, bQuote: true, bAddComma: true);
             response += Utilities.AddJSONField("signature", Conversions.ToString(bSignature), bQuote: false, bAddComma: false);
