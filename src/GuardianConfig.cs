@@ -61,7 +61,6 @@ namespace EFTConnectV3
 					m_szAddress4 = Utilities.GetXMLValue(xmlDocument, "CommonConfig", "TillInformation", "Address4");
 					m_szPhoneNumber = Utilities.GetXMLValue(xmlDocument, "CommonConfig", "TillInformation", "PhoneNumber");
 				}
-				xmlDocument = null;
 			}
 			return result;
 		}

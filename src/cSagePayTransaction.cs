@@ -300,12 +300,6 @@ namespace EFTConnectV3
                 session.StopClient();
             }
 
-            parms = null;
-            login = null;
-            transactionInfo = null;
-            transaction = null;
-            session = null;
-
             return directTransactionResult;
         }
 
