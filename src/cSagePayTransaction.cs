@@ -87,7 +87,7 @@ namespace EFTConnectV3
                 {
                     return Conversions.ToInteger(s);
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                     return 0;
                 }
@@ -300,12 +300,6 @@ namespace EFTConnectV3
                 session.StopClient();
             }
 
-            parms = null;
-            login = null;
-            transactionInfo = null;
-            transaction = null;
-            session = null;
-
             return directTransactionResult;
         }
 
@@ -348,7 +342,7 @@ namespace EFTConnectV3
                         szExpireDate
                     });
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                 }
                 return objRet;
@@ -421,12 +415,12 @@ namespace EFTConnectV3
 
                 m_bGUIShown = true;
 
-                ReceiptProvider rp = new ReceiptProvider();
+                ReceiptProvider objReceiptProvider = new ReceiptProvider();
 
                 // This ensures that the receipts are initialised 
-                rp.InitialiseReceipts();
+                objReceiptProvider.InitialiseReceipts();
 
-                m_objReceipt.Start(rp); // GUI shows here
+                m_objReceipt.Start(objReceiptProvider); // GUI shows here
 
                 // Transaction should yield until the GUI closes 
                 try
@@ -453,22 +447,22 @@ namespace EFTConnectV3
 
             if (nonGuiTransaction != null)
             {
-                string? testMessage = nonGuiTransaction.StatusMessage;
-                if (testMessage != null)
+                string? statusMessage = nonGuiTransaction.StatusMessage;
+                if (statusMessage != null)
                 {
-                    if (lastStatusMessage != testMessage)
+                    if (lastStatusMessage != statusMessage)
                     {
-                        lastStatusMessage = testMessage;
+                        lastStatusMessage = statusMessage;
                         ClientInstruction clientInstruction = new ClientInstruction();
                         clientInstruction.Instruction = ClientInstruction.InstructionType.INSTRUCTIONTYPE_STATUSMESSAGE;
-                        clientInstruction.Message1 = testMessage;
+                        clientInstruction.Message1 = statusMessage;
                         HandleClientInstruction(ref clientInstruction);
                     }
                 }
             }
         }
 
-        public ProcessTransactionResult ProcessTransaction2(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE transactionType, int iTransactionAmount, bool bCustomerNotPresent, string szReferenceText, TillInformation objTillInformation, string szToken, string szExpireDate)
+        public ProcessTransactionResult ProcessNonGuiTransaction(TransactionHook.TRANSACTIONHOOK_TRANSACTIONTYPE transactionType, int iTransactionAmount, bool bCustomerNotPresent, string szReferenceText, TillInformation objTillInformation, string szToken, string szExpireDate)
         {
             ProcessTransactionResult objRet = new ProcessTransactionResult();
 
@@ -614,26 +608,26 @@ namespace EFTConnectV3
                         objTillInformation
                     });
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                 }
                 return objRet;
             }
 
-            ReportHook objTransaction = new ReportHook();
+            ReportHook objReportHook = new ReportHook();
 
-            ReceiptProvider rp = new ReceiptProvider();
+            ReceiptProvider objReceiptProvider = new ReceiptProvider();
 
             // This ensures that the receipts are initialised 
-            rp.InitialiseReceipts();
+            objReceiptProvider.InitialiseReceipts();
 
             m_objReceipt = new cSagePayReceipt();
 
-            m_objReceipt.Start(rp);
+            m_objReceipt.Start(objReceiptProvider);
 
             try
             {
-                objRet.m_bReturn = objTransaction.Process(ref objTillInformation, objReportType);
+                objRet.m_bReturn = objReportHook.Process(ref objTillInformation, objReportType);
             }
             catch (Exception e)
             {
@@ -646,7 +640,7 @@ namespace EFTConnectV3
             if (objRet.m_bReturn)
             {
                 objRet.m_szMessage = "OK";
-                objRet.m_szReport = objTransaction.Report;
+                objRet.m_szReport = objReportHook.Report;
             }
             else
             {
@@ -680,7 +674,7 @@ namespace EFTConnectV3
             {
                 objGuardianConfig = objGuardianConfig.LoadConfig() ? objGuardianConfig : null;
             }
-            catch (Exception e)
+            catch (Exception)
             {
                 objGuardianConfig = null;
             }
@@ -750,7 +744,7 @@ namespace EFTConnectV3
                         ProcessReportResult objResult = ProcessTaskCommand(taskType);
                         response = string.Empty;
                         response += "{";
-                        response += Utilities.AddJSONField("Message", 9998.ToString(), bQuote: false, bAddComma: true);
+                        response += Utilities.AddJSONField("Message", ((int)eInstructionType.ReportResult).ToString(), bQuote: false, bAddComma: true);
                         response += Utilities.AddJSONField("ResponseMessage", objResult.m_szMessage, bQuote: true, bAddComma: true);
                         response += Utilities.AddJSONField("ReportData", objResult.m_szReport, bQuote: true, bAddComma: true);
                         response += Utilities.AddJSONField("returnValue", Conversions.ToString(objResult.m_bReturn), bQuote: false, bAddComma: false);
@@ -773,7 +767,7 @@ namespace EFTConnectV3
                         ProcessReportResult objResult = ProcessReport(reportType, objTillInformation);
                         response = string.Empty;
                         response += "{";
-                        response += Utilities.AddJSONField("Message", 9998.ToString(), bQuote: false, bAddComma: true);
+                        response += Utilities.AddJSONField("Message", ((int)eInstructionType.ReportResult).ToString(), bQuote: false, bAddComma: true);
                         response += Utilities.AddJSONField("ResponseMessage", objResult.m_szMessage, bQuote: true, bAddComma: true);
                         response += Utilities.AddJSONField("returnValue", Conversions.ToString(objResult.m_bReturn), bQuote: false, bAddComma: false);
                         response += "}";
@@ -810,7 +804,7 @@ namespace EFTConnectV3
 
                                     response = string.Empty;
                                     response += "{";
-                                    response += Utilities.AddJSONField("Message", 9999.ToString(), bQuote: false, bAddComma: true);
+                                    response += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), bQuote: false, bAddComma: true);
                                     response += Utilities.AddJSONField("AuthorisationCode", objResult.m_objtransactionInfo.AuthorisationCode, bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardClass", ((int)objResult.m_objtransactionInfo.CardClass).ToString(), bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardHolderName", objResult.m_objtransactionInfo.CardHolderName, bQuote: true, bAddComma: true);
@@ -862,7 +856,7 @@ namespace EFTConnectV3
 
                                     response = string.Empty;
                                     response += "{";
-                                    response += Utilities.AddJSONField("Message", 9999.ToString(), bQuote: false, bAddComma: true);
+                                    response += Utilities.AddJSONField("Message", ((int)eInstructionType.TransactionResult).ToString(), bQuote: false, bAddComma: true);
                                     response += Utilities.AddJSONField("AuthorisationCode", directTransactionResult.m_authCode, bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardClass", directTransactionResult.m_szCardClass, bQuote: true, bAddComma: true);
                                     response += Utilities.AddJSONField("CardHolderName", directTransactionResult.m_szCardHolderName, bQuote: true, bAddComma: true);
@@ -935,7 +929,7 @@ namespace EFTConnectV3
                         TaskCommand
                     });
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
                 }
                 return objRet;
@@ -1029,7 +1023,7 @@ namespace EFTConnectV3
             string response = string.Empty;
 
             response += "{";
-            response += Utilities.AddJSONField("message", 9997.ToString(), bQuote: false, bAddComma: true);
+            response += Utilities.AddJSONField("message", ((int)eInstructionType.ReceiptData).ToString(), bQuote: false, bAddComma: true);
             response += Utilities.AddJSONField("reportdata", szData, bQuote: true, bAddComma: true);
             response += Utilities.AddJSONField("type", szType, bQuote: true, bAddComma: true);
             response += Utilities.AddJSONField("signature", Conversions.ToString(bSignature), bQuote: false, bAddComma: false);
