@@ -173,7 +173,7 @@ namespace EFTConnectV3
                         }
 
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
 
                     }
@@ -201,7 +201,7 @@ namespace EFTConnectV3
                         result = m_objReconsileEvent.WaitForResult(20);
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
 
                 }
@@ -312,7 +312,7 @@ namespace EFTConnectV3
                     PaymentSdk.ConfigureLogFile(m_szAppPath + @"\logfiles\P_logfile.txt", 512000);
                     PaymentSdk.ConfigureLogLevel(PsdkLogLevel.Debug);
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -331,7 +331,7 @@ namespace EFTConnectV3
                         }
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
 
                 }
@@ -528,7 +528,7 @@ namespace EFTConnectV3
                         result = payment_sdk_.TransactionManager.StartPayment(CurrentPaymentSession.PaymentItem);
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -864,7 +864,7 @@ namespace EFTConnectV3
                         {
                             payment_sdk_.Dispose();
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
 
                         }
@@ -931,7 +931,7 @@ namespace EFTConnectV3
                                 result = m_objBasketEvent.WaitForResult(10);
                             }
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
@@ -957,7 +957,7 @@ namespace EFTConnectV3
                         result = m_objTransactionEvent.WaitForResult(m_szAppPath, 10);
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -978,7 +978,7 @@ namespace EFTConnectV3
                         result = true;
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -1009,7 +1009,7 @@ namespace EFTConnectV3
                         }
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -1042,7 +1042,7 @@ namespace EFTConnectV3
                         {
                             payment_sdk_.TransactionManager.SendInputResponse(m_objUserInputEventResponse);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
@@ -1063,7 +1063,7 @@ namespace EFTConnectV3
                         {
                             payment_sdk_.TransactionManager.SendInputResponse(m_objUserInputEventResponse);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
@@ -1133,7 +1133,7 @@ namespace EFTConnectV3
                         result = m_objUserInputEvent.WaitForResult(m_szAppPath, iTimeOutSec);
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -1158,7 +1158,7 @@ namespace EFTConnectV3
                         result = m_objCommerceEvent.WaitForResult(m_szAppPath, iTimeOutSec + 3);
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -1188,7 +1188,7 @@ namespace EFTConnectV3
                         }
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
 
@@ -2038,7 +2038,7 @@ namespace EFTConnectV3
                 {
                     payment_sdk_.TearDown();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
