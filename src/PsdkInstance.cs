@@ -1262,7 +1262,7 @@ namespace EFTConnectV3
         /// </summary>
         public class ReconsileEventResult
         {
-            private string m_szszWaitNotification = "";
+            private string m_szWaitNotification = "";
             private AutoResetEvent AutoReset = new AutoResetEvent(false);
             private VerifoneSdk.ReconciliationEvent m_objResult;
             /// <summary>
@@ -1271,7 +1271,7 @@ namespace EFTConnectV3
             /// </summary>
             public void Reset(string szWaitNotification)
             {
-                m_szszWaitNotification = szWaitNotification;
+                m_szWaitNotification = szWaitNotification;
                 AutoReset.Reset();
             }
 
@@ -1296,7 +1296,7 @@ namespace EFTConnectV3
             public void GotEvent(VerifoneSdk.ReconciliationEvent objEvent)
             {
                 string type = objEvent.Type ?? "";
-                if (type == m_szszWaitNotification)
+                if (type == m_szWaitNotification)
                 {
                     m_objResult = objEvent;
                     AutoReset.Set();
@@ -1310,12 +1310,12 @@ namespace EFTConnectV3
         /// </summary>
         public class TransactionEventResult
         {
-            private string m_szszWaitNotification = "";
+            private string m_szWaitNotification = "";
             private AutoResetEvent AutoReset = new AutoResetEvent(false);
             private VerifoneSdk.TransactionEvent m_objResult;
             public void Reset(string szWaitNotification)
             {
-                m_szszWaitNotification = szWaitNotification;
+                m_szWaitNotification = szWaitNotification;
                 AutoReset.Reset();
             }
 
@@ -1345,7 +1345,7 @@ namespace EFTConnectV3
             public void GotEvent(VerifoneSdk.TransactionEvent objEvent)
             {
                 string type = objEvent.Type ?? "";
-                if (type.Equals(m_szszWaitNotification))
+                if (type.Equals(m_szWaitNotification))
                 {
                     m_objResult = objEvent;
                     AutoReset.Set();
@@ -1358,13 +1358,13 @@ namespace EFTConnectV3
         /// </summary>
         public class BasketEventResult
         {
-            private string m_szszWaitNotification = "";
+            private string m_szWaitNotification = "";
             private AutoResetEvent AutoReset = new AutoResetEvent(false);
             private VerifoneSdk.BasketEvent m_objResult;
 
             public void Reset(string szWaitNotification)
             {
-                m_szszWaitNotification = szWaitNotification;
+                m_szWaitNotification = szWaitNotification;
                 AutoReset.Reset();
             }
 
@@ -1383,7 +1383,7 @@ namespace EFTConnectV3
             public void GotEvent(VerifoneSdk.BasketEvent objEvent)
             {
                 string type = objEvent.Type ?? "";
-                if (type == m_szszWaitNotification)
+                if (type == m_szWaitNotification)
                 {
                     m_objResult = objEvent;
                     AutoReset.Set();
@@ -1397,12 +1397,12 @@ namespace EFTConnectV3
         /// </summary>
         private class CommerceEventResult
         {
-            private string m_szszWaitNotification = "";
+            private string m_szWaitNotification = "";
             private AutoResetEvent AutoReset = new AutoResetEvent(false);
             private VerifoneSdk.CommerceEvent m_objResult;
             public void Reset(string szWaitNotification)
             {
-                m_szszWaitNotification = szWaitNotification;
+                m_szWaitNotification = szWaitNotification;
                 AutoReset.Reset();
             }
 
@@ -1424,7 +1424,7 @@ namespace EFTConnectV3
             public void GotEvent(VerifoneSdk.CommerceEvent objEvent)
             {
                 string type = objEvent.Type ?? "";
-                if (type == m_szszWaitNotification)
+                if (type == m_szWaitNotification)
                 {
                     m_objResult = objEvent;
                     AutoReset.Set();
@@ -1438,12 +1438,12 @@ namespace EFTConnectV3
         /// </summary>
         private class UserInputEventResult
         {
-            private string m_szszWaitNotification = "";
+            private string m_szWaitNotification = "";
             private AutoResetEvent AutoReset = new AutoResetEvent(false);
             private VerifoneSdk.UserInputEvent m_objResult;
             public void Reset(string szWaitNotification)
             {
-                m_szszWaitNotification = szWaitNotification;
+                m_szWaitNotification = szWaitNotification;
                 AutoReset.Reset();
             }
 
@@ -1465,7 +1465,7 @@ namespace EFTConnectV3
             public void GotEvent(VerifoneSdk.UserInputEvent objEvent)
             {
                 string type = objEvent.Type ?? "";
-                if (type == m_szszWaitNotification)
+                if (type == m_szWaitNotification)
                 {
                     m_objResult = objEvent;
                     AutoReset.Set();
