@@ -801,18 +801,18 @@ namespace EFTConnectV3
                 m_objUserInputEventResponse = eventMsg.GenerateUserInputEventResponse();
                 if (eventMsg.RequestParameters.InputType != null)
                 {
-                    VerifoneSdk.InputType iInputType = (VerifoneSdk.InputType)eventMsg.RequestParameters.InputType;
+                    VerifoneSdk.InputType eInputType = (VerifoneSdk.InputType)eventMsg.RequestParameters.InputType;
                     // Value requests are shown as alphanumeric entry. Confirmations are shown as
                     // YES/NO buttons. The input type travels as text in the item data so the till
                     // can pass it back.
-                    if (iInputType == VerifoneSdk.InputType.Value)
+                    if (eInputType == VerifoneSdk.InputType.Value)
                     {
                         {
                             OnStatusMessage?.Invoke(this, new StatusEventArgs(cTransactionBase.eInstructionType.GetValue, eventMsg.RequestParameters.Content, false, "YES", "NO", "", "", true, Conversions.ToString(eventMsg.RequestParameters.InputType), DeviceMode, EftNo, TerminalIp, cTransactionBase.eSagePayGetValueType.AlphaNumeric));
                             return;
                         }
                     }
-                    else if (iInputType == VerifoneSdk.InputType.Confirmation)
+                    else if (eInputType == VerifoneSdk.InputType.Confirmation)
                     {
                         {
                             OnStatusMessage?.Invoke(this, new StatusEventArgs(cTransactionBase.eInstructionType.ShowButtonPrompt, eventMsg.RequestParameters.Content, false, "YES", "NO", "", "", true, Conversions.ToString(eventMsg.RequestParameters.InputType), DeviceMode, EftNo, TerminalIp, cTransactionBase.eSagePayGetValueType.Numeric));
@@ -1607,7 +1607,7 @@ namespace EFTConnectV3
                 VerifoneSdk.Decimal? tax = null;
                 VerifoneSdk.Decimal? discounts = null;
                 VerifoneSdk.Decimal? donationAmount = null;
-                VerifoneSdk.Decimal v2 = new VerifoneSdk.Decimal(2, (long)Math.Round(e.EftSendValue * new decimal(100)));
+                VerifoneSdk.Decimal total = new VerifoneSdk.Decimal(2, (long)Math.Round(e.EftSendValue * new decimal(100)));
                 if (MerchandiseItem != null)
                 {
                     MerchandiseItem.Dispose();
@@ -1647,7 +1647,7 @@ namespace EFTConnectV3
                 }
 
                 CurrentAmountTotals = VerifoneSdk.AmountTotals.Create(true);
-                CurrentAmountTotals.SetWithAmounts(tax, discounts, gratuity, fees, cashBack, donationAmount, v2);
+                CurrentAmountTotals.SetWithAmounts(tax, discounts, gratuity, fees, cashBack, donationAmount, total);
                 Merch_list.Add(MerchandiseItem);
             }
 
@@ -1990,17 +1990,17 @@ namespace EFTConnectV3
             /// </summary>
             public Listener.ProcessEventArgs GetNewEvent()
             {
-                var result1 = default(Listener.ProcessEventArgs);
+                var result = default(Listener.ProcessEventArgs);
                 lock (m_arrEvents)
                 {
                     if (m_arrEvents.Count > 0)
                     {
-                        result1 = m_arrEvents[0];
+                        result = m_arrEvents[0];
                         m_arrEvents.RemoveAt(0);
                     }
                 }
 
-                return result1;
+                return result;
             }
 
             #region "IDisposable Support"
@@ -2209,8 +2209,8 @@ namespace EFTConnectV3
                         // before a new clerk starts.
                         if (m_objCurrentTrack != null)
                         {
-                            PatEventArgs args2 = new PatEventArgs(PayAtTableStages.ReleaseTable, m_objCurrentTrack.TrackType.ToString() + "|" + m_objCurrentTrack.TrackOffset.ToString() + "|" + m_objCurrentTrack.TransPos.ToString());
-                            OnPayAtTableEvent?.Invoke(this, args2);
+                            PatEventArgs releaseArgs = new PatEventArgs(PayAtTableStages.ReleaseTable, m_objCurrentTrack.TrackType.ToString() + "|" + m_objCurrentTrack.TrackOffset.ToString() + "|" + m_objCurrentTrack.TransPos.ToString());
+                            OnPayAtTableEvent?.Invoke(this, releaseArgs);
                             m_objCurrentTrack = null;
                         }
 
@@ -2260,8 +2260,8 @@ namespace EFTConnectV3
                     {
                         if (m_objCurrentTrack != null)
                         {
-                            PatEventArgs args2 = new PatEventArgs(PayAtTableStages.ReleaseTable, m_objCurrentTrack.TrackType.ToString() + "|" + m_objCurrentTrack.TrackOffset.ToString() + "|" + m_objCurrentTrack.TransPos.ToString());
-                            OnPayAtTableEvent?.Invoke(this, args2);
+                            PatEventArgs releaseArgs = new PatEventArgs(PayAtTableStages.ReleaseTable, m_objCurrentTrack.TrackType.ToString() + "|" + m_objCurrentTrack.TrackOffset.ToString() + "|" + m_objCurrentTrack.TransPos.ToString());
+                            OnPayAtTableEvent?.Invoke(this, releaseArgs);
                             m_objCurrentTrack = null;
                         }
 
@@ -2275,52 +2275,52 @@ namespace EFTConnectV3
                             string[] TrackList = args.ResponseData.Split('|');
                             string[] OptionsList = null;
                             List<TrackData> TrakDataList = new List<TrackData>();
-                            foreach (var Str in TrackList)
+                            foreach (var Record in TrackList)
                             {
-                                string[] Parts = Str.Split(',');
-                                TrackData T = new TrackData();
+                                string[] Parts = Record.Split(',');
+                                TrackData Track = new TrackData();
                                 for (int i = 0, loopTo = Parts.Length - 1; i <= loopTo; i++)
                                 {
                                     switch (i)
                                     {
                                         case 0:
                                             {
-                                                T.TrackType = Utilities.StringToInt(Parts[i]);
+                                                Track.TrackType = Utilities.StringToInt(Parts[i]);
                                                 break;
                                             }
                                         case 1:
                                             {
-                                                T.TransPos = Utilities.StringToInt(Parts[i]);
+                                                Track.TransPos = Utilities.StringToInt(Parts[i]);
                                                 break;
                                             }
                                         case 2:
                                             {
-                                                T.TrackOffset = Utilities.StringToLong(Parts[i]);
+                                                Track.TrackOffset = Utilities.StringToLong(Parts[i]);
                                                 break;
                                             }
                                         case 3:
                                             {
-                                                T.Desc = Parts[i];
+                                                Track.Desc = Parts[i];
                                                 break;
                                             }
                                         case 4:
                                             {
-                                                T.SubTotal = (decimal)Utilities.StringToDouble(Parts[i]);
+                                                Track.SubTotal = (decimal)Utilities.StringToDouble(Parts[i]);
                                                 break;
                                             }
                                     }
                                 }
 
-                                TrakDataList.Add(T);
+                                TrakDataList.Add(Track);
                                 if (OptionsList == null)
                                 {
                                     OptionsList = new string[1];
-                                    OptionsList[0] = T.Description;
+                                    OptionsList[0] = Track.Description;
                                 }
                                 else
                                 {
                                     Array.Resize(ref OptionsList, OptionsList.Length + 1);
-                                    OptionsList[OptionsList.Length - 1] = T.Description;
+                                    OptionsList[OptionsList.Length - 1] = Track.Description;
                                 }
                             }
 
@@ -2436,13 +2436,13 @@ namespace EFTConnectV3
                     {
                         if (m_objCurrentTrack != null)
                         {
-                            var VerifoneSdk_OptionsList = new List<OptionsRec>();
+                            var arrOptions = new List<OptionsRec>();
                             // Item numbers match PayInFullOption: 1 means full, 2 means partial
                             // and 3 means cancel.
-                            VerifoneSdk_OptionsList.Add(new OptionsRec("Pay " + Utilities.FormatNumber((double)m_objCurrentTrack.OutStanding, 2) + m_objCurrentTrack.Currency, 1L));
-                            VerifoneSdk_OptionsList.Add(new OptionsRec("Partial Payment", 2L));
-                            VerifoneSdk_OptionsList.Add(new OptionsRec("Cancel", 3L));
-                            var SelectedItem = ShowOptionsList("Select Full/Partial Payment", VerifoneSdk_OptionsList, 100);
+                            arrOptions.Add(new OptionsRec("Pay " + Utilities.FormatNumber((double)m_objCurrentTrack.OutStanding, 2) + m_objCurrentTrack.Currency, 1L));
+                            arrOptions.Add(new OptionsRec("Partial Payment", 2L));
+                            arrOptions.Add(new OptionsRec("Cancel", 3L));
+                            var SelectedItem = ShowOptionsList("Select Full/Partial Payment", arrOptions, 100);
                             if (SelectedItem != null)
                             {
                                 m_objCurrentTrack.PayMentOption = (PayInFullOption)(int)SelectedItem.ItemNo;
@@ -2547,21 +2547,21 @@ namespace EFTConnectV3
                             {
                                 if (m_objCurrentTrack.OutStanding > 0m)
                                 {
-                                    var VerifoneSdk_OptionsList = new List<OptionsRec>();
-                                    VerifoneSdk_OptionsList.Add(new OptionsRec("No Gratuity", 0L));
-                                    VerifoneSdk_OptionsList.Add(new OptionsRec("5 %", 1L));
-                                    VerifoneSdk_OptionsList.Add(new OptionsRec("10 %", 2L));
-                                    VerifoneSdk_OptionsList.Add(new OptionsRec("12.5 %", 3L));
-                                    VerifoneSdk_OptionsList.Add(new OptionsRec("15 %", 4L));
-                                    VerifoneSdk_OptionsList.Add(new OptionsRec("Enter Amount", 5L));
-                                    var SelectedItem = this.ShowOptionsList("Select Gratuity", VerifoneSdk_OptionsList, 100);
+                                    var arrOptions = new List<OptionsRec>();
+                                    arrOptions.Add(new OptionsRec("No Gratuity", 0L));
+                                    arrOptions.Add(new OptionsRec("5 %", 1L));
+                                    arrOptions.Add(new OptionsRec("10 %", 2L));
+                                    arrOptions.Add(new OptionsRec("12.5 %", 3L));
+                                    arrOptions.Add(new OptionsRec("15 %", 4L));
+                                    arrOptions.Add(new OptionsRec("Enter Amount", 5L));
+                                    var SelectedItem = this.ShowOptionsList("Select Gratuity", arrOptions, 100);
                                     if (SelectedItem != null)
                                     {
                                         // Item numbers match GratuityOptions, so each list entry
                                         // maps straight to the enum.
                                         m_objCurrentTrack.GratuityOption = (GratuityOptions)(int)SelectedItem.ItemNo;
                                         decimal OnePerc = default;
-                                        decimal RetVal = default;
+                                        decimal Gratuity = default;
                                         if (m_objCurrentTrack.OutStanding != 0m)
                                         {
                                             // Percentages are taken from the outstanding balance
@@ -2573,25 +2573,25 @@ namespace EFTConnectV3
                                         switch (m_objCurrentTrack.GratuityOption)
                                         {
                                             case GratuityOptions.Five_Perc:
-                                                RetVal = OnePerc * (decimal)5.0;
-                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)RetVal, 2);
+                                                Gratuity = OnePerc * (decimal)5.0;
+                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)Gratuity, 2);
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
                                             case GratuityOptions.Ten_Perc:
-                                                RetVal = OnePerc * (decimal)10.0;
-                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)RetVal, 2);
+                                                Gratuity = OnePerc * (decimal)10.0;
+                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)Gratuity, 2);
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
                                             case GratuityOptions.Twelve_HalfPerc:
                                                 // 12.5 is not whole, so this one step goes through
                                                 // double before rounding.
-                                                RetVal = (decimal)((double)OnePerc * 12.5);
-                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)RetVal, 2);
+                                                Gratuity = (decimal)((double)OnePerc * 12.5);
+                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)Gratuity, 2);
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
                                             case GratuityOptions.FiveTeen_Perc:
-                                                RetVal = OnePerc * (decimal)15.0;
-                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)RetVal, 2);
+                                                Gratuity = OnePerc * (decimal)15.0;
+                                                m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)Gratuity, 2);
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
                                             case GratuityOptions.ManualEntry:
@@ -2671,11 +2671,11 @@ namespace EFTConnectV3
                             // number. Otherwise the payment is card and no prompt appears.
                             if (m_iCashMediaNo > 0)
                             {
-                                var VerifoneSdk_OptionsList = new List<OptionsRec>();
-                                VerifoneSdk_OptionsList.Add(new OptionsRec("Card", 1L));
-                                VerifoneSdk_OptionsList.Add(new OptionsRec("Cash", 2L));
-                                VerifoneSdk_OptionsList.Add(new OptionsRec("Cancel", 0L));
-                                var SelectedItem = this.ShowOptionsList("Select Payment Type", VerifoneSdk_OptionsList, 100);
+                                var arrOptions = new List<OptionsRec>();
+                                arrOptions.Add(new OptionsRec("Card", 1L));
+                                arrOptions.Add(new OptionsRec("Cash", 2L));
+                                arrOptions.Add(new OptionsRec("Cancel", 0L));
+                                var SelectedItem = this.ShowOptionsList("Select Payment Type", arrOptions, 100);
                                 if (SelectedItem != null)
                                 {
                                     m_objCurrentTrack.PayMentTypeOption = (PaymentTypeOptions)(int)SelectedItem.ItemNo;
@@ -2729,11 +2729,11 @@ namespace EFTConnectV3
                             {
                                 e.PayType = VerifoneSdk.PaymentType.Cash;
                                 e.IsCash = true;
-                                var RetVal = "";
-                                RetVal += $"Recived Cash\n";
-                                RetVal += $"From Customer\n";
-                                RetVal += $"Amount : " + (string)Utilities.FormatNumber((double)e.EftSendValue, 2) + m_objCurrentTrack.Currency + "\n";
-                                VerifoneSdk.UserInputEvent CashOption = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, RetVal, "", 100);
+                                var szPrompt = "";
+                                szPrompt += $"Recived Cash\n";
+                                szPrompt += $"From Customer\n";
+                                szPrompt += $"Amount : " + (string)Utilities.FormatNumber((double)e.EftSendValue, 2) + m_objCurrentTrack.Currency + "\n";
+                                VerifoneSdk.UserInputEvent CashOption = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, szPrompt, "", 100);
                                 if (CashOption != null)
                                 {
                                     if (CashOption.Values.IsConfirmed)
@@ -2789,21 +2789,21 @@ namespace EFTConnectV3
                     {
                         if (m_objCurrentTrack != null)
                         {
-                            var RetVal = "";
+                            var szPrompt = "";
                             // The total line appears only when there is a gratuity. For example,
                             // amount 30.00 and gratuity 3.00 show a total of 33.00.
-                            RetVal = RetVal + $"{m_objCurrentTrack.Desc} Summary\n";
-                            RetVal = RetVal + $"Amount : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.PaymentAmount, 2) + m_objCurrentTrack.Currency + "\n";
+                            szPrompt = szPrompt + $"{m_objCurrentTrack.Desc} Summary\n";
+                            szPrompt = szPrompt + $"Amount : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.PaymentAmount, 2) + m_objCurrentTrack.Currency + "\n";
                             if (m_objCurrentTrack.GratuityValue != 0m)
                             {
-                                RetVal = RetVal + $"Gratuity : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.GratuityValue, 2) + m_objCurrentTrack.Currency + "\n";
-                                RetVal = RetVal + $"Total : " + (string)Utilities.FormatNumber((double)(m_objCurrentTrack.PaymentAmount + m_objCurrentTrack.GratuityValue), 2) + m_objCurrentTrack.Currency + "\n";
+                                szPrompt = szPrompt + $"Gratuity : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.GratuityValue, 2) + m_objCurrentTrack.Currency + "\n";
+                                szPrompt = szPrompt + $"Total : " + (string)Utilities.FormatNumber((double)(m_objCurrentTrack.PaymentAmount + m_objCurrentTrack.GratuityValue), 2) + m_objCurrentTrack.Currency + "\n";
                             }
 
-                            var RetVal2 = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, RetVal, "", 100);
-                            if (RetVal2 != null)
+                            var response = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, szPrompt, "", 100);
+                            if (response != null)
                             {
-                                if (RetVal2.Values.IsConfirmed)
+                                if (response.Values.IsConfirmed)
                                 {
                                     PatStage = PayAtTableStages.ProcessTransaction;
                                 }
@@ -2836,10 +2836,10 @@ namespace EFTConnectV3
                             {
                                 if (CurrentPaymentSession.PaySessionArgs.ReceiptText.Length > 0)
                                 {
-                                    var RetVal = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, "Print Receipt", "", 100);
-                                    if (RetVal != null)
+                                    var response = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, "Print Receipt", "", 100);
+                                    if (response != null)
                                     {
-                                        if (RetVal.Values.IsConfirmed)
+                                        if (response.Values.IsConfirmed)
                                         {
                                             // The receipt is wrapped in HTML for the terminal
                                             // printer. Each line ends in <br>, and spaces become
@@ -2853,10 +2853,10 @@ namespace EFTConnectV3
                                             szReceiptFormated += "<title>Page Title</title>";
                                             szReceiptFormated += "<body>";
                                             szReceiptFormated += "<div style=\"font-family: Courier;\">";
-                                            foreach (var s in PrtLines)
+                                            foreach (var szLine in PrtLines)
                                             {
-                                                string Ss = s.Replace(" ", "&nbsp;");
-                                                szReceiptFormated = szReceiptFormated + Ss + "<br>";
+                                                string szHtmlLine = szLine.Replace(" ", "&nbsp;");
+                                                szReceiptFormated = szReceiptFormated + szHtmlLine + "<br>";
                                             }
 
                                             szReceiptFormated += "</div>";
@@ -2944,13 +2944,13 @@ namespace EFTConnectV3
                                     // same table. A zero balance ends the flow for this table.
                                     if (m_objCurrentTrack.SubTotal != 0m)
                                     {
-                                        var RetVal = "";
-                                        RetVal += $"Continue With Transaction\n";
-                                        RetVal += $"Amount : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.SubTotal, 2) + m_objCurrentTrack.Currency + "\n";
-                                        var RetVal2 = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, RetVal, "", 100);
-                                        if (RetVal2 != null)
+                                        var szPrompt = "";
+                                        szPrompt += $"Continue With Transaction\n";
+                                        szPrompt += $"Amount : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.SubTotal, 2) + m_objCurrentTrack.Currency + "\n";
+                                        var response = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, szPrompt, "", 100);
+                                        if (response != null)
                                         {
-                                            if (RetVal2.Values.IsConfirmed)
+                                            if (response.Values.IsConfirmed)
                                             {
                                                 this.PatStage = PayAtTableStages.TransactionPayPrompt;
                                             }
@@ -3007,29 +3007,29 @@ namespace EFTConnectV3
         /// Turns a scaled integer into a double. For example, Value 1234 with Scale 2 uses divisor
         /// "100" and gives 12.34. Scale 0 or less returns Value unchanged.
         /// </summary>
-        private double GetDecimalValue(VerifoneSdk.Decimal obj)
+        private double GetDecimalValue(VerifoneSdk.Decimal objDecimal)
         {
-            long integer = obj.Value;
-            double ox = 0.0;
-            string str = "";
-            int i = 0;
-            if (obj.Scale > 0)
+            long integer = objDecimal.Value;
+            double result = 0.0;
+            string szDivisor = "";
+            int iDivisor = 0;
+            if (objDecimal.Scale > 0)
             {
-                str = str.PadLeft(obj.Scale, '0');
-                str = "1" + str;
-                i = Utilities.StringToInt(str);
+                szDivisor = szDivisor.PadLeft(objDecimal.Scale, '0');
+                szDivisor = "1" + szDivisor;
+                iDivisor = Utilities.StringToInt(szDivisor);
             }
 
-            if (i > 0)
+            if (iDivisor > 0)
             {
-                ox = (double)integer / i;
+                result = (double)integer / iDivisor;
             }
             else
             {
-                ox = (double)integer;
+                result = (double)integer;
             }
 
-            return ox;
+            return result;
         }
 
         /// <summary>
@@ -3138,9 +3138,9 @@ namespace EFTConnectV3
                 // payment result.
                 if (e.EventType == Listener.EventTypes.PaymentCompleted)
                 {
-                    Listener.ProcessEventArgs et = new Listener.ProcessEventArgs();
-                    et.EventType = Listener.EventTypes.EndTheSession;
-                    m_objEventQueue.AddEvent(et);
+                    Listener.ProcessEventArgs objEndEvent = new Listener.ProcessEventArgs();
+                    objEndEvent.EventType = Listener.EventTypes.EndTheSession;
+                    m_objEventQueue.AddEvent(objEndEvent);
                 }
 
                 // Only these five event types have a waiter. Status, notification, print and
