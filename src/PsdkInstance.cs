@@ -322,7 +322,7 @@ namespace EFTConnectV3
             {
                 try
                 {
-                    var device = (PsdkDeviceInformation)payment_sdk_.DeviceInformation;
+                    var device = payment_sdk_.DeviceInformation;
                     if (device.Address != null)
                     {
                         if ((device.Address ?? "") != (TerminalIp ?? ""))
@@ -2732,7 +2732,7 @@ namespace EFTConnectV3
                                 var szPrompt = "";
                                 szPrompt += $"Recived Cash\n";
                                 szPrompt += $"From Customer\n";
-                                szPrompt += $"Amount : " + (string)Utilities.FormatNumber((double)e.EftSendValue, 2) + m_objCurrentTrack.Currency + "\n";
+                                szPrompt += $"Amount : " + Utilities.FormatNumber((double)e.EftSendValue, 2) + m_objCurrentTrack.Currency + "\n";
                                 VerifoneSdk.UserInputEvent CashOption = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, szPrompt, "", 100);
                                 if (CashOption != null)
                                 {
@@ -2793,11 +2793,11 @@ namespace EFTConnectV3
                             // The total line appears only when there is a gratuity. For example,
                             // amount 30.00 and gratuity 3.00 show a total of 33.00.
                             szPrompt = szPrompt + $"{m_objCurrentTrack.Desc} Summary\n";
-                            szPrompt = szPrompt + $"Amount : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.PaymentAmount, 2) + m_objCurrentTrack.Currency + "\n";
+                            szPrompt = szPrompt + $"Amount : " + Utilities.FormatNumber((double)m_objCurrentTrack.PaymentAmount, 2) + m_objCurrentTrack.Currency + "\n";
                             if (m_objCurrentTrack.GratuityValue != 0m)
                             {
-                                szPrompt = szPrompt + $"Gratuity : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.GratuityValue, 2) + m_objCurrentTrack.Currency + "\n";
-                                szPrompt = szPrompt + $"Total : " + (string)Utilities.FormatNumber((double)(m_objCurrentTrack.PaymentAmount + m_objCurrentTrack.GratuityValue), 2) + m_objCurrentTrack.Currency + "\n";
+                                szPrompt = szPrompt + $"Gratuity : " + Utilities.FormatNumber((double)m_objCurrentTrack.GratuityValue, 2) + m_objCurrentTrack.Currency + "\n";
+                                szPrompt = szPrompt + $"Total : " + Utilities.FormatNumber((double)(m_objCurrentTrack.PaymentAmount + m_objCurrentTrack.GratuityValue), 2) + m_objCurrentTrack.Currency + "\n";
                             }
 
                             var response = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, szPrompt, "", 100);
@@ -2946,7 +2946,7 @@ namespace EFTConnectV3
                                     {
                                         var szPrompt = "";
                                         szPrompt += $"Continue With Transaction\n";
-                                        szPrompt += $"Amount : " + (string)Utilities.FormatNumber((double)m_objCurrentTrack.SubTotal, 2) + m_objCurrentTrack.Currency + "\n";
+                                        szPrompt += $"Amount : " + Utilities.FormatNumber((double)m_objCurrentTrack.SubTotal, 2) + m_objCurrentTrack.Currency + "\n";
                                         var response = this.RequestUserInput(VerifoneSdk.InputType.Confirmation, szPrompt, "", 100);
                                         if (response != null)
                                         {

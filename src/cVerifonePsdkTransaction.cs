@@ -404,17 +404,17 @@ namespace EFTConnectV3
 
             if (eventMsg != null && eventMsg.PaySessionArgs != null)
             {
-                szJsonData += Utilities.AddJSONField("TrackType", ((int)eventMsg.PaySessionArgs.TrackType).ToString(), true, true);
+                szJsonData += Utilities.AddJSONField("TrackType", eventMsg.PaySessionArgs.TrackType.ToString(), true, true);
                 szJsonData += Utilities.AddJSONField("TrackOffset", eventMsg.PaySessionArgs.TrackOFfset.ToString(), true, true);
                 // Fields after the first in each PaySessionArgs group go through AddJSONField with
                 // true as the third argument, and the repeated ones with false. Only the last
                 // field, GratuityAmount, passes false as the fourth argument, so that argument
                 // evidently controls the trailing separator and any field added later must keep it
                 // last.
-                szJsonData += Utilities.AddJSONField("TransPos", ((int)eventMsg.PaySessionArgs.TransPos).ToString(), true, true);
-                szJsonData += Utilities.AddJSONField("TrackType", ((int)eventMsg.PaySessionArgs.TrackType).ToString(), false, true);
+                szJsonData += Utilities.AddJSONField("TransPos", eventMsg.PaySessionArgs.TransPos.ToString(), true, true);
+                szJsonData += Utilities.AddJSONField("TrackType", eventMsg.PaySessionArgs.TrackType.ToString(), false, true);
                 szJsonData += Utilities.AddJSONField("TrackOffset", eventMsg.PaySessionArgs.TrackOFfset.ToString(), false, true);
-                szJsonData += Utilities.AddJSONField("TransPos", ((int)eventMsg.PaySessionArgs.TransPos).ToString(), false, true);
+                szJsonData += Utilities.AddJSONField("TransPos", eventMsg.PaySessionArgs.TransPos.ToString(), false, true);
                 szJsonData += Utilities.AddJSONField("IsCash", Conversions.ToString(eventMsg.PaySessionArgs.IsCash), false, true);
             }
 
