@@ -2681,7 +2681,7 @@ namespace EFTConnectV3
                                     m_objCurrentTrack.PayMentTypeOption = (PaymentTypeOptions)(int)SelectedItem.ItemNo;
                                     // Cancel has item number 0. It returns to the full/partial
                                     // choice.
-                                    if ((int)m_objCurrentTrack.PayMentTypeOption == 0)
+                                    if (m_objCurrentTrack.PayMentTypeOption == PaymentTypeOptions.None)
                                     {
                                         this.PatStage = PayAtTableStages.TransactionPayPrompt;
                                     }
