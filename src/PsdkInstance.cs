@@ -1607,7 +1607,7 @@ namespace EFTConnectV3
                 VerifoneSdk.Decimal? tax = null;
                 VerifoneSdk.Decimal? discounts = null;
                 VerifoneSdk.Decimal? donationAmount = null;
-                VerifoneSdk.Decimal total = new VerifoneSdk.Decimal(2, (long)Math.Round(e.EftSendValue * new decimal(100)));
+                VerifoneSdk.Decimal total = new VerifoneSdk.Decimal(2, (long)Math.Round(e.EftSendValue * 100m));
                 if (MerchandiseItem != null)
                 {
                     MerchandiseItem.Dispose();
@@ -1622,15 +1622,15 @@ namespace EFTConnectV3
                 {
                     if (!e.PromptForGratuityOnPED)
                     {
-                        gratuity = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Gratuity * new decimal(100)));
+                        gratuity = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Gratuity * 100m));
                     }
                 }
                 else
                 {
 
-                    gratuity = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Gratuity * new decimal(100)));
-                    cashBack = new VerifoneSdk.Decimal(2, (long)Math.Round(e.CashBack * new decimal(100)));
-                    donationAmount = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Donation * new decimal(100)));
+                    gratuity = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Gratuity * 100m));
+                    cashBack = new VerifoneSdk.Decimal(2, (long)Math.Round(e.CashBack * 100m));
+                    donationAmount = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Donation * 100m));
                 }
 
                 // Table payments always carry an explicit zero cash-back instead of null.
@@ -1639,7 +1639,7 @@ namespace EFTConnectV3
                     cashBack = new VerifoneSdk.Decimal(2, 0L);
                 }
 
-                fees = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Fees * new decimal(100)));
+                fees = new VerifoneSdk.Decimal(2, (long)Math.Round(e.Fees * 100m));
                 if (CurrentAmountTotals != null)
                 {
                     CurrentAmountTotals.Dispose();
@@ -2567,18 +2567,18 @@ namespace EFTConnectV3
                                             // Percentages are taken from the outstanding balance
                                             // and rounded up to 2 places. For example, 40.00 gives
                                             // 0.40 per cent, so 12.5% is 5.00 and 5% is 2.00.
-                                            OnePerc = m_objCurrentTrack.OutStanding / (decimal)100.0;
+                                            OnePerc = m_objCurrentTrack.OutStanding / 100m;
                                         }
 
                                         switch (m_objCurrentTrack.GratuityOption)
                                         {
                                             case GratuityOptions.Five_Perc:
-                                                Gratuity = OnePerc * (decimal)5.0;
+                                                Gratuity = OnePerc * 5m;
                                                 m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)Gratuity, 2);
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
                                             case GratuityOptions.Ten_Perc:
-                                                Gratuity = OnePerc * (decimal)10.0;
+                                                Gratuity = OnePerc * 10m;
                                                 m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)Gratuity, 2);
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
@@ -2590,7 +2590,7 @@ namespace EFTConnectV3
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
                                             case GratuityOptions.FiveTeen_Perc:
-                                                Gratuity = OnePerc * (decimal)15.0;
+                                                Gratuity = OnePerc * 15m;
                                                 m_objCurrentTrack.GratuityValue = (decimal)Utilities.RoundUp((double)Gratuity, 2);
                                                 this.PatStage = PayAtTableStages.SelectPaymentType;
                                                 break;
@@ -2744,8 +2744,8 @@ namespace EFTConnectV3
                                         CurrentPaymentSession.PayMentResult.AuthResult = VerifoneSdk.AuthorizationResult.AUTHORIZED;
                                         // Total and gratuity are reported separately at scale 2.
                                         // For example, 30.00 becomes 3000.
-                                        CurrentPaymentSession.PayMentResult.Amounts.Total = new VerifoneSdk.Decimal(2, (long)Math.Round(m_objCurrentTrack.PaymentAmount * new decimal(100)));
-                                        CurrentPaymentSession.PayMentResult.Amounts.Gratuity = new VerifoneSdk.Decimal(2, (long)Math.Round(m_objCurrentTrack.GratuityValue * new decimal(100)));
+                                        CurrentPaymentSession.PayMentResult.Amounts.Total = new VerifoneSdk.Decimal(2, (long)Math.Round(m_objCurrentTrack.PaymentAmount * 100m));
+                                        CurrentPaymentSession.PayMentResult.Amounts.Gratuity = new VerifoneSdk.Decimal(2, (long)Math.Round(m_objCurrentTrack.GratuityValue * 100m));
                                         OnTransactionResult?.Invoke(this, CurrentPaymentSession);
                                         // Cash raises no terminal events, so the flow moves on to
                                         // ContinueTransaction directly instead of waiting.
