@@ -554,7 +554,6 @@ namespace EFTConnectV3
 
         private void HandleCommerceEvent(VerifoneSdk.CommerceEvent eventMsg)
         {
-            string type = eventMsg.Type ?? "";
         }
 
         /// <summary>
@@ -3249,8 +3248,6 @@ namespace EFTConnectV3
 
         private void HandlePrintEvent(VerifoneSdk.PrintEvent eventMsg)
         {
-            string type = eventMsg.Type;
-
         }
         /// <summary>
         /// Stores the payment from either event type. A failure status is recorded in IsError and
