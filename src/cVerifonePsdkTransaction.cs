@@ -686,9 +686,9 @@ namespace EFTConnectV3
 
                     PsdkInstance.PaymentSessionArgs objArgs = new PsdkInstance.PaymentSessionArgs(VerifoneSdk.TransactionType.AUTHORIZATION);
 
-                    objArgs.PreAuthVal = (decimal)Conversions.ToDouble(objRead.GetDouble("PreAuthVal"));
-                    objArgs.TotalValue = (decimal)Conversions.ToDouble(objRead.GetDouble("TransactionAmount"));
-                    objArgs.Gratuity = (decimal)Conversions.ToDouble(objRead.GetDouble("Gratuity"));
+                    objArgs.PreAuthVal = (decimal)objRead.GetDouble("PreAuthVal");
+                    objArgs.TotalValue = (decimal)objRead.GetDouble("TransactionAmount");
+                    objArgs.Gratuity = (decimal)objRead.GetDouble("Gratuity");
                     objArgs.Cnp = objRead.GetBool("CustomerNotPresent");
                     objArgs.InvId = objRead.GetString("ReferenceText");
                     objArgs.Token = objRead.GetString("Token");
