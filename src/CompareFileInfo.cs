@@ -49,7 +49,7 @@ public class CompareFileInfo : IComparer
                     // digit-only strings.
                     result = string.Compare(str, str2);
                 }
-                catch (Exception projectError)
+                catch (Exception)
                 {
                     result = 0;
                 }
@@ -60,7 +60,7 @@ public class CompareFileInfo : IComparer
                 {
                     result = string.Compare(str2, str);
                 }
-                catch (Exception projectError2)
+                catch (Exception)
                 {
                     result = 0;
                 }
@@ -72,7 +72,7 @@ public class CompareFileInfo : IComparer
                 {
                     result = string.Compare(str2, str);
                 }
-                catch (Exception projectError3)
+                catch (Exception)
                 {
                     result = 0;
                 }

@@ -214,7 +214,7 @@ public class JSONDecoderEx
                 {
                     result = Conversions.ToDouble(cDataObject2.m_szData);
                 }
-                catch (Exception projectError)
+                catch (Exception)
                 {
                     result = 0.0;
                 }
@@ -238,7 +238,7 @@ public class JSONDecoderEx
                 {
                     result = Conversions.ToInteger(cDataObject2.m_szData);
                 }
-                catch (Exception projectError)
+                catch (Exception)
                 {
                     result = 0;
                 }
@@ -262,7 +262,7 @@ public class JSONDecoderEx
                 {
                     result = cDataObject2.m_szData;
                 }
-                catch (Exception projectError)
+                catch (Exception)
                 {
                     result = string.Empty;
                 }
@@ -304,7 +304,7 @@ public class JSONDecoderEx
             {
                 text = cValueStruct2.get_GetValue(m_iRecNo);
             }
-            catch (Exception projectError)
+            catch (Exception)
             {
                 text = string.Empty;
             }
@@ -437,7 +437,7 @@ public class JSONDecoderEx
                     num6 = Conversions.ToInteger(array2[1]);
                     num7 = Conversions.ToInteger(array2[2]);
                 }
-                catch (Exception projectError)
+                catch (Exception)
                 {
                 }
             }
@@ -453,7 +453,7 @@ public class JSONDecoderEx
                         num9 = Conversions.ToInteger(array3[1]);
                         num10 = Conversions.ToInteger(array3[2]);
                     }
-                    catch (Exception projectError2)
+                    catch (Exception)
                     {
                     }
                 }
@@ -464,7 +464,7 @@ public class JSONDecoderEx
         {
             result = new DateTime(num5, num6, num7, num8, num9, num10);
         }
-        catch (Exception projectError3)
+        catch (Exception)
         {
         }
 
@@ -481,7 +481,7 @@ public class JSONDecoderEx
             {
                 result = Conversions.ToDouble(cValueStruct2.get_GetValue(m_iRecNo));
             }
-            catch (Exception projectError)
+            catch (Exception)
             {
                 result = 0.0;
             }
@@ -502,7 +502,7 @@ public class JSONDecoderEx
             {
                 result = Conversions.ToLong(cValueStruct2.get_GetValue(m_iRecNo));
             }
-            catch (Exception projectError)
+            catch (Exception)
             {
                 result = 0L;
             }
@@ -523,7 +523,7 @@ public class JSONDecoderEx
             {
                 result = Conversions.ToLong(cValueStruct2.get_GetValue(szField, szObject));
             }
-            catch (Exception projectError)
+            catch (Exception)
             {
                 result = 0L;
             }
@@ -558,7 +558,7 @@ public class JSONDecoderEx
                 {
                     result = Conversions.ToDouble(text);
                 }
-                catch (Exception projectError)
+                catch (Exception)
                 {
                     result = 0.0;
                 }
@@ -580,7 +580,7 @@ public class JSONDecoderEx
             {
                 result = Conversions.ToInteger(cValueStruct2.get_GetValue(m_iRecNo));
             }
-            catch (Exception projectError)
+            catch (Exception)
             {
                 result = 0;
             }
@@ -647,7 +647,7 @@ public class JSONDecoderEx
             {
                 result = m_arrRecords[iPos];
             }
-            catch (Exception projectError)
+            catch (Exception)
             {
             }
         }

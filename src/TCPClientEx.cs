@@ -65,7 +65,7 @@ namespace EFTConnectV3
                 {
                     szRet = amountString[(iField - 1)];
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                     szRet = string.Empty;
                 }
@@ -80,7 +80,7 @@ namespace EFTConnectV3
                     // missing field.
                     dRet = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(get_ReplyString(iField));
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                     dRet = 0;
                 }
@@ -360,20 +360,20 @@ namespace EFTConnectV3
                         {
                             withBlock.EndConnect(iResult);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                         try
                         {
                             bConnected = withBlock.Connected;
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
             }
             if (m_bTimeout == false)
@@ -384,7 +384,7 @@ namespace EFTConnectV3
                     // exception is swallowed.
                     m_objWaitHandle.Set();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -408,7 +408,7 @@ namespace EFTConnectV3
                     {
                         szRet = ((IPEndPoint)m_objTCPClient.Client.RemoteEndPoint).Address.ToString();
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                     }
                 }
@@ -429,7 +429,7 @@ namespace EFTConnectV3
                     {
                         iRet = ((IPEndPoint)m_objTCPClient.Client.RemoteEndPoint).Port;
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                     }
                 }
@@ -502,7 +502,7 @@ namespace EFTConnectV3
                             // at the top ends the loop once the socket reports closed.
                             lBytes = Receive(ref b);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                             lBytes = -1;
                             getPacketResult.m_bError = true;
@@ -564,7 +564,7 @@ namespace EFTConnectV3
                     return false;
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 return false;
             }
@@ -589,7 +589,7 @@ namespace EFTConnectV3
                     {
                         bRet = m_objTCPClient.Client.Connected;
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                         bRet = false;
                     }
@@ -682,7 +682,7 @@ namespace EFTConnectV3
                         {
                             m_objTCPClient.ReceiveTimeout = m_iReceiveTimeout;
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
@@ -697,7 +697,7 @@ namespace EFTConnectV3
                 // Returns -1 on socket errors and 0 when the peer has closed.
                 bytesReceived = m_objTCPClient.Client.Receive(bytes, 0, bytes.Length, SocketFlags.None);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 bytesReceived = -1;
             }
@@ -722,7 +722,7 @@ namespace EFTConnectV3
                         // Also 0 on any socket error, not only when nothing is waiting.
                         iRet = m_objTCPClient.Client.Available;
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                         iRet = 0;
                     }
@@ -741,7 +741,7 @@ namespace EFTConnectV3
                     // disconnecting. The event is raised even when there is no client.
                     bConnected = m_objTCPClient.Connected;
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                     bConnected = false;
                 }
@@ -749,7 +749,7 @@ namespace EFTConnectV3
                 {
                     m_objTCPClient.Close();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -776,7 +776,7 @@ namespace EFTConnectV3
                         {
                             m_objWaitHandle.Close();
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                         m_objWaitHandle = null;
@@ -787,7 +787,7 @@ namespace EFTConnectV3
                         {
                             m_objTCPClient.Close();
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                         m_objTCPClient = null;
