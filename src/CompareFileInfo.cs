@@ -33,13 +33,13 @@ public class CompareFileInfo : IComparer
     public int Compare(object x, object y)
     {
         int result = 0;
-        FileInfo fileInfo = (FileInfo)x;
-        FileInfo fileInfo2 = (FileInfo)y;
+        FileInfo objFileX = (FileInfo)x;
+        FileInfo objFileY = (FileInfo)y;
         // Builds a fixed-width key such as 20240105093007042 so that text order matches time
         // order. This holds while years have four digits, and it ignores ticks below a
         // millisecond.
-        string str = fileInfo.LastWriteTime.Year + fileInfo.LastWriteTime.Month.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Day.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Hour.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Minute.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Second.ToString().PadLeft(2, '0') + fileInfo.LastWriteTime.Millisecond.ToString().PadLeft(3, '0');
-        string str2 = fileInfo2.LastWriteTime.Year + fileInfo2.LastWriteTime.Month.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Day.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Hour.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Minute.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Second.ToString().PadLeft(2, '0') + fileInfo2.LastWriteTime.Millisecond.ToString().PadLeft(3, '0');
+        string szKeyX = objFileX.LastWriteTime.Year + objFileX.LastWriteTime.Month.ToString().PadLeft(2, '0') + objFileX.LastWriteTime.Day.ToString().PadLeft(2, '0') + objFileX.LastWriteTime.Hour.ToString().PadLeft(2, '0') + objFileX.LastWriteTime.Minute.ToString().PadLeft(2, '0') + objFileX.LastWriteTime.Second.ToString().PadLeft(2, '0') + objFileX.LastWriteTime.Millisecond.ToString().PadLeft(3, '0');
+        string szKeyY = objFileY.LastWriteTime.Year + objFileY.LastWriteTime.Month.ToString().PadLeft(2, '0') + objFileY.LastWriteTime.Day.ToString().PadLeft(2, '0') + objFileY.LastWriteTime.Hour.ToString().PadLeft(2, '0') + objFileY.LastWriteTime.Minute.ToString().PadLeft(2, '0') + objFileY.LastWriteTime.Second.ToString().PadLeft(2, '0') + objFileY.LastWriteTime.Millisecond.ToString().PadLeft(3, '0');
         switch (m_eSortOrder)
         {
             case eSortOrder.eOldestFirst:
@@ -47,7 +47,7 @@ public class CompareFileInfo : IComparer
                 {
                     // string.Compare is culture-sensitive, but it gives the same order for these
                     // digit-only strings.
-                    result = string.Compare(str, str2);
+                    result = string.Compare(szKeyX, szKeyY);
                 }
                 catch (Exception)
                 {
@@ -58,7 +58,7 @@ public class CompareFileInfo : IComparer
             case eSortOrder.eLatestFirst:
                 try
                 {
-                    result = string.Compare(str2, str);
+                    result = string.Compare(szKeyY, szKeyX);
                 }
                 catch (Exception)
                 {
@@ -70,7 +70,7 @@ public class CompareFileInfo : IComparer
             default:
                 try
                 {
-                    result = string.Compare(str2, str);
+                    result = string.Compare(szKeyY, szKeyX);
                 }
                 catch (Exception)
                 {
