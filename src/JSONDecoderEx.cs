@@ -83,10 +83,9 @@ public class JSONDecoderEx
             // third "items" becomes "items.3".
             if (m_iObjects > 0)
             {
-                int num = m_arrObjectFields.Length - 1;
-                for (int i = 0; i <= num; i++)
+                for (int i = 0; i < m_arrObjectFields.Length; i++)
                 {
-                    if ((m_arrObjectFields[i].ToLower() ?? "") == (szVal.ToLower() ?? ""))
+                    if (m_arrObjectFields[i].ToLower() == szVal.ToLower())
                     {
                         m_arrObjectFields[i] = m_arrObjectFields[i] + "." + (cCount2.m_iCount - 1);
                         break;
@@ -141,10 +140,9 @@ public class JSONDecoderEx
             {
                 int num = 0;
                 int num2 = -1;
-                string[] arrObjectFields = m_arrObjectFields;
-                foreach (string text in arrObjectFields)
+                foreach (string text in m_arrObjectFields)
                 {
-                    if (text != null && (text.ToLower() ?? "") == (szObject.ToLower() ?? ""))
+                    if (text != null && text.ToLower() == szObject.ToLower())
                     {
                         num2 = num;
                         break;
@@ -309,12 +307,12 @@ public class JSONDecoderEx
                 text = string.Empty;
             }
 
-            if (text != null && (text.ToLower() ?? "") == "true")
+            if (text != null && text.ToLower() == "true")
             {
                 return true;
             }
 
-            if (text != null && (text.ToLower() ?? "") == "1")
+            if (text != null && text.ToLower() == "1")
             {
                 return true;
             }
@@ -382,8 +380,7 @@ public class JSONDecoderEx
 
         if (text.StartsWith("\\/Date(", StringComparison.Ordinal))
         {
-            string text2 = text;
-            text2 = text2.Replace("\\/Date(", string.Empty);
+            string text2 = text.Replace("\\/Date(", string.Empty);
             text2 = text2.Replace(")\\/", string.Empty);
             // The offset is the last '+' or '-'; a '-' at the start belongs to the milliseconds.
             int num = text2.LastIndexOfAny(new char[] { '+', '-' });
@@ -800,10 +797,9 @@ public class JSONDecoderEx
         int num4 = 0;
         int num5 = 0;
         cValueStruct cValueStruct2 = default(cValueStruct);
-        string text3 = m_szJSONString;
-        for (int i = 0; i < text3.Length; i++)
+        for (int i = 0; i < m_szJSONString.Length; i++)
         {
-            char c2 = text3[i];
+            char c2 = m_szJSONString[i];
             // Closing an array drops the last segment from the current path. The search starts at
             // Length-2 so that a trailing '.' is ignored.
             if (Conversions.ToString(c2) == "]")
@@ -917,7 +913,6 @@ public class JSONDecoderEx
                     // at 10 and a colon at 14, the length is 14-(10+2)=2.
                     num3 = num - (num4 + 1 + 1);
                     string text4 = Strings.Mid(m_szJSONString, num4 + 1 + 1, num3);
-                    _ = text4.Length;
                     if (flag)
                     {
                         if (text.Length > 0)
@@ -976,7 +971,7 @@ public class JSONDecoderEx
                 }
 
                 char c3 = m_szJSONString[num2];
-                switch (m_szJSONString[num2])
+                switch (c3)
                 {
                     case '"':
                         num2++;
@@ -1044,7 +1039,7 @@ public class JSONDecoderEx
 
                 // For a quoted value the closing quote is left out by taking num3-1 characters.
                 // For example "a":"xy" gives xy.
-                text3 = Strings.Mid(m_szJSONString, num2 + 1, num3 - 1);
+                string text3 = Strings.Mid(m_szJSONString, num2 + 1, num3 - 1);
                 cValueStruct2.AddValue(num10, text3);
                 if (num10 > m_iMaxRecPos)
                 {
