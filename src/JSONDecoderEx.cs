@@ -65,19 +65,19 @@ public class JSONDecoderEx
         /// </summary>
         public void AddObjectString(string szVal)
         {
-            cCount cCount2;
+            cCount objCount;
             if (m_objFields.ContainsKey(szVal))
             {
-                cCount2 = (cCount)m_objFields[szVal];
+                objCount = (cCount)m_objFields[szVal];
             }
             else
             {
-                cCount2 = new cCount();
-                m_objFields.Add(szVal, cCount2);
+                objCount = new cCount();
+                m_objFields.Add(szVal, objCount);
             }
 
             // The count is per path text, so the second "items" occurrence gives count 2.
-            cCount2.m_iCount++;
+            objCount.m_iCount++;
             // Duplicate path: the first stored match gets ".1" (count 2 minus 1) and the new one
             // gets ".2". For example "items" and "items" become "items.1" and "items.2", and a
             // third "items" becomes "items.3".
@@ -87,15 +87,15 @@ public class JSONDecoderEx
                 {
                     if (m_arrObjectFields[i].ToLower() == szVal.ToLower())
                     {
-                        m_arrObjectFields[i] = m_arrObjectFields[i] + "." + (cCount2.m_iCount - 1);
+                        m_arrObjectFields[i] = m_arrObjectFields[i] + "." + (objCount.m_iCount - 1);
                         break;
                     }
                 }
             }
 
-            if (cCount2.m_iCount > 1)
+            if (objCount.m_iCount > 1)
             {
-                szVal = szVal + "." + cCount2.m_iCount;
+                szVal = szVal + "." + objCount.m_iCount;
             }
 
             if (m_iObjects == 0)
@@ -138,22 +138,22 @@ public class JSONDecoderEx
         {
             if (m_arrObjectFields != null)
             {
-                int num = 0;
-                int num2 = -1;
-                foreach (string text in m_arrObjectFields)
+                int iIndex = 0;
+                int iFound = -1;
+                foreach (string szObjectField in m_arrObjectFields)
                 {
-                    if (text != null && text.ToLower() == szObject.ToLower())
+                    if (szObjectField != null && szObjectField.ToLower() == szObject.ToLower())
                     {
-                        num2 = num;
+                        iFound = iIndex;
                         break;
                     }
 
-                    num++;
+                    iIndex++;
                 }
 
-                if (num2 > -1 && m_arrValues != null && m_arrValues.Length > num2)
+                if (iFound > -1 && m_arrValues != null && m_arrValues.Length > iFound)
                 {
-                    return m_arrValues[num2];
+                    return m_arrValues[iFound];
                 }
             }
 
@@ -178,19 +178,19 @@ public class JSONDecoderEx
 
         public void AddData(string szField, string szVal)
         {
-            cDataObject cDataObject2;
+            cDataObject objData;
             if (!m_arrData.ContainsKey(szField.ToLower()))
             {
-                cDataObject2 = new cDataObject();
-                cDataObject2.m_szField = szField;
-                m_arrData.Add(szField.ToLower(), cDataObject2);
+                objData = new cDataObject();
+                objData.m_szField = szField;
+                m_arrData.Add(szField.ToLower(), objData);
             }
             else
             {
-                cDataObject2 = (cDataObject)m_arrData[szField.ToLower()];
+                objData = (cDataObject)m_arrData[szField.ToLower()];
             }
 
-            cDataObject2.m_szData = szVal;
+            objData.m_szData = szVal;
         }
 
         /// <summary>
@@ -199,18 +199,18 @@ public class JSONDecoderEx
         /// </summary>
         public double get_GetDouble(string szField)
         {
-            cDataObject cDataObject2 = null;
+            cDataObject objData = null;
             double result = 0.0;
             if (m_arrData.ContainsKey(szField.ToLower()))
             {
-                cDataObject2 = (cDataObject)m_arrData[szField.ToLower()];
+                objData = (cDataObject)m_arrData[szField.ToLower()];
             }
 
-            if (cDataObject2 != null)
+            if (objData != null)
             {
                 try
                 {
-                    result = Conversions.ToDouble(cDataObject2.m_szData);
+                    result = Conversions.ToDouble(objData.m_szData);
                 }
                 catch (Exception)
                 {
@@ -223,18 +223,18 @@ public class JSONDecoderEx
 
         public int get_GetInt(string szField)
         {
-            cDataObject cDataObject2 = null;
+            cDataObject objData = null;
             int result = 0;
             if (m_arrData.ContainsKey(szField.ToLower()))
             {
-                cDataObject2 = (cDataObject)m_arrData[szField.ToLower()];
+                objData = (cDataObject)m_arrData[szField.ToLower()];
             }
 
-            if (cDataObject2 != null)
+            if (objData != null)
             {
                 try
                 {
-                    result = Conversions.ToInteger(cDataObject2.m_szData);
+                    result = Conversions.ToInteger(objData.m_szData);
                 }
                 catch (Exception)
                 {
@@ -247,18 +247,18 @@ public class JSONDecoderEx
 
         public string get_GetString(string szField)
         {
-            cDataObject cDataObject2 = null;
+            cDataObject objData = null;
             string result = string.Empty;
             if (m_arrData.ContainsKey(szField.ToLower()))
             {
-                cDataObject2 = (cDataObject)m_arrData[szField.ToLower()];
+                objData = (cDataObject)m_arrData[szField.ToLower()];
             }
 
-            if (cDataObject2 != null)
+            if (objData != null)
             {
                 try
                 {
-                    result = cDataObject2.m_szData;
+                    result = objData.m_szData;
                 }
                 catch (Exception)
                 {
@@ -296,23 +296,23 @@ public class JSONDecoderEx
     {
         if (m_arrValues.ContainsKey(szField.ToLower()))
         {
-            cValueStruct cValueStruct2 = (cValueStruct)m_arrValues[szField.ToLower()];
-            string text;
+            cValueStruct objField = (cValueStruct)m_arrValues[szField.ToLower()];
+            string szValue;
             try
             {
-                text = cValueStruct2.get_GetValue(m_iRecNo);
+                szValue = objField.get_GetValue(m_iRecNo);
             }
             catch (Exception)
             {
-                text = string.Empty;
+                szValue = string.Empty;
             }
 
-            if (text != null && text.ToLower() == "true")
+            if (szValue != null && szValue.ToLower() == "true")
             {
                 return true;
             }
 
-            if (text != null && text.ToLower() == "1")
+            if (szValue != null && szValue.ToLower() == "1")
             {
                 return true;
             }
@@ -329,13 +329,13 @@ public class JSONDecoderEx
     {
         if (m_arrValues.ContainsKey(szField.ToLower()))
         {
-            string text = ((cValueStruct)m_arrValues[szField.ToLower()]).get_GetValue(m_iRecNo);
-            if (text == "null")
+            string szValue = ((cValueStruct)m_arrValues[szField.ToLower()]).get_GetValue(m_iRecNo);
+            if (szValue == "null")
             {
-                text = string.Empty;
+                szValue = string.Empty;
             }
 
-            return text;
+            return szValue;
         }
 
         return string.Empty;
@@ -371,84 +371,84 @@ public class JSONDecoderEx
     /// </summary>
     public DateTime GetDate(string szField)
     {
-        string text = GetString(szField);
+        string szValue = GetString(szField);
         DateTime result = default(DateTime);
-        if (text.Length <= 0)
+        if (szValue.Length <= 0)
         {
             return result;
         }
 
-        if (text.StartsWith("\\/Date(", StringComparison.Ordinal))
+        if (szValue.StartsWith("\\/Date(", StringComparison.Ordinal))
         {
-            string text2 = text.Replace("\\/Date(", string.Empty);
-            text2 = text2.Replace(")\\/", string.Empty);
+            string szDate = szValue.Replace("\\/Date(", string.Empty);
+            szDate = szDate.Replace(")\\/", string.Empty);
             // The offset is the last '+' or '-'; a '-' at the start belongs to the milliseconds.
-            int num = text2.LastIndexOfAny(new char[] { '+', '-' });
-            long num2;
-            int num3 = 0;
-            int num4 = 0;
+            int iOffsetPos = szDate.LastIndexOfAny(new char[] { '+', '-' });
+            long lMilliseconds;
+            int iOffsetHours = 0;
+            int iOffsetMinutes = 0;
             // For example "\/Date(86400000+0130)\/" gives 1970-01-02 01:30 and "-0130" gives
             // 1970-01-01 22:30: the offset is added to the time with its sign.
             result = new DateTime(1970, 1, 1);
-            if (num > 0)
+            if (iOffsetPos > 0)
             {
-                num2 = Conversions.ToLong(Strings.Mid(text2, 1, num));
+                lMilliseconds = Conversions.ToLong(Strings.Mid(szDate, 1, iOffsetPos));
                 // The offset is left-padded to four digits, so "+130" becomes "0130".
-                string expression = Strings.Mid(text2, num + "+".Length + 1).PadLeft("0000".Length, '0');
-                num3 = Conversions.ToInteger(Strings.Mid(expression, 1, "00".Length));
-                num4 = Conversions.ToInteger(Strings.Mid(expression, "00".Length + 1, "00".Length));
-                if (text2[num] == '-')
+                string szOffset = Strings.Mid(szDate, iOffsetPos + "+".Length + 1).PadLeft("0000".Length, '0');
+                iOffsetHours = Conversions.ToInteger(Strings.Mid(szOffset, 1, "00".Length));
+                iOffsetMinutes = Conversions.ToInteger(Strings.Mid(szOffset, "00".Length + 1, "00".Length));
+                if (szDate[iOffsetPos] == '-')
                 {
-                    num3 = -num3;
-                    num4 = -num4;
+                    iOffsetHours = -iOffsetHours;
+                    iOffsetMinutes = -iOffsetMinutes;
                 }
             }
             else
             {
-                num2 = Conversions.ToLong(text2);
+                lMilliseconds = Conversions.ToLong(szDate);
             }
 
-            result = result.AddMilliseconds(num2);
-            result = result.AddHours(num3);
-            result = result.AddMinutes(num4);
+            result = result.AddMilliseconds(lMilliseconds);
+            result = result.AddHours(iOffsetHours);
+            result = result.AddMinutes(iOffsetMinutes);
             return result;
         }
 
         // Parts that fail to parse stay 0. Year 0 or month 0 then makes the DateTime constructor
         // throw, which leaves the default value.
-        int num5 = 0;
-        int num6 = 0;
-        int num7 = 0;
-        int num8 = 0;
-        int num9 = 0;
-        int num10 = 0;
-        string[] array = text.Split(' ');
-        if (array.Length == 2 && array[0] != null)
+        int iYear = 0;
+        int iMonth = 0;
+        int iDay = 0;
+        int iHour = 0;
+        int iMinute = 0;
+        int iSecond = 0;
+        string[] arrParts = szValue.Split(' ');
+        if (arrParts.Length == 2 && arrParts[0] != null)
         {
-            string[] array2 = array[0].Split('-');
-            if (array2.Length == 3)
+            string[] arrDate = arrParts[0].Split('-');
+            if (arrDate.Length == 3)
             {
                 try
                 {
-                    num5 = Conversions.ToInteger(array2[0]);
-                    num6 = Conversions.ToInteger(array2[1]);
-                    num7 = Conversions.ToInteger(array2[2]);
+                    iYear = Conversions.ToInteger(arrDate[0]);
+                    iMonth = Conversions.ToInteger(arrDate[1]);
+                    iDay = Conversions.ToInteger(arrDate[2]);
                 }
                 catch (Exception)
                 {
                 }
             }
 
-            if (array[1] != null)
+            if (arrParts[1] != null)
             {
-                string[] array3 = array[1].Split(':');
-                if (array3.Length == 3)
+                string[] arrTime = arrParts[1].Split(':');
+                if (arrTime.Length == 3)
                 {
                     try
                     {
-                        num8 = Conversions.ToInteger(array3[0]);
-                        num9 = Conversions.ToInteger(array3[1]);
-                        num10 = Conversions.ToInteger(array3[2]);
+                        iHour = Conversions.ToInteger(arrTime[0]);
+                        iMinute = Conversions.ToInteger(arrTime[1]);
+                        iSecond = Conversions.ToInteger(arrTime[2]);
                     }
                     catch (Exception)
                     {
@@ -459,7 +459,7 @@ public class JSONDecoderEx
 
         try
         {
-            result = new DateTime(num5, num6, num7, num8, num9, num10);
+            result = new DateTime(iYear, iMonth, iDay, iHour, iMinute, iSecond);
         }
         catch (Exception)
         {
@@ -472,11 +472,11 @@ public class JSONDecoderEx
     {
         if (m_arrValues.ContainsKey(szField.ToLower()))
         {
-            cValueStruct cValueStruct2 = (cValueStruct)m_arrValues[szField.ToLower()];
+            cValueStruct objField = (cValueStruct)m_arrValues[szField.ToLower()];
             double result = 0.0;
             try
             {
-                result = Conversions.ToDouble(cValueStruct2.get_GetValue(m_iRecNo));
+                result = Conversions.ToDouble(objField.get_GetValue(m_iRecNo));
             }
             catch (Exception)
             {
@@ -493,11 +493,11 @@ public class JSONDecoderEx
     {
         if (m_arrValues.ContainsKey(szField.ToLower()))
         {
-            cValueStruct cValueStruct2 = (cValueStruct)m_arrValues[szField.ToLower()];
+            cValueStruct objField = (cValueStruct)m_arrValues[szField.ToLower()];
             long result = 0L;
             try
             {
-                result = Conversions.ToLong(cValueStruct2.get_GetValue(m_iRecNo));
+                result = Conversions.ToLong(objField.get_GetValue(m_iRecNo));
             }
             catch (Exception)
             {
@@ -514,11 +514,11 @@ public class JSONDecoderEx
     {
         if (m_arrValues.ContainsKey(szField.ToLower()))
         {
-            cValueStruct cValueStruct2 = (cValueStruct)m_arrValues[szField.ToLower()];
+            cValueStruct objField = (cValueStruct)m_arrValues[szField.ToLower()];
             long result = 0L;
             try
             {
-                result = Conversions.ToLong(cValueStruct2.get_GetValue(szField, szObject));
+                result = Conversions.ToLong(objField.get_GetValue(szField, szObject));
             }
             catch (Exception)
             {
@@ -538,22 +538,22 @@ public class JSONDecoderEx
     {
         if (m_arrValues.ContainsKey(szField.ToLower()))
         {
-            cValueStruct cValueStruct2 = (cValueStruct)m_arrValues[szField.ToLower()];
+            cValueStruct objField = (cValueStruct)m_arrValues[szField.ToLower()];
             double result = 0.0;
-            string text = cValueStruct2.get_GetValue(szField, szObject);
-            if (text != null)
+            string szValue = objField.get_GetValue(szField, szObject);
+            if (szValue != null)
             {
-                text = text.Replace("\"", "");
-                text = Strings.Trim(text);
+                szValue = szValue.Replace("\"", "");
+                szValue = Strings.Trim(szValue);
             }
 
             // If the value text is null this throws, because Length is read outside the null
             // check.
-            if (text.Length > 0)
+            if (szValue.Length > 0)
             {
                 try
                 {
-                    result = Conversions.ToDouble(text);
+                    result = Conversions.ToDouble(szValue);
                 }
                 catch (Exception)
                 {
@@ -571,11 +571,11 @@ public class JSONDecoderEx
     {
         if (m_arrValues.ContainsKey(szField.ToLower()))
         {
-            cValueStruct cValueStruct2 = (cValueStruct)m_arrValues[szField.ToLower()];
+            cValueStruct objField = (cValueStruct)m_arrValues[szField.ToLower()];
             int result = 0;
             try
             {
-                result = Conversions.ToInteger(cValueStruct2.get_GetValue(m_iRecNo));
+                result = Conversions.ToInteger(objField.get_GetValue(m_iRecNo));
             }
             catch (Exception)
             {
@@ -664,39 +664,39 @@ public class JSONDecoderEx
             return;
         }
 
-        string text = string.Empty;
-        string text2 = string.Empty;
-        int num = -1;
+        string szScanned = string.Empty;
+        string szKey = string.Empty;
+        int iQuotePos = -1;
         // The loop starts at 1 because Strings.Mid is 1-based. The last character is never read.
         for (int i = 1; i < m_szJSONString.Length; i++)
         {
             char c = Conversions.ToChar(Strings.Mid(m_szJSONString, i, 1));
-            text = text + c;
-            if (!text.EndsWith("\":"))
+            szScanned = szScanned + c;
+            if (!szScanned.EndsWith("\":"))
             {
                 continue;
             }
 
-            num = 0;
-            string text3 = Strings.Mid(text, 1, text.Length - 2);
-            for (int num2 = text3.Length - 1; num2 >= 0; num2--)
+            iQuotePos = 0;
+            string szBeforeColon = Strings.Mid(szScanned, 1, szScanned.Length - 2);
+            for (int j = szBeforeColon.Length - 1; j >= 0; j--)
             {
-                if (Conversions.ToString(text3[num2]) == "\"")
+                if (Conversions.ToString(szBeforeColon[j]) == "\"")
                 {
-                    num = num2 + 1;
+                    iQuotePos = j + 1;
                     break;
                 }
             }
 
-            if (num > 0)
+            if (iQuotePos > 0)
             {
-                num++;
-                // Passing i as the length simply takes the rest of text3, which is the key name
-                // between the quotes.
-                text2 = Strings.Mid(text3, num, i);
-                if (m_arrFields.Contains(text2.ToLower()))
+                iQuotePos++;
+                // Passing i as the length simply takes the rest of szBeforeColon, which is the key
+                // name between the quotes.
+                szKey = Strings.Mid(szBeforeColon, iQuotePos, i);
+                if (m_arrFields.Contains(szKey.ToLower()))
                 {
-                    if (Conversions.ToBoolean(Operators.ConditionalCompareObjectEqual(m_arrFields[0], text2.ToLower(), false)))
+                    if (Conversions.ToBoolean(Operators.ConditionalCompareObjectEqual(m_arrFields[0], szKey.ToLower(), false)))
                     {
                         if (m_arrRecords == null)
                         {
@@ -719,9 +719,9 @@ public class JSONDecoderEx
                             i++;
                         }
 
-                        int num3 = i;
-                        int num4 = -1;
-                        int num5 = 0;
+                        int iValueStart = i;
+                        int iValueEnd = -1;
+                        int iCharsRead = 0;
                         // Skips leading spaces and delimiters such as an opening quote, then
                         // reads until the next comma, quote or '}'. A string value therefore ends
                         // at its first comma, and nested objects or arrays are not understood.
@@ -730,51 +730,51 @@ public class JSONDecoderEx
                             c = Conversions.ToChar(Strings.Mid(m_szJSONString, i, 1));
                             if (Conversions.ToString(c) == ",")
                             {
-                                num4 = i;
+                                iValueEnd = i;
                             }
 
                             if (Conversions.ToString(c) == "\"")
                             {
-                                num4 = i;
+                                iValueEnd = i;
                             }
 
                             if (Conversions.ToString(c) == "}")
                             {
-                                num4 = i;
+                                iValueEnd = i;
                             }
 
-                            if (num4 != -1)
+                            if (iValueEnd != -1)
                             {
-                                if (num5 > 0)
+                                if (iCharsRead > 0)
                                 {
                                     break;
                                 }
 
-                                num3 = i + 1;
-                                num4 = -1;
+                                iValueStart = i + 1;
+                                iValueEnd = -1;
                             }
 
                             i++;
-                            num5++;
+                            iCharsRead++;
                         }
 
-                        int num6 = num4 - num3;
-                        string vartextval;
-                        if (num6 > 0)
+                        int iValueLength = iValueEnd - iValueStart;
+                        string szValue;
+                        if (iValueLength > 0)
                         {
-                            vartextval = Strings.Mid(m_szJSONString, num3, num6);
+                            szValue = Strings.Mid(m_szJSONString, iValueStart, iValueLength);
                         }
                         else
                         {
-                            vartextval = string.Empty;
+                            szValue = string.Empty;
                         }
 
-                        m_arrRecords[m_iRecPos].AddData(text2, vartextval);
+                        m_arrRecords[m_iRecPos].AddData(szKey, szValue);
                     }
                 }
             }
 
-            text = string.Empty;
+            szScanned = string.Empty;
         }
     }
 
@@ -786,54 +786,54 @@ public class JSONDecoderEx
     public bool Decode()
     {
         m_arrValues.Clear();
-        char c = '\0';
-        int num = 0;
-        string text = string.Empty;
+        char cPrev = '\0';
+        int iPos = 0;
+        string szPath = string.Empty;
         m_iMaxRecPos = 0;
         m_iRecNo = 1;
-        int num2 = 0;
-        int num3 = 0;
-        string text2 = string.Empty;
-        int num4 = 0;
-        int num5 = 0;
-        cValueStruct cValueStruct2 = default(cValueStruct);
+        int iValueStart = 0;
+        int iLength = 0;
+        string szSearch = string.Empty;
+        int iFoundPos = 0;
+        int iScanFrom = 0;
+        cValueStruct objField = default(cValueStruct);
         for (int i = 0; i < m_szJSONString.Length; i++)
         {
-            char c2 = m_szJSONString[i];
+            char cThis = m_szJSONString[i];
             // Closing an array drops the last segment from the current path. The search starts at
             // Length-2 so that a trailing '.' is ignored.
-            if (Conversions.ToString(c2) == "]")
+            if (Conversions.ToString(cThis) == "]")
             {
-                int num6 = -1;
-                for (int num7 = text.Length - 2; num7 >= 0; num7--)
+                int iDot = -1;
+                for (int j = szPath.Length - 2; j >= 0; j--)
                 {
-                    if (Conversions.ToString(text[num7]) == ".")
+                    if (Conversions.ToString(szPath[j]) == ".")
                     {
-                        num6 = num7;
+                        iDot = j;
                         break;
                     }
                 }
 
-                if (num6 > -1)
+                if (iDot > -1)
                 {
-                    text = Strings.Mid(text, 1, num6);
+                    szPath = Strings.Mid(szPath, 1, iDot);
                 }
                 else
                 {
-                    text = string.Empty;
+                    szPath = string.Empty;
                 }
             }
 
-            // A colon right after a quote marks the end of a key. num is the position of the
+            // A colon right after a quote marks the end of a key. iPos is the position of the
             // colon.
-            if (Conversions.ToString(c2) == ":" && c == '"')
+            if (Conversions.ToString(cThis) == ":" && cPrev == '"')
             {
-                num5 = num + 1;
-                bool flag = false;
+                iScanFrom = iPos + 1;
+                bool bOpensObject = false;
                 // Looks past spaces after the colon. A '{' or '[{' means the key opens a nested
                 // object, so it extends the path rather than becoming a value. A '[' as the last
                 // character makes j+1 run past the end.
-                for (int j = num5; j <= m_szJSONString.Length - 1; j++)
+                for (int j = iScanFrom; j <= m_szJSONString.Length - 1; j++)
                 {
                     if (Conversions.ToString(m_szJSONString[j]) == "{" || Conversions.ToString(m_szJSONString[j]) == "[")
                     {
@@ -842,7 +842,7 @@ public class JSONDecoderEx
                             break;
                         }
 
-                        flag = true;
+                        bOpensObject = true;
                         break;
                     }
 
@@ -852,27 +852,27 @@ public class JSONDecoderEx
                     }
                 }
 
-                num4 = -1;
-                num5 = num - 2;
-                bool flag2 = false;
+                iFoundPos = -1;
+                iScanFrom = iPos - 2;
+                bool bKeyStartFound = false;
                 // Walks back from the key's closing quote to its opening quote. Inside a path, a
                 // '}' just before the key, with only commas and spaces in between, means the
                 // previous object closed, so one segment is removed.
-                if (num5 > 0)
+                if (iScanFrom > 0)
                 {
-                    for (int k = num5; k >= 0; k--)
+                    for (int k = iScanFrom; k >= 0; k--)
                     {
-                        if (!flag2)
+                        if (!bKeyStartFound)
                         {
                             if (m_szJSONString[k] == '"')
                             {
-                                num4 = k;
-                                if (text.Length == 0)
+                                iFoundPos = k;
+                                if (szPath.Length == 0)
                                 {
                                     break;
                                 }
 
-                                flag2 = true;
+                                bKeyStartFound = true;
                             }
 
                             continue;
@@ -880,23 +880,23 @@ public class JSONDecoderEx
 
                         if (Conversions.ToString(m_szJSONString[k]) == "}")
                         {
-                            int num8 = -1;
-                            for (int num9 = text.Length - 2; num9 >= 0; num9--)
+                            int iDot = -1;
+                            for (int j = szPath.Length - 2; j >= 0; j--)
                             {
-                                if (Conversions.ToString(text[num9]) == ".")
+                                if (Conversions.ToString(szPath[j]) == ".")
                                 {
-                                    num8 = num9;
+                                    iDot = j;
                                     break;
                                 }
                             }
 
-                            if (num8 > -1)
+                            if (iDot > -1)
                             {
-                                text = Strings.Mid(text, 1, num8);
+                                szPath = Strings.Mid(szPath, 1, iDot);
                                 break;
                             }
 
-                            text = string.Empty;
+                            szPath = string.Empty;
                             break;
                         }
 
@@ -907,143 +907,143 @@ public class JSONDecoderEx
                     }
                 }
 
-                if (num4 > -1)
+                if (iFoundPos > -1)
                 {
                     // The key text sits between the two quotes. For example, with an opening quote
                     // at 10 and a colon at 14, the length is 14-(10+2)=2.
-                    num3 = num - (num4 + 1 + 1);
-                    string text4 = Strings.Mid(m_szJSONString, num4 + 1 + 1, num3);
-                    if (flag)
+                    iLength = iPos - (iFoundPos + 1 + 1);
+                    string szKey = Strings.Mid(m_szJSONString, iFoundPos + 1 + 1, iLength);
+                    if (bOpensObject)
                     {
-                        if (text.Length > 0)
+                        if (szPath.Length > 0)
                         {
-                            text += ".";
+                            szPath += ".";
                         }
 
-                        text += text4;
+                        szPath += szKey;
                     }
                     else
                     {
-                        cValueStruct cValueStruct3;
-                        if (!m_arrValues.ContainsKey(text4.ToLower()))
+                        cValueStruct objKeyField;
+                        if (!m_arrValues.ContainsKey(szKey.ToLower()))
                         {
-                            cValueStruct3 = new cValueStruct(text4);
-                            m_arrValues.Add(text4.ToLower(), cValueStruct3);
+                            objKeyField = new cValueStruct(szKey);
+                            m_arrValues.Add(szKey.ToLower(), objKeyField);
                         }
                         else
                         {
-                            cValueStruct3 = (cValueStruct)m_arrValues[text4.ToLower()];
+                            objKeyField = (cValueStruct)m_arrValues[szKey.ToLower()];
                         }
 
-                        cValueStruct3.AddObjectString(text);
+                        objKeyField.AddObjectString(szPath);
                     }
                 }
             }
 
-            c = c2;
-            num++;
+            cPrev = cThis;
+            iPos++;
         }
 
         // Hashtable order is not insertion order, but each field numbers its own occurrences from
         // 1, so the order does not matter. Matching is case-insensitive and also finds the key
         // text inside string values.
-        foreach (DictionaryEntry arrValue in m_arrValues)
+        foreach (DictionaryEntry objEntry in m_arrValues)
         {
-            cValueStruct2 = (cValueStruct)arrValue.Value;
-            text2 = "\"" + cValueStruct2.m_szFieldName + "\":";
-            num5 = 0;
-            int num10 = 0;
+            objField = (cValueStruct)objEntry.Value;
+            szSearch = "\"" + objField.m_szFieldName + "\":";
+            iScanFrom = 0;
+            int iRecNo = 0;
             while (true)
             {
-                num = m_szJSONString.IndexOf(text2, num5, StringComparison.CurrentCultureIgnoreCase);
-                if (num <= -1)
+                iPos = m_szJSONString.IndexOf(szSearch, iScanFrom, StringComparison.CurrentCultureIgnoreCase);
+                if (iPos <= -1)
                 {
                     break;
                 }
 
-                num5 = num + 1;
-                num10++;
-                // Spaces after the colon are skipped. c3 is the first character of the value.
-                num2 = num + text2.Length;
-                while (m_szJSONString[num2] == ' ')
+                iScanFrom = iPos + 1;
+                iRecNo++;
+                // Spaces after the colon are skipped. cFirst is the first character of the value.
+                iValueStart = iPos + szSearch.Length;
+                while (m_szJSONString[iValueStart] == ' ')
                 {
-                    num2++;
+                    iValueStart++;
                 }
 
-                char c3 = m_szJSONString[num2];
-                switch (c3)
+                char cFirst = m_szJSONString[iValueStart];
+                switch (cFirst)
                 {
                     case '"':
-                        num2++;
-                        num3 = 0;
+                        iValueStart++;
+                        iLength = 0;
                         break;
                     case '[':
-                        num2++;
-                        num3 = 1;
+                        iValueStart++;
+                        iLength = 1;
                         break;
                     default:
-                        num3 = 1;
+                        iLength = 1;
                         break;
                 }
 
-                num4 = -1;
-                bool flag3;
-                switch (c3)
+                iFoundPos = -1;
+                bool bEndAllowed;
+                switch (cFirst)
                 {
                     case '"':
-                        flag3 = false;
+                        bEndAllowed = false;
                         break;
                     case '[':
-                        flag3 = false;
+                        bEndAllowed = false;
                         break;
                     default:
-                        flag3 = true;
+                        bEndAllowed = true;
                         break;
                 }
 
                 // Quoted values end at the first comma or '}' after the closing quote, and arrays
                 // end at the first ']', whatever quoted elements they hold. A value that runs to
                 // the end of the text indexes past the end and throws.
-                for (int l = num2; l <= m_szJSONString.Length; l++)
+                for (int l = iValueStart; l <= m_szJSONString.Length; l++)
                 {
-                    if (m_szJSONString[l] == '"' && c3 != '[')
+                    if (m_szJSONString[l] == '"' && cFirst != '[')
                     {
-                        flag3 = true;
+                        bEndAllowed = true;
                     }
 
-                    if (Conversions.ToString(m_szJSONString[l]) == "," && flag3)
+                    if (Conversions.ToString(m_szJSONString[l]) == "," && bEndAllowed)
                     {
-                        num4 = l;
+                        iFoundPos = l;
                         break;
                     }
 
-                    if (Conversions.ToString(m_szJSONString[l]) == "}" && flag3)
+                    if (Conversions.ToString(m_szJSONString[l]) == "}" && bEndAllowed)
                     {
-                        num4 = l;
+                        iFoundPos = l;
                         break;
                     }
 
-                    if (Conversions.ToString(m_szJSONString[l]) == "]" && Conversions.ToString(c3) == "[")
+                    if (Conversions.ToString(m_szJSONString[l]) == "]" && Conversions.ToString(cFirst) == "[")
                     {
-                        num4 = l;
+                        iFoundPos = l;
                         break;
                     }
 
-                    num3++;
+                    iLength++;
                 }
 
-                if (num4 <= -1 || num3 <= 0)
+                if (iFoundPos <= -1 || iLength <= 0)
                 {
                     continue;
                 }
 
-                // For a quoted value the closing quote is left out by taking num3-1 characters.
+                // For a quoted value the closing quote is left out by taking iLength-1 characters.
                 // For example "a":"xy" gives xy.
-                string text3 = Strings.Mid(m_szJSONString, num2 + 1, num3 - 1);
-                cValueStruct2.AddValue(num10, text3);
-                if (num10 > m_iMaxRecPos)
+                string szValue = Strings.Mid(m_szJSONString, iValueStart + 1, iLength - 1);
+                objField.AddValue(iRecNo, szValue);
+                if (iRecNo > m_iMaxRecPos)
                 {
-                    m_iMaxRecPos = num10;
+                    m_iMaxRecPos = iRecNo;
                 }
             }
         }
