@@ -681,7 +681,7 @@ public class JSONDecoderEx
             string szBeforeColon = Strings.Mid(szScanned, 1, szScanned.Length - 2);
             for (int j = szBeforeColon.Length - 1; j >= 0; j--)
             {
-                if (Conversions.ToString(szBeforeColon[j]) == "\"")
+                if (szBeforeColon[j] == '"')
                 {
                     iQuotePos = j + 1;
                     break;
@@ -696,7 +696,7 @@ public class JSONDecoderEx
                 szKey = Strings.Mid(szBeforeColon, iQuotePos, i);
                 if (m_arrFields.Contains(szKey.ToLower()))
                 {
-                    if (Conversions.ToBoolean(Operators.ConditionalCompareObjectEqual(m_arrFields[0], szKey.ToLower(), false)))
+                    if ((string)m_arrFields[0] == szKey.ToLower())
                     {
                         if (m_arrRecords == null)
                         {
@@ -728,17 +728,17 @@ public class JSONDecoderEx
                         while (i < m_szJSONString.Length)
                         {
                             c = Conversions.ToChar(Strings.Mid(m_szJSONString, i, 1));
-                            if (Conversions.ToString(c) == ",")
+                            if (c == ',')
                             {
                                 iValueEnd = i;
                             }
 
-                            if (Conversions.ToString(c) == "\"")
+                            if (c == '"')
                             {
                                 iValueEnd = i;
                             }
 
-                            if (Conversions.ToString(c) == "}")
+                            if (c == '}')
                             {
                                 iValueEnd = i;
                             }
@@ -802,12 +802,12 @@ public class JSONDecoderEx
             char cThis = m_szJSONString[i];
             // Closing an array drops the last segment from the current path. The search starts at
             // Length-2 so that a trailing '.' is ignored.
-            if (Conversions.ToString(cThis) == "]")
+            if (cThis == ']')
             {
                 int iDot = -1;
                 for (int j = szPath.Length - 2; j >= 0; j--)
                 {
-                    if (Conversions.ToString(szPath[j]) == ".")
+                    if (szPath[j] == '.')
                     {
                         iDot = j;
                         break;
@@ -826,7 +826,7 @@ public class JSONDecoderEx
 
             // A colon right after a quote marks the end of a key. iPos is the position of the
             // colon.
-            if (Conversions.ToString(cThis) == ":" && cPrev == '"')
+            if (cThis == ':' && cPrev == '"')
             {
                 iScanFrom = iPos + 1;
                 bool bOpensObject = false;
@@ -835,9 +835,9 @@ public class JSONDecoderEx
                 // character makes j+1 run past the end.
                 for (int j = iScanFrom; j <= m_szJSONString.Length - 1; j++)
                 {
-                    if (Conversions.ToString(m_szJSONString[j]) == "{" || Conversions.ToString(m_szJSONString[j]) == "[")
+                    if (m_szJSONString[j] == '{' || m_szJSONString[j] == '[')
                     {
-                        if (Conversions.ToString(m_szJSONString[j]) == "[" && Conversions.ToString(m_szJSONString[j + 1]) != "{")
+                        if (m_szJSONString[j] == '[' && m_szJSONString[j + 1] != '{')
                         {
                             break;
                         }
@@ -846,7 +846,7 @@ public class JSONDecoderEx
                         break;
                     }
 
-                    if (Conversions.ToString(m_szJSONString[j]) != " ")
+                    if (m_szJSONString[j] != ' ')
                     {
                         break;
                     }
@@ -878,12 +878,12 @@ public class JSONDecoderEx
                             continue;
                         }
 
-                        if (Conversions.ToString(m_szJSONString[k]) == "}")
+                        if (m_szJSONString[k] == '}')
                         {
                             int iDot = -1;
                             for (int j = szPath.Length - 2; j >= 0; j--)
                             {
-                                if (Conversions.ToString(szPath[j]) == ".")
+                                if (szPath[j] == '.')
                                 {
                                     iDot = j;
                                     break;
@@ -900,7 +900,7 @@ public class JSONDecoderEx
                             break;
                         }
 
-                        if (Conversions.ToString(m_szJSONString[k]) != "," && Conversions.ToString(m_szJSONString[k]) != " ")
+                        if (m_szJSONString[k] != ',' && m_szJSONString[k] != ' ')
                         {
                             break;
                         }
@@ -1011,19 +1011,19 @@ public class JSONDecoderEx
                         bEndAllowed = true;
                     }
 
-                    if (Conversions.ToString(m_szJSONString[l]) == "," && bEndAllowed)
+                    if (m_szJSONString[l] == ',' && bEndAllowed)
                     {
                         iFoundPos = l;
                         break;
                     }
 
-                    if (Conversions.ToString(m_szJSONString[l]) == "}" && bEndAllowed)
+                    if (m_szJSONString[l] == '}' && bEndAllowed)
                     {
                         iFoundPos = l;
                         break;
                     }
 
-                    if (Conversions.ToString(m_szJSONString[l]) == "]" && Conversions.ToString(cFirst) == "[")
+                    if (m_szJSONString[l] == ']' && cFirst == '[')
                     {
                         iFoundPos = l;
                         break;
