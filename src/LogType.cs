@@ -256,7 +256,7 @@ namespace EFTConnectV3
                 int iBytesSent = 0;
                 IPEndPoint endSend;
 
-                int iPort0 = 6000;
+                int iPort = 6000;
                 byte[] sendbuf;
                 Socket sock;
                 int iRetries = 6001;
@@ -297,7 +297,7 @@ namespace EFTConnectV3
                             {
                                 // IP must be a literal IPv4 address. A host name fails to parse,
                                 // and the message is then dropped.
-                                endSend = new IPEndPoint(IPAddress.Parse(IP), iPort0);
+                                endSend = new IPEndPoint(IPAddress.Parse(IP), iPort);
                             }
                             catch (Exception)
                             {

@@ -60,10 +60,10 @@ namespace EFTConnectV3
                 // Reply fields are separated by char 4 and numbered from 1. Example: for Data "A",
                 // char 4, "B", field 2 is "B", while field 0 or 3 falls outside the array and
                 // gives "".
-                var amountString = Data.Split(Convert.ToChar(4));
+                var arrFields = Data.Split(Convert.ToChar(4));
                 try
                 {
-                    szRet = amountString[(iField - 1)];
+                    szRet = arrFields[(iField - 1)];
                 }
                 catch (Exception)
                 {
@@ -353,19 +353,19 @@ namespace EFTConnectV3
             try
             {
                 {
-                    var withBlock = (Socket)iResult.AsyncState;
-                    if ((withBlock != null))
+                    var objSocket = (Socket)iResult.AsyncState;
+                    if ((objSocket != null))
                     {
                         try
                         {
-                            withBlock.EndConnect(iResult);
+                            objSocket.EndConnect(iResult);
                         }
                         catch (Exception)
                         {
                         }
                         try
                         {
-                            bConnected = withBlock.Connected;
+                            bConnected = objSocket.Connected;
                         }
                         catch (Exception)
                         {
@@ -536,9 +536,9 @@ namespace EFTConnectV3
                         {
                             // Poll waits up to 1000 microseconds, which is 1 ms. Readable with
                             // nothing available means the peer has closed the connection.
-                            bool part1 = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead);
-                            bool part2 = (m_objTCPClient.Client.Available == 0);
-                            if ((part1 && part2))
+                            bool bReadable = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead);
+                            bool bNothingToRead = (m_objTCPClient.Client.Available == 0);
+                            if ((bReadable && bNothingToRead))
                             {
                                 bConnected = false;
                                 // Disconnected

@@ -53,7 +53,7 @@ namespace EFTConnectV3
                 m_Listener = new TcpListener(IPAddress.Any, m_iPort);
             }
 
-            int thread = System.Threading.Thread.CurrentThread.ManagedThreadId;
+            int iThreadID = System.Threading.Thread.CurrentThread.ManagedThreadId;
 
             try
             {
@@ -61,7 +61,7 @@ namespace EFTConnectV3
             }
             catch (Exception)
             {
-                Status?.Invoke(this, new TCPServerEventArgs(thread, string.Empty, "Cannot Start Server", true, null, false, m_iPort));
+                Status?.Invoke(this, new TCPServerEventArgs(iThreadID, string.Empty, "Cannot Start Server", true, null, false, m_iPort));
                 m_bRunning = false;
             }
 
@@ -79,12 +79,12 @@ namespace EFTConnectV3
                 {
                     m_ListenThread = null;
 
-                    Status?.Invoke(this, new TCPServerEventArgs(thread, string.Empty, "Listen Thread Start Failed: " + e.Message, true, null, false, m_iPort));
+                    Status?.Invoke(this, new TCPServerEventArgs(iThreadID, string.Empty, "Listen Thread Start Failed: " + e.Message, true, null, false, m_iPort));
                 }
 
                 if (m_ListenThread != null)
                 {
-                    Status?.Invoke(this, new TCPServerEventArgs(thread, string.Empty, "Server Started On Port: " + iPort.ToString(), false, null, false, m_iPort));
+                    Status?.Invoke(this, new TCPServerEventArgs(iThreadID, string.Empty, "Server Started On Port: " + iPort.ToString(), false, null, false, m_iPort));
                 }
                 else
                 {
@@ -129,7 +129,7 @@ namespace EFTConnectV3
         {
             TcpClient theClient;
 
-            int thread = Thread.CurrentThread.ManagedThreadId;
+            int iThreadID = Thread.CurrentThread.ManagedThreadId;
 
             try
             {
@@ -179,7 +179,7 @@ namespace EFTConnectV3
                             }
                         }
 
-                        OnConnect?.Invoke(this, new TCPServerEventArgs(thread, client.IPAddress, "Connected", false, null, true, client.PortNo));
+                        OnConnect?.Invoke(this, new TCPServerEventArgs(iThreadID, client.IPAddress, "Connected", false, null, true, client.PortNo));
 
                         try
                         {
