@@ -126,7 +126,7 @@ namespace EFTConnectV3
                             // 0.
                             if (m_iStartMarkerPos == -1)
                             {
-                                for (int n = 0, loopTo = m_arrBytes.Length - 1; n <= loopTo; n++)
+                                for (int n = 0; n < m_arrBytes.Length; n++)
                                 {
                                     if (m_arrBytes[n] == m_iStartMarker)
                                     {
@@ -145,7 +145,7 @@ namespace EFTConnectV3
                             if (m_iEndMarkerPos == -1)
                             {
                                 // The end marker counts only after the start marker.
-                                for (int n = m_iStartMarkerPos + 1, loopTo1 = m_arrBytes.Length - 1; n <= loopTo1; n++)
+                                for (int n = m_iStartMarkerPos + 1; n < m_arrBytes.Length; n++)
                                 {
                                     if (m_arrBytes[n] == m_iEndMarker)
                                     {
@@ -449,7 +449,6 @@ namespace EFTConnectV3
             var getPacketResult = new cGetPacketResult(iStartMarker, iEndMarker, encodingMethod);
             int lBytes;
             WaitTimer objReceiveTimer = new WaitTimer(0);
-            long lReceiveSoFar = 0;
             // One-byte buffer: the packet is checked after every byte. Reading therefore stops
             // right after the end marker, and anything behind it stays in the socket for the next
             // call.
@@ -511,7 +510,6 @@ namespace EFTConnectV3
                         }
                         if (lBytes > 0)
                         {
-                            lReceiveSoFar = (lReceiveSoFar + lBytes);
                             getPacketResult.AddData(b, lBytes);
                             if (getPacketResult.PacketComplete == true)
                             {

@@ -264,11 +264,9 @@ namespace EFTConnectV3
             {
                 if (m_arrSessions != null && m_arrSessions.Count > 0)
                 {
-                    foreach (object session in m_arrSessions.Values)
+                    foreach (TcpSessionEx session in m_arrSessions.Values)
                     {
-                        TcpSessionEx tcpSessionEx = (TcpSessionEx)session;
-
-                        tcpSessionEx.AbortSessions = true;
+                        session.AbortSessions = true;
                     }
 
                     m_arrSessions.Clear();
