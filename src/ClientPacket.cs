@@ -101,11 +101,11 @@ namespace EFTConnectV3
 			if (arrMain != null)
 			{
 				offset = arrMain.Length;
-				Array.Resize(ref arrMain, (int)(offset + lBytesToAdd - 1 + 1));
+				Array.Resize(ref arrMain, (int)(offset + lBytesToAdd));
 			}
 			else
 			{
-				arrMain = new byte[(int)(lBytesToAdd - 1 + 1)];
+				arrMain = new byte[(int)lBytesToAdd];
 			}
 			Array.Copy(arrToAdd, 0L, arrMain, offset, lBytesToAdd);
 		}

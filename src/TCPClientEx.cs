@@ -200,12 +200,12 @@ namespace EFTConnectV3
                     // The new length is the old length plus the added count. Example: with 10
                     // bytes held and 1 added, the length becomes 11 and the new byte goes to index
                     // 10.
-                    Array.Resize(ref arrMain, (int)((lLen + lBytesToAdd - 1) + 1));
+                    Array.Resize(ref arrMain, (int)(lLen + lBytesToAdd));
                 }
                 else
                 {
                     // The first chunk allocates exactly lBytesToAdd bytes.
-                    arrMain = new byte[(int)((lBytesToAdd - 1) + 1)];
+                    arrMain = new byte[(int)lBytesToAdd];
                 }
                 Array.Copy(arrToAdd, 0, arrMain, lLen, lBytesToAdd);
             }
