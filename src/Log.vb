@@ -78,8 +78,8 @@ Public Class Log
                         Socket.ReceiveBufferSize = 65010
 
                         Try
-                            Dim permPrincipal As New Net.SocketPermission(PermissionState.Unrestricted)
-                            permPrincipal.Demand()
+                            Dim permSocket As New Net.SocketPermission(PermissionState.Unrestricted)
+                            permSocket.Demand()
                         Catch ex As Exception
 
                         End Try
