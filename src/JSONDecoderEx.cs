@@ -796,7 +796,7 @@ public class JSONDecoderEx
         string szSearch = string.Empty;
         int iFoundPos = 0;
         int iScanFrom = 0;
-        cValueStruct objField = default(cValueStruct);
+        cValueStruct objField = null;
         for (int i = 0; i < m_szJSONString.Length; i++)
         {
             char cThis = m_szJSONString[i];
