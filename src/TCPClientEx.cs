@@ -60,12 +60,12 @@ namespace EFTConnectV3
                 // Reply fields are separated by char 4 and numbered from 1. Example: for Data "A",
                 // char 4, "B", field 2 is "B", while field 0 or 3 falls outside the array and
                 // gives "".
-                var amountString = Data.Split(Convert.ToChar(4));
+                var arrFields = Data.Split(Convert.ToChar(4));
                 try
                 {
-                    szRet = amountString[(iField - 1)];
+                    szRet = arrFields[(iField - 1)];
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                     szRet = string.Empty;
                 }
@@ -80,7 +80,7 @@ namespace EFTConnectV3
                     // missing field.
                     dRet = Microsoft.VisualBasic.CompilerServices.Conversions.ToDouble(get_ReplyString(iField));
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                     dRet = 0;
                 }
@@ -126,7 +126,7 @@ namespace EFTConnectV3
                             // 0.
                             if (m_iStartMarkerPos == -1)
                             {
-                                for (int n = 0, loopTo = m_arrBytes.Length - 1; n <= loopTo; n++)
+                                for (int n = 0; n < m_arrBytes.Length; n++)
                                 {
                                     if (m_arrBytes[n] == m_iStartMarker)
                                     {
@@ -145,7 +145,7 @@ namespace EFTConnectV3
                             if (m_iEndMarkerPos == -1)
                             {
                                 // The end marker counts only after the start marker.
-                                for (int n = m_iStartMarkerPos + 1, loopTo1 = m_arrBytes.Length - 1; n <= loopTo1; n++)
+                                for (int n = m_iStartMarkerPos + 1; n < m_arrBytes.Length; n++)
                                 {
                                     if (m_arrBytes[n] == m_iEndMarker)
                                     {
@@ -200,12 +200,12 @@ namespace EFTConnectV3
                     // The new length is the old length plus the added count. Example: with 10
                     // bytes held and 1 added, the length becomes 11 and the new byte goes to index
                     // 10.
-                    Array.Resize(ref arrMain, (int)((lLen + lBytesToAdd - 1) + 1));
+                    Array.Resize(ref arrMain, (int)(lLen + lBytesToAdd));
                 }
                 else
                 {
                     // The first chunk allocates exactly lBytesToAdd bytes.
-                    arrMain = new byte[(int)((lBytesToAdd - 1) + 1)];
+                    arrMain = new byte[(int)lBytesToAdd];
                 }
                 Array.Copy(arrToAdd, 0, arrMain, lLen, lBytesToAdd);
             }
@@ -353,27 +353,27 @@ namespace EFTConnectV3
             try
             {
                 {
-                    var withBlock = (Socket)iResult.AsyncState;
-                    if ((withBlock != null))
+                    var objSocket = (Socket)iResult.AsyncState;
+                    if ((objSocket != null))
                     {
                         try
                         {
-                            withBlock.EndConnect(iResult);
+                            objSocket.EndConnect(iResult);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                         try
                         {
-                            bConnected = withBlock.Connected;
+                            bConnected = objSocket.Connected;
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
             }
             if (m_bTimeout == false)
@@ -384,7 +384,7 @@ namespace EFTConnectV3
                     // exception is swallowed.
                     m_objWaitHandle.Set();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -408,7 +408,7 @@ namespace EFTConnectV3
                     {
                         szRet = ((IPEndPoint)m_objTCPClient.Client.RemoteEndPoint).Address.ToString();
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                     }
                 }
@@ -429,7 +429,7 @@ namespace EFTConnectV3
                     {
                         iRet = ((IPEndPoint)m_objTCPClient.Client.RemoteEndPoint).Port;
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                     }
                 }
@@ -449,7 +449,6 @@ namespace EFTConnectV3
             var getPacketResult = new cGetPacketResult(iStartMarker, iEndMarker, encodingMethod);
             int lBytes;
             WaitTimer objReceiveTimer = new WaitTimer(0);
-            long lReceiveSoFar = 0;
             // One-byte buffer: the packet is checked after every byte. Reading therefore stops
             // right after the end marker, and anything behind it stays in the socket for the next
             // call.
@@ -502,7 +501,7 @@ namespace EFTConnectV3
                             // at the top ends the loop once the socket reports closed.
                             lBytes = Receive(ref b);
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                             lBytes = -1;
                             getPacketResult.m_bError = true;
@@ -511,7 +510,6 @@ namespace EFTConnectV3
                         }
                         if (lBytes > 0)
                         {
-                            lReceiveSoFar = (lReceiveSoFar + lBytes);
                             getPacketResult.AddData(b, lBytes);
                             if (getPacketResult.PacketComplete == true)
                             {
@@ -536,9 +534,9 @@ namespace EFTConnectV3
                         {
                             // Poll waits up to 1000 microseconds, which is 1 ms. Readable with
                             // nothing available means the peer has closed the connection.
-                            bool part1 = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead);
-                            bool part2 = (m_objTCPClient.Client.Available == 0);
-                            if ((part1 && part2))
+                            bool bReadable = m_objTCPClient.Client.Poll(1000, SelectMode.SelectRead);
+                            bool bNothingToRead = (m_objTCPClient.Client.Available == 0);
+                            if ((bReadable && bNothingToRead))
                             {
                                 bConnected = false;
                                 // Disconnected
@@ -564,7 +562,7 @@ namespace EFTConnectV3
                     return false;
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 return false;
             }
@@ -589,7 +587,7 @@ namespace EFTConnectV3
                     {
                         bRet = m_objTCPClient.Client.Connected;
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                         bRet = false;
                     }
@@ -682,7 +680,7 @@ namespace EFTConnectV3
                         {
                             m_objTCPClient.ReceiveTimeout = m_iReceiveTimeout;
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                     }
@@ -697,7 +695,7 @@ namespace EFTConnectV3
                 // Returns -1 on socket errors and 0 when the peer has closed.
                 bytesReceived = m_objTCPClient.Client.Receive(bytes, 0, bytes.Length, SocketFlags.None);
             }
-            catch (Exception ex)
+            catch (Exception)
             {
                 bytesReceived = -1;
             }
@@ -722,7 +720,7 @@ namespace EFTConnectV3
                         // Also 0 on any socket error, not only when nothing is waiting.
                         iRet = m_objTCPClient.Client.Available;
                     }
-                    catch (Exception ex)
+                    catch (Exception)
                     {
                         iRet = 0;
                     }
@@ -741,7 +739,7 @@ namespace EFTConnectV3
                     // disconnecting. The event is raised even when there is no client.
                     bConnected = m_objTCPClient.Connected;
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                     bConnected = false;
                 }
@@ -749,7 +747,7 @@ namespace EFTConnectV3
                 {
                     m_objTCPClient.Close();
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
                 }
             }
@@ -776,7 +774,7 @@ namespace EFTConnectV3
                         {
                             m_objWaitHandle.Close();
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                         m_objWaitHandle = null;
@@ -787,7 +785,7 @@ namespace EFTConnectV3
                         {
                             m_objTCPClient.Close();
                         }
-                        catch (Exception ex)
+                        catch (Exception)
                         {
                         }
                         m_objTCPClient = null;
